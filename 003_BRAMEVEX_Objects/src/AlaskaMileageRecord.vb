@@ -1,0 +1,2 @@
+Public Class AlaskaMileageRecord
+End Class

@@ -1,0 +1,2 @@
+Public Class Application
+End Class

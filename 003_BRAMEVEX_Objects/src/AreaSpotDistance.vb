@@ -1,0 +1,2 @@
+Public Class AreaSpotDistance
+End Class

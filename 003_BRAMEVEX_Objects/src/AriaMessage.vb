@@ -1,0 +1,2 @@
+Public Class AriaMessage
+End Class

@@ -1,0 +1,2 @@
+Public Class AutomatedReport
+End Class

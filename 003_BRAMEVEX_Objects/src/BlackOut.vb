@@ -1,0 +1,2 @@
+Public Class BlackOut
+End Class

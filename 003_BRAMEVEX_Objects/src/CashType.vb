@@ -1,0 +1,2 @@
+Public Class CashType
+End Class

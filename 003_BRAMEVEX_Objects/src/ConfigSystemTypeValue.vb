@@ -1,0 +1,2 @@
+Public Class ConfigSystemTypeValue
+End Class

@@ -1,0 +1,2 @@
+Public Class CountryCode
+End Class

@@ -1,0 +1,2 @@
+Public Class CreditCardType
+End Class

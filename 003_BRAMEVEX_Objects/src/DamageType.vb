@@ -1,0 +1,2 @@
+Public Class DamageType
+End Class

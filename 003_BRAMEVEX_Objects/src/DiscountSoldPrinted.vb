@@ -1,0 +1,2 @@
+Public Class DiscountSoldPrinted
+End Class

@@ -1,0 +1,2 @@
+Public Class EmployeeForSearch
+End Class

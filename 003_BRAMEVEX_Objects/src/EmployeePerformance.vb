@@ -1,0 +1,2 @@
+Public Class EmployeePerformance
+End Class

@@ -1,0 +1,2 @@
+Public Class ExpiredTicket
+End Class

@@ -1,0 +1,2 @@
+Public Class FrontingEmployee
+End Class

@@ -1,0 +1,2 @@
+Public Class FrontingMonitorEmployee
+End Class

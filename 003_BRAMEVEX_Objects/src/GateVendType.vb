@@ -1,0 +1,2 @@
+Public Class GateVendType
+End Class

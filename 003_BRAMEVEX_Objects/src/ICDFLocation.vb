@@ -1,0 +1,2 @@
+Public Class ICDFLocation
+End Class

@@ -1,0 +1,2 @@
+Public Class KronosFileRecord
+End Class

@@ -1,0 +1,2 @@
+Public Class LogInOut
+End Class

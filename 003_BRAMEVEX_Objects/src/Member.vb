@@ -1,0 +1,2 @@
+Public Class Member
+End Class

@@ -1,0 +1,2 @@
+Public Class ParkingGarageEntryExit
+End Class

@@ -1,0 +1,2 @@
+Public Class PlayerCardText
+End Class

@@ -1,0 +1,2 @@
+Public Class Recipient
+End Class

@@ -1,0 +1,2 @@
+Public Class Report
+End Class

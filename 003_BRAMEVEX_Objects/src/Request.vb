@@ -1,0 +1,2 @@
+Public Class Request
+End Class

@@ -1,0 +1,2 @@
+Public Class ReservationType
+End Class

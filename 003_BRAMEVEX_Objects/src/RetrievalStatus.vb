@@ -1,0 +1,2 @@
+Public Class RetrievalStatus
+End Class

@@ -1,0 +1,2 @@
+Public Class RetrievalStatusLocation
+End Class

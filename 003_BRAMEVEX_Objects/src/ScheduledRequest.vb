@@ -1,0 +1,2 @@
+Public Class ScheduledRequest
+End Class

@@ -1,0 +1,2 @@
+Public Class ServiceLocation
+End Class

@@ -1,0 +1,2 @@
+Public Class ServiceStatus
+End Class

@@ -1,0 +1,2 @@
+Public Class SessionKey
+End Class

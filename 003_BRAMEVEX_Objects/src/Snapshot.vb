@@ -1,0 +1,2 @@
+Public Class Snapshot
+End Class

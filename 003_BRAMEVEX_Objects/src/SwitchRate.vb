@@ -1,0 +1,2 @@
+Public Class SwitchRate
+End Class

@@ -1,0 +1,2 @@
+Public Class UserAccess
+End Class

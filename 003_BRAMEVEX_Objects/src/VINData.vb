@@ -1,0 +1,2 @@
+Public Class VINData
+End Class

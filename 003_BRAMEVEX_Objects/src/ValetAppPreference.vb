@@ -1,0 +1,2 @@
+Public Class ValetAppPreference
+End Class

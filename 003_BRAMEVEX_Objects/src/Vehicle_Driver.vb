@@ -1,0 +1,2 @@
+Public Class Vehicle_Driver
+End Class
