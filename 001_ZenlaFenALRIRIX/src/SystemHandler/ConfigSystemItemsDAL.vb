@@ -79,7 +79,7 @@ Namespace SystemHandler
           End If
         End If
 
-        If conn IsNot Nothing Then
+        If conn Is Nothing AndAlso Not String.IsNullOrEmpty(ConnectionString) Then
           conn = New SqlConnection(ConnectionString)
         End If
         cmd.Connection = conn

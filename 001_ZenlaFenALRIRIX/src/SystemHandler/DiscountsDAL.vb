@@ -366,12 +366,10 @@ Public Class PermissionsDAL
                             If ds.Tables(4).Rows.Count > 0 Then DiscountReasons = ConvertToList(Of DiscountReason)(ds.Tables(4))
                         End If
                         If ds.Tables.Count > 5 Then
-                            ' Tables 5 and 6 are used only when they have more than one row. A
-                            ' table with exactly one row leaves the caller's list unchanged.
-                            If ds.Tables(5).Rows.Count > 1 Then UserAccessApplications = ConvertToList(Of UserAccess)(ds.Tables(5))
+                            If ds.Tables(5).Rows.Count > 0 Then UserAccessApplications = ConvertToList(Of UserAccess)(ds.Tables(5))
                         End If
                         If ds.Tables.Count > 6 Then
-                            If ds.Tables(6).Rows.Count > 1 Then UserAccessReports = ConvertToList(Of UserAccess)(ds.Tables(6))
+                            If ds.Tables(6).Rows.Count > 0 Then UserAccessReports = ConvertToList(Of UserAccess)(ds.Tables(6))
                         End If
                     End If
                 Else

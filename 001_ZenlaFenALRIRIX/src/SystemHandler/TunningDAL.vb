@@ -284,7 +284,7 @@ Public Class TunningDAL
                 End If
 
                 If Not IsDBNull(row.Item(3)) Then
-                    nRow(3) = CStr(row.Item(4))
+                    nRow(3) = CStr(row.Item(3))
                 Else
                     nRow(3) = String.Empty
                 End If

@@ -228,7 +228,7 @@ Public Class UserDAL
                         cmd.Parameters.Add(New SqlParameter("@UserNameAction", SqlDbType.NVarChar)).Value = User.CreatedBy
                     End If
                 Else
-                    If Not String.IsNullOrEmpty(User.CreatedBy) Then
+                    If Not String.IsNullOrEmpty(User.LastUpdateBy) Then
                         cmd.Parameters.Add(New SqlParameter("@UserNameAction", SqlDbType.NVarChar)).Value = User.LastUpdateBy
                     End If
                 End If
