@@ -204,7 +204,9 @@ Public Class UtilsHandler
                         SmtpMail.Send(message)
                     Else
                         _log.Info("Email sent  UseDefaultCredentials = True ")
-                        SmtpMail.UseDefaultCredentials = True
+                        ' The default network credentials, as UseDefaultCredentials = True sets them
+                        ' (that setter is not implemented on Mono).
+                        SmtpMail.Credentials = CredentialCache.DefaultNetworkCredentials
                         SmtpMail.Host = Server
                         SmtpMail.Port = port
                         SmtpMail.EnableSsl = False

@@ -487,6 +487,10 @@ Public Class G4SystemTests
         Assert.True(rdal.AddUpdateOrDeleteRecipient(offMail, "Off", "off." & t & "@mail.example", "2", "", 1))
         Exec($"INSERT INTO syst.AlertRecipients(AlertID, RecipientId, SendByEmail) VALUES ({alert}, {onMail}, true), ({alert}, {offMail}, false)")
 
+        Dim cfg As New ConfigSystemItemsDAL()
+        If cfg.GetConfigByKey("company_name").ConfigValue <> "Valet Co" Then
+            Assert.True(cfg.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "company_name", .ConfigValue = "Valet Co"}, Enums.Actions.Add, "tests"))
+        End If
         Dim bad As New Rating With {.ParkingTransID = trans, .Rating = 1, .[Module] = "Valet", .Comments = "Slow " & t}
         Assert.True(New RatingsDAL().AddUpdateOrDeleteRatings(bad, 1))
 
@@ -497,7 +501,8 @@ Public Class G4SystemTests
             If text.Contains("Low rating " & t) Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.Contains("Subject: - Low rating " & t, text)
+        Assert.Contains("Subject: Valet Co - Low rating " & t, text)
+        Assert.Contains("Ticket # : A" & t, text)
         Assert.Contains("Rated 1: Slow " & t, text)
         Assert.Contains("on." & t & "@mail.example", text)
         Assert.DoesNotContain("off." & t & "@mail.example", text)

@@ -230,12 +230,12 @@ CREATE OR REPLACE FUNCTION syst.RetrieveConfigSystem(DeviceID int DEFAULT NULL, 
 RETURNS TABLE(ConfigID int, ConfigKey text, ConfigValue text, ConfigSystemTypeID int, DeviceID int) LANGUAGE sql AS $$
   SELECT c.ConfigID, c.ConfigKey, c.ConfigValue, c.ConfigSystemTypeID, c.DeviceID
   FROM syst.ConfigForDevice(RetrieveConfigSystem.DeviceID, RetrieveConfigSystem.PropertyID) c ORDER BY c.ConfigKey $$;
--- ConfigKey holds several keys separated by commas.
-CREATE OR REPLACE FUNCTION syst.GetConfigByKey(ConfigKey text DEFAULT NULL, DeviceID int DEFAULT NULL)
-RETURNS TABLE(ConfigKey text, ConfigValue text) LANGUAGE sql AS $$
-  SELECT c.ConfigKey, c.ConfigValue FROM syst.ConfigForDevice(GetConfigByKey.DeviceID, NULL) c
-  WHERE lower(c.ConfigKey) IN (SELECT lower(trim(k)) FROM unnest(string_to_array(GetConfigByKey.ConfigKey, ',')) k)
-  ORDER BY c.DeviceID NULLS LAST, c.ConfigKey $$;
+-- ConfigKey holds one key or several separated by commas (also called by the ticket jobs with PropertyID).
+CREATE OR REPLACE FUNCTION syst.GetConfigByKey(ConfigKey text DEFAULT NULL, DeviceID int DEFAULT NULL, PropertyID int DEFAULT NULL)
+RETURNS TABLE(ConfigID int, ConfigKey text, ConfigValue text, ConfigSystemTypeID int, DeviceID int) LANGUAGE sql AS $$
+  SELECT c.ConfigID, c.ConfigKey, c.ConfigValue, c.ConfigSystemTypeID, c.DeviceID FROM syst.ConfigForDevice($2, $3) c
+  WHERE lower(c.ConfigKey) IN (SELECT lower(trim(k)) FROM unnest(string_to_array($1, ',')) k)
+  ORDER BY c.DeviceID NULLS LAST, c.ConfigKey, c.ConfigID $$;
 CREATE OR REPLACE FUNCTION syst.GetConfigSystemTypeValues() RETURNS SETOF syst.ConfigSystemTypeValues LANGUAGE sql AS $$
   SELECT * FROM syst.ConfigSystemTypeValues v ORDER BY v.ConfigSystemTypeID, v.ConfigSystemTypeValueID $$;
 -- Action 1 adds, 2 edits, 3 removes, 7 sets each (iKey ConfigID, iValue ConfigValue) of ConfigSystemList.
