@@ -39,8 +39,8 @@ Public Class CommonUtilitiesTests
 
     <Fact>
     Public Sub ConfigHandler_ReadsTheSetting_OrGivesTheDefaultWhenTheKeyIsMissing()
-        Assert.Equal("2525", ConfigHandler.GetConfigValue("SMTPPort", "25"))
-        Assert.Equal(2525, ConfigHandler.GetConfigValue(Of Integer)("SMTPPort", 25))
+        Assert.Equal("1", ConfigHandler.GetConfigValue("PropertyID", "7"))
+        Assert.Equal(1, ConfigHandler.GetConfigValue(Of Integer)("PropertyID", 7))
         Assert.Equal("fallback", ConfigHandler.GetConfigValue("NoSuchKey", "fallback"))
         Assert.Equal(-4, ConfigHandler.GetConfigValue(Of Integer)("NoSuchKey", -4))
     End Sub
