@@ -4,6 +4,7 @@
 ''' </summary>
 Public Class AriaDisplayRate
 
+    Public Property AriaDisplayRateID As Integer
     Public Property Line1Label As String
     Public Property Line1Value As String
     Public Property Line2Label As String
@@ -16,5 +17,6 @@ Public Class AriaDisplayRate
     Public Property Line5Value As String
     Public Property Line6Label As String
     Public Property Line6Value As String
+    Public Property RateID As Integer
 
 End Class

@@ -20,8 +20,8 @@ Public Class DiscountSold
     Public Property SoldDateTime As DateTime
     Public Property UseSequentialRange As Boolean
     Public Property ValidDays As String
-    Public Property ValidEndTime As DateTime
+    Public Property ValidEndTime As String
     Public Property ValidGuestTypes As String
-    Public Property ValidStartTime As DateTime
+    Public Property ValidStartTime As String
 
 End Class

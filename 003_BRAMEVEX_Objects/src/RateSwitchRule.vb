@@ -4,9 +4,9 @@
 ''' </summary>
 Public Class RateSwitchRule
 
-    Public Property BeginDateTime As String
+    Public Property BeginDateTime As DateTime
     Public Property DaysOrHours As String
-    Public Property EndDateTime As String
+    Public Property EndDateTime As DateTime
     Public Property IsActive As Boolean
     Public Property LastDay As Boolean
     Public Property NextDay As Boolean
