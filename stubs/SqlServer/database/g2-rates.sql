@@ -127,7 +127,7 @@ ALTER TABLE prk.DiscountsSold ADD COLUMN IF NOT EXISTS DiscountCompanyID int, AD
   ADD COLUMN IF NOT EXISTS ValidGuestTypes text, ADD COLUMN IF NOT EXISTS MaxNumOfUsages int,
   ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
 
--- One printed validation code of a sold batch; its ID is the ValidationID the DAL looks up by.
+-- A printed validation code of a sold batch, with the validation number(s) it carries.
 CREATE TABLE IF NOT EXISTS prk.DiscountsSoldPrinted (DiscountSoldPrintedID serial PRIMARY KEY);
 ALTER TABLE prk.DiscountsSoldPrinted ADD COLUMN IF NOT EXISTS DiscountIssueID int,
   ADD COLUMN IF NOT EXISTS HexCode text, ADD COLUMN IF NOT EXISTS SequentialNumber text,
@@ -715,7 +715,15 @@ END $$;
 -- ---------------------------------------------------------------------------------------------
 -- Sold validation batches, their printed codes, validation numbers (DiscountsDAL)
 -- ---------------------------------------------------------------------------------------------
--- ValidationID is the ID of a printed code: it finds the batch the code belongs to.
+-- A validation number: the number of a sequential range, or one of the numbers a printed code of
+-- the batch carries (SequentialNumber, one number or a comma-separated list).
+CREATE OR REPLACE FUNCTION prk.rates_batch_has_number(s prk.DiscountsSold, num bigint)
+RETURNS boolean LANGUAGE sql STABLE AS $$
+  SELECT (COALESCE(s.UseSequentialRange, false) AND num BETWEEN s.SequentialNumberStart AND s.SequentialNumberEnd)
+      OR EXISTS (SELECT 1 FROM prk.DiscountsSoldPrinted x WHERE x.DiscountIssueID = s.DiscountIssueID
+                 AND num::text = ANY (string_to_array(replace(x.SequentialNumber, ' ', ''), ','))) $$;
+
+-- ValidationID is a validation number: it finds the batch that sold it.
 CREATE OR REPLACE FUNCTION prk.RetrieveDiscountsSold(DiscountIssueID int DEFAULT NULL, ValidationID int DEFAULT NULL,
   PropertyID int DEFAULT NULL)
 RETURNS SETOF prk.DiscountsSold LANGUAGE plpgsql AS $$
@@ -723,8 +731,7 @@ RETURNS SETOF prk.DiscountsSold LANGUAGE plpgsql AS $$
 BEGIN
   RETURN QUERY SELECT s.* FROM prk.DiscountsSold s
     WHERE (DiscountIssueID IS NULL OR s.DiscountIssueID = DiscountIssueID)
-      AND (ValidationID IS NULL OR s.DiscountIssueID IN
-           (SELECT x.DiscountIssueID FROM prk.DiscountsSoldPrinted x WHERE x.DiscountSoldPrintedID = ValidationID))
+      AND (ValidationID IS NULL OR prk.rates_batch_has_number(s, ValidationID))
       AND (PropertyID IS NULL OR s.PropertyID = PropertyID)
     ORDER BY s.DiscountIssueID;
 END $$;
@@ -815,7 +822,7 @@ RETURNS SETOF prk.DiscountsSoldPrinted LANGUAGE plpgsql AS $$
 BEGIN
   RETURN QUERY SELECT x.* FROM prk.DiscountsSoldPrinted x
     WHERE (DiscountIssueID IS NULL OR x.DiscountIssueID = DiscountIssueID)
-      AND (ValidationID IS NULL OR x.DiscountSoldPrintedID = ValidationID)
+      AND (ValidationID IS NULL OR ValidationID::text = ANY (string_to_array(replace(x.SequentialNumber, ' ', ''), ',')))
     ORDER BY x.DiscountSoldPrintedID;
 END $$;
 
@@ -838,13 +845,13 @@ BEGIN
                     AND s.SequentialNumberStart <= RangeEnd AND s.SequentialNumberEnd >= RangeStart);
 END $$;
 
--- The discount of the batch that the printed code ValidationID belongs to.
+-- The discount of the batch that sold the validation number ValidationID.
 CREATE OR REPLACE FUNCTION prk.RetrieveDiscountValidation(ValidationID int DEFAULT NULL)
 RETURNS SETOF prk.Discounts LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 BEGIN
-  RETURN QUERY SELECT d.* FROM prk.DiscountsSoldPrinted x JOIN prk.DiscountsSold s ON s.DiscountIssueID = x.DiscountIssueID
-    JOIN prk.Discounts d ON d.DiscountID = s.DiscountID WHERE x.DiscountSoldPrintedID = ValidationID;
+  RETURN QUERY SELECT d.* FROM prk.DiscountsSold s JOIN prk.Discounts d ON d.DiscountID = s.DiscountID
+    WHERE prk.rates_batch_has_number(s, ValidationID) ORDER BY s.DiscountIssueID LIMIT 1;
 END $$;
 
 -- A scanned validation (a printed code, or a number of a sequential range with its prefix) is used
