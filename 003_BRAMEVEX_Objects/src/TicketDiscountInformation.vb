@@ -29,7 +29,7 @@ Public Class TicketDiscountInformation
     Public Property Notes As String
     Public Property PlayerCard_TransactionID As Integer
     Public Property Posting_TransactionID As Long
-    Public Property RecordedDatetime As String
+    Public Property RecordedDatetime As DateTime
     Public Property RecordedUserID As Integer
     Public Property ScanNumber As String
 

@@ -407,7 +407,7 @@ Public Class G2RatesTests
         Dim aui As New AuthenticatedUserInformation With {.UserID = 42, .Username = "cashier"}
         Dim entries As New List(Of TicketDiscountInformation) From {
             New TicketDiscountInformation With {.DiscountID = known.DiscountID, .ActualAmount = 3.25D, .DiscountNumber = "N" & u,
-                .DiscountReasonID = reason.DiscountReasonID, .Cash_TransactionID = 77, .RecordedDatetime = "2026-03-04 10:11:12"},
+                .DiscountReasonID = reason.DiscountReasonID, .Cash_TransactionID = 77, .RecordedDatetime = New DateTime(2026, 3, 4, 10, 11, 12)},
             New TicketDiscountInformation With {.DiscountID = 0, .DiscountDesc = "New " & u, .ConfigFlatFee = 5D,
                 .ConfigComplimentaryHours = 1, .ScanNumber = "SN" & u, .ActualAmount = 5D, .IsFromOnlineValidations = True}}
 
@@ -418,6 +418,7 @@ Public Class G2RatesTests
         Assert.Equal(3.25D, saved(0).ActualAmount)
         Assert.Equal(reason.DiscountReasonID, saved(0).DiscountReasonID)
         Assert.Equal(77, saved(0).Cash_TransactionID)
+        Assert.Equal(New DateTime(2026, 3, 4, 10, 11, 12), saved(0).RecordedDatetime)
         Assert.Equal("New " & u, saved(1).DiscountDesc)
         Assert.NotEqual(0, saved(1).DiscountID)
         Assert.Equal(5D, saved(1).ConfigFlatFee)

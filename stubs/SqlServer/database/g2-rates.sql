@@ -141,7 +141,7 @@ ALTER TABLE val.TicketDiscounts ADD COLUMN IF NOT EXISTS ParkingTransID bigint, 
   ADD COLUMN IF NOT EXISTS MobilePayment_TransactionID int, ADD COLUMN IF NOT EXISTS PlayerCard_TransactionID int,
   ADD COLUMN IF NOT EXISTS Posting_TransactionID bigint, ADD COLUMN IF NOT EXISTS Eftpos_TransactionID bigint,
   ADD COLUMN IF NOT EXISTS Comp_TransactionID bigint, ADD COLUMN IF NOT EXISTS RecordedUserID int,
-  ADD COLUMN IF NOT EXISTS RecordedDatetime text, ADD COLUMN IF NOT EXISTS CostCenter text,
+  ADD COLUMN IF NOT EXISTS RecordedDatetime timestamp, ADD COLUMN IF NOT EXISTS CostCenter text,
   ADD COLUMN IF NOT EXISTS CostCenterDescription text, ADD COLUMN IF NOT EXISTS CustomerMRN text,
   ADD COLUMN IF NOT EXISTS DiscountReasonID int, ADD COLUMN IF NOT EXISTS DiscountReasonFreeText text,
   ADD COLUMN IF NOT EXISTS DiscountSoldPrintedID bigint, ADD COLUMN IF NOT EXISTS UserName text,
@@ -224,8 +224,10 @@ BEGIN
 END $$;
 
 -- Action 1 adds, 2 updates (a field left off keeps its value), 3 deletes the rate with its taxes
--- and display text. @TaxesList replaces the rate's taxes and @AriaDisplayRate its display text
--- (their RateID is the saved rate's, so an add files them under the new ID). A description
+-- and display text. @TaxesList (RateID, TaxID, ApplyOrder) replaces the rate's taxes and
+-- @AriaDisplayRate (RateID, Line1Label, Line1Value, ... Line6Value) its display text; their rows
+-- come keyed by column position (c0, c1, ...), and go under the saved rate's ID, so an add files
+-- them under the new one. A description
 -- already used by another rate of the property answers ErrorNumber 1030.
 CREATE OR REPLACE FUNCTION prk.AddUpdateOrDeleteRates(RateID int DEFAULT NULL, RateDesc text DEFAULT NULL,
   Notes text DEFAULT NULL, IsEnabled boolean DEFAULT NULL, IsManuallySelectable boolean DEFAULT NULL,
@@ -308,14 +310,14 @@ BEGIN
   IF n > 0 AND TaxesList IS NOT NULL THEN
     DELETE FROM prk.RateTaxes x WHERE x.RateID = id;
     INSERT INTO prk.RateTaxes (RateID, TaxID, ApplyOrder)
-      SELECT id, (e->>'TaxID')::int, (e->>'ApplyOrder')::int FROM jsonb_array_elements(TaxesList) e;
+      SELECT id, (e->>'c1')::int, (e->>'c2')::int FROM jsonb_array_elements(TaxesList) e;
   END IF;
   IF n > 0 AND AriaDisplayRate IS NOT NULL THEN
     DELETE FROM prk.AriaDisplayRate x WHERE x.RateID = id;
     INSERT INTO prk.AriaDisplayRate (RateID, Line1Label, Line1Value, Line2Label, Line2Value, Line3Label, Line3Value,
         Line4Label, Line4Value, Line5Label, Line5Value, Line6Label, Line6Value, PropertyID)
-      SELECT id, e->>'Line1Label', e->>'Line1Value', e->>'Line2Label', e->>'Line2Value', e->>'Line3Label', e->>'Line3Value',
-        e->>'Line4Label', e->>'Line4Value', e->>'Line5Label', e->>'Line5Value', e->>'Line6Label', e->>'Line6Value',
+      SELECT id, e->>'c1', e->>'c2', e->>'c3', e->>'c4', e->>'c5', e->>'c6', e->>'c7', e->>'c8', e->>'c9', e->>'c10',
+        e->>'c11', e->>'c12',
         COALESCE(PropertyID, 1)
       FROM jsonb_array_elements(AriaDisplayRate) e;
   END IF;
@@ -882,7 +884,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveTicketDiscounts(ParkingTransID bigint DEF
 RETURNS TABLE (DiscountID int, DiscountDesc text, DiscountGroupID int, ActualAmount numeric, DiscountNumber text,
   DiscountIssueID int, IsFromOnlineValidations boolean, Cash_TransactionID int, CreditCard_TransactionID int,
   MobilePayment_TransactionID int, PlayerCard_TransactionID int, Posting_TransactionID bigint, Eftpos_TransactionID bigint,
-  Comp_TransactionID bigint, RecordedUserID int, RecordedDatetime text, CostCenter text, CostCenterDescription text,
+  Comp_TransactionID bigint, RecordedUserID int, RecordedDatetime timestamp, CostCenter text, CostCenterDescription text,
   CustomerMRN text, DiscountReasonID int, DiscountReasonFreeText text, DiscountSoldPrintedID bigint,
   ConfigFlatFee numeric, ConfigPercentage numeric, ConfigRateID int, ConfigComplimentaryHours int, ScanNumber text, Notes text)
 LANGUAGE plpgsql AS $$
@@ -932,7 +934,7 @@ BEGIN
       DiscountSoldPrintedID, UserName, PropertyID)
     VALUES (ParkingTransID, DiscountID, DiscountAmount, DiscountNumber, DiscountIssueID, COALESCE(IsFromOnlineValidations, false),
       Cash_TransactionID, CreditCard_TransactionID, MobilePayment_TransactionID, PlayerCard_TransactionID,
-      Posting_TransactionID, Eftpos_TransactionID, Comp_TransactionID, RecordedUserID, RecordedDatetime, CostCenter,
+      Posting_TransactionID, Eftpos_TransactionID, Comp_TransactionID, RecordedUserID, RecordedDatetime::timestamp, CostCenter,
       CostCenterDescription, CustomerMRN, DiscountReasonID, DiscountReasonFreeText, DiscountSoldPrintedID, UserName,
       COALESCE(PropertyID, 1));
   RETURN QUERY SELECT 1;
