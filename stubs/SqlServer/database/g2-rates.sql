@@ -7,7 +7,7 @@
 -- not sent). Writes answer one status row (see prk.rates_status).
 
 -- ---------------------------------------------------------------------------------------------
--- Tables (shared ones: CREATE TABLE IF NOT EXISTS, then the columns used here)
+-- Tables (those other groups may share: CREATE TABLE IF NOT EXISTS, then the columns used here)
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS prk.Rates (RateID serial PRIMARY KEY);
 ALTER TABLE prk.Rates ADD COLUMN IF NOT EXISTS RateDesc text, ADD COLUMN IF NOT EXISTS Notes text,
@@ -41,68 +41,45 @@ ALTER TABLE prk.Taxes ADD COLUMN IF NOT EXISTS TaxDesc text, ADD COLUMN IF NOT E
   ADD COLUMN IF NOT EXISTS IncludeOtherTaxesInTaxCalculation boolean, ADD COLUMN IF NOT EXISTS ApplyTaxOnlyWithPaymentMethod boolean,
   ADD COLUMN IF NOT EXISTS ApplyTaxPaymentMethodID int, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
 
-CREATE TABLE IF NOT EXISTS prk.RateTaxes (RateID int NOT NULL, TaxID int NOT NULL);
-ALTER TABLE prk.RateTaxes ADD COLUMN IF NOT EXISTS ApplyOrder int;
+CREATE TABLE IF NOT EXISTS prk.RateTaxes (
+  RateID int NOT NULL, TaxID int NOT NULL, ApplyOrder int);
 
-CREATE TABLE IF NOT EXISTS prk.RateSchedules (RateScheduleID serial PRIMARY KEY);
-ALTER TABLE prk.RateSchedules ADD COLUMN IF NOT EXISTS RateScheduleTypeID int, ADD COLUMN IF NOT EXISTS RateScheduleDesc text,
-  ADD COLUMN IF NOT EXISTS FlatAmount numeric, ADD COLUMN IF NOT EXISTS EarlyBirdEntryStart text,
-  ADD COLUMN IF NOT EXISTS EarlyBirdEntryEnd text, ADD COLUMN IF NOT EXISTS EarlyBirdExitStart text,
-  ADD COLUMN IF NOT EXISTS EarlyBirdExitEnd text, ADD COLUMN IF NOT EXISTS OvernightEntryAfter text,
-  ADD COLUMN IF NOT EXISTS OvernightExitBefore text, ADD COLUMN IF NOT EXISTS MaxAmount numeric,
-  ADD COLUMN IF NOT EXISTS MaxBilledAmount numeric, ADD COLUMN IF NOT EXISTS MaxTotalHrs int,
-  ADD COLUMN IF NOT EXISTS DelayedStartTime text, ADD COLUMN IF NOT EXISTS DropOutRateID int,
-  ADD COLUMN IF NOT EXISTS ChargeMaximumOverMidnight boolean, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.RateSchedules (
+  RateScheduleID serial PRIMARY KEY, RateScheduleTypeID int, RateScheduleDesc text, FlatAmount numeric,
+  EarlyBirdEntryStart text, EarlyBirdEntryEnd text, EarlyBirdExitStart text, EarlyBirdExitEnd text,
+  OvernightEntryAfter text, OvernightExitBefore text, MaxAmount numeric, MaxBilledAmount numeric,
+  MaxTotalHrs int, DelayedStartTime text, DropOutRateID int, ChargeMaximumOverMidnight boolean,
+  PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.RateScheduleTimeframes (RateScheduleTimeFrameID serial PRIMARY KEY);
-ALTER TABLE prk.RateScheduleTimeframes ADD COLUMN IF NOT EXISTS RateScheduleID int,
-  ADD COLUMN IF NOT EXISTS RateScheduleTimeframeTypeID int, ADD COLUMN IF NOT EXISTS TimeframeStart text,
-  ADD COLUMN IF NOT EXISTS TimeframeEnd text, ADD COLUMN IF NOT EXISTS Amount numeric,
-  ADD COLUMN IF NOT EXISTS BilledAmount numeric, ADD COLUMN IF NOT EXISTS TimeframeRecurrenceMinutes int,
-  ADD COLUMN IF NOT EXISTS SequenceNumber int, ADD COLUMN IF NOT EXISTS ChargePartialInterval boolean,
-  ADD COLUMN IF NOT EXISTS RoundPartialInterval boolean, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.RateScheduleTimeframes (
+  RateScheduleTimeFrameID serial PRIMARY KEY, RateScheduleID int, RateScheduleTimeframeTypeID int,
+  TimeframeStart text, TimeframeEnd text, Amount numeric, BilledAmount numeric, TimeframeRecurrenceMinutes int,
+  SequenceNumber int, ChargePartialInterval boolean, RoundPartialInterval boolean, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.AriaDisplayRate (AriaDisplayRateID serial PRIMARY KEY);
-ALTER TABLE prk.AriaDisplayRate ADD COLUMN IF NOT EXISTS RateID int,
-  ADD COLUMN IF NOT EXISTS Line1Label text, ADD COLUMN IF NOT EXISTS Line1Value text,
-  ADD COLUMN IF NOT EXISTS Line2Label text, ADD COLUMN IF NOT EXISTS Line2Value text,
-  ADD COLUMN IF NOT EXISTS Line3Label text, ADD COLUMN IF NOT EXISTS Line3Value text,
-  ADD COLUMN IF NOT EXISTS Line4Label text, ADD COLUMN IF NOT EXISTS Line4Value text,
-  ADD COLUMN IF NOT EXISTS Line5Label text, ADD COLUMN IF NOT EXISTS Line5Value text,
-  ADD COLUMN IF NOT EXISTS Line6Label text, ADD COLUMN IF NOT EXISTS Line6Value text,
-  ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.AriaDisplayRate (
+  AriaDisplayRateID serial PRIMARY KEY, RateID int, Line1Label text, Line1Value text, Line2Label text,
+  Line2Value text, Line3Label text, Line3Value text, Line4Label text, Line4Value text, Line5Label text,
+  Line5Value text, Line6Label text, Line6Value text, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS htl.HotelGroups (GroupID serial PRIMARY KEY);
-ALTER TABLE htl.HotelGroups ADD COLUMN IF NOT EXISTS GroupCode text, ADD COLUMN IF NOT EXISTS RateID int,
-  ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS htl.HotelGroups (
+  GroupID serial PRIMARY KEY, GroupCode text, RateID int, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.RateSwitchingRules (RateSwitchID serial PRIMARY KEY);
-ALTER TABLE prk.RateSwitchingRules ADD COLUMN IF NOT EXISTS RateSwitchName text,
-  ADD COLUMN IF NOT EXISTS RateSwitchDescription text, ADD COLUMN IF NOT EXISTS IsActive boolean,
-  ADD COLUMN IF NOT EXISTS RateIDFrom int, ADD COLUMN IF NOT EXISTS RateIDTo int,
-  ADD COLUMN IF NOT EXISTS RateSwitchType text, ADD COLUMN IF NOT EXISTS Operator text,
-  ADD COLUMN IF NOT EXISTS RateSwitchValue1 text, ADD COLUMN IF NOT EXISTS RateSwitchValue2 text,
-  ADD COLUMN IF NOT EXISTS DaysOrHours text, ADD COLUMN IF NOT EXISTS NextDay boolean,
-  ADD COLUMN IF NOT EXISTS ValidDays text, ADD COLUMN IF NOT EXISTS LastDay boolean,
-  ADD COLUMN IF NOT EXISTS UseCheckoutDate boolean, ADD COLUMN IF NOT EXISTS BeginDateTime timestamp,
-  ADD COLUMN IF NOT EXISTS EndDateTime timestamp, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.RateSwitchingRules (
+  RateSwitchID serial PRIMARY KEY, RateSwitchName text, RateSwitchDescription text, IsActive boolean,
+  RateIDFrom int, RateIDTo int, RateSwitchType text, Operator text, RateSwitchValue1 text,
+  RateSwitchValue2 text, DaysOrHours text, NextDay boolean, ValidDays text, LastDay boolean,
+  UseCheckoutDate boolean, BeginDateTime timestamp, EndDateTime timestamp, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.DiscountsCompanies (DiscountCompanyID serial PRIMARY KEY);
-ALTER TABLE prk.DiscountsCompanies ADD COLUMN IF NOT EXISTS CompanyName text,
-  ADD COLUMN IF NOT EXISTS CreationDateTime timestamp, ADD COLUMN IF NOT EXISTS AddressLine1 text,
-  ADD COLUMN IF NOT EXISTS AddressLine2 text, ADD COLUMN IF NOT EXISTS City text,
-  ADD COLUMN IF NOT EXISTS StateAbbrev text, ADD COLUMN IF NOT EXISTS PostalCode text,
-  ADD COLUMN IF NOT EXISTS PrimaryPhone text, ADD COLUMN IF NOT EXISTS SecondaryPhone text,
-  ADD COLUMN IF NOT EXISTS Email text, ADD COLUMN IF NOT EXISTS IsPayAtActivation boolean,
-  ADD COLUMN IF NOT EXISTS POCName text, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.DiscountsCompanies (
+  DiscountCompanyID serial PRIMARY KEY, CompanyName text, CreationDateTime timestamp, AddressLine1 text,
+  AddressLine2 text, City text, StateAbbrev text, PostalCode text, PrimaryPhone text, SecondaryPhone text,
+  Email text, IsPayAtActivation boolean, POCName text, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.DiscountsGroups (DiscountGroupID serial PRIMARY KEY);
-ALTER TABLE prk.DiscountsGroups ADD COLUMN IF NOT EXISTS DiscountGroupDesc text,
-  ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.DiscountsGroups (
+  DiscountGroupID serial PRIMARY KEY, DiscountGroupDesc text, PropertyID int DEFAULT 1);
 
-CREATE TABLE IF NOT EXISTS prk.DiscountsReasons (DiscountReasonID serial PRIMARY KEY);
-ALTER TABLE prk.DiscountsReasons ADD COLUMN IF NOT EXISTS DiscountReasonDesc text,
-  ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.DiscountsReasons (
+  DiscountReasonID serial PRIMARY KEY, DiscountReasonDesc text, PropertyID int DEFAULT 1);
 
 CREATE TABLE IF NOT EXISTS prk.Discounts (DiscountID serial PRIMARY KEY);
 ALTER TABLE prk.Discounts ADD COLUMN IF NOT EXISTS DiscountGroupID int, ADD COLUMN IF NOT EXISTS DiscountDesc text,
@@ -115,23 +92,17 @@ ALTER TABLE prk.Discounts ADD COLUMN IF NOT EXISTS DiscountGroupID int, ADD COLU
   ADD COLUMN IF NOT EXISTS CreateDateTime timestamp, ADD COLUMN IF NOT EXISTS CreatedByUserID int,
   ADD COLUMN IF NOT EXISTS EstimatedValue numeric, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
 
-CREATE TABLE IF NOT EXISTS prk.DiscountsSold (DiscountIssueID serial PRIMARY KEY);
-ALTER TABLE prk.DiscountsSold ADD COLUMN IF NOT EXISTS DiscountCompanyID int, ADD COLUMN IF NOT EXISTS DiscountID int,
-  ADD COLUMN IF NOT EXISTS UseSequentialRange boolean, ADD COLUMN IF NOT EXISTS SequentialNumberPrefix text,
-  ADD COLUMN IF NOT EXISTS SequentialNumberStart int, ADD COLUMN IF NOT EXISTS SequentialNumberEnd int,
-  ADD COLUMN IF NOT EXISTS NonSequentialCount int, ADD COLUMN IF NOT EXISTS Notes text,
-  ADD COLUMN IF NOT EXISTS AllowMultipleUse boolean, ADD COLUMN IF NOT EXISTS IsActive boolean,
-  ADD COLUMN IF NOT EXISTS SoldByUserID int, ADD COLUMN IF NOT EXISTS SoldDateTime timestamp,
-  ADD COLUMN IF NOT EXISTS ExpirationDateTime timestamp, ADD COLUMN IF NOT EXISTS ValidStartTime text,
-  ADD COLUMN IF NOT EXISTS ValidEndTime text, ADD COLUMN IF NOT EXISTS ValidDays text,
-  ADD COLUMN IF NOT EXISTS ValidGuestTypes text, ADD COLUMN IF NOT EXISTS MaxNumOfUsages int,
-  ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
+CREATE TABLE IF NOT EXISTS prk.DiscountsSold (
+  DiscountIssueID serial PRIMARY KEY, DiscountCompanyID int, DiscountID int, UseSequentialRange boolean,
+  SequentialNumberPrefix text, SequentialNumberStart int, SequentialNumberEnd int, NonSequentialCount int,
+  Notes text, AllowMultipleUse boolean, IsActive boolean, SoldByUserID int, SoldDateTime timestamp,
+  ExpirationDateTime timestamp, ValidStartTime text, ValidEndTime text, ValidDays text, ValidGuestTypes text,
+  MaxNumOfUsages int, PropertyID int DEFAULT 1);
 
 -- A printed validation code of a sold batch, with the validation number(s) it carries.
-CREATE TABLE IF NOT EXISTS prk.DiscountsSoldPrinted (DiscountSoldPrintedID serial PRIMARY KEY);
-ALTER TABLE prk.DiscountsSoldPrinted ADD COLUMN IF NOT EXISTS DiscountIssueID int,
-  ADD COLUMN IF NOT EXISTS HexCode text, ADD COLUMN IF NOT EXISTS SequentialNumber text,
-  ADD COLUMN IF NOT EXISTS PrintedCount int, ADD COLUMN IF NOT EXISTS LastPrintedDateTime timestamp;
+CREATE TABLE IF NOT EXISTS prk.DiscountsSoldPrinted (
+  DiscountSoldPrintedID serial PRIMARY KEY, DiscountIssueID int, HexCode text, SequentialNumber text,
+  PrintedCount int, LastPrintedDateTime timestamp);
 
 CREATE TABLE IF NOT EXISTS val.TicketDiscounts (TicketDiscountID bigserial PRIMARY KEY);
 ALTER TABLE val.TicketDiscounts ADD COLUMN IF NOT EXISTS ParkingTransID bigint, ADD COLUMN IF NOT EXISTS DiscountID int,
@@ -158,8 +129,8 @@ ALTER TABLE htl.Postings ADD COLUMN IF NOT EXISTS TicketNumber text, ADD COLUMN 
   ADD COLUMN IF NOT EXISTS TipAmount numeric, ADD COLUMN IF NOT EXISTS ReferenceNumber text,
   ADD COLUMN IF NOT EXISTS RateID text, ADD COLUMN IF NOT EXISTS PropertyID int DEFAULT 1;
 
-CREATE TABLE IF NOT EXISTS htl.PostingTaxes (PostingID bigint NOT NULL, TaxID int NOT NULL);
-ALTER TABLE htl.PostingTaxes ADD COLUMN IF NOT EXISTS Amount numeric, ADD COLUMN IF NOT EXISTS ApplyOrder int;
+CREATE TABLE IF NOT EXISTS htl.PostingTaxes (
+  PostingID bigint NOT NULL, TaxID int NOT NULL, Amount numeric, ApplyOrder int);
 
 CREATE TABLE IF NOT EXISTS htl.HotelRegistrations (RegistrationID bigserial PRIMARY KEY);
 ALTER TABLE htl.HotelRegistrations ADD COLUMN IF NOT EXISTS GuestName text, ADD COLUMN IF NOT EXISTS RoomNumber text,
