@@ -517,6 +517,26 @@ Public Class G2RatesTests
         Assert.Empty(dal.RetrieveHotelRegistrations(reg.RegistrationID))
     End Sub
 
+    <Fact>
+    Public Sub PostingAndRegistration_WrittenInACallersTransaction_AreGoneAfterItsRollback()
+        Dim u = Unique()
+        Dim dal As New PostingDAL()
+        Dim errorId As Integer
+        Dim p As New Posting With {.TicketNumber = "TX" & u.Substring(0, 8), .Posted = 0, .PostedBy = "clerk", .PostingAmount = 3D, .PostedMethod = "A"}
+        Dim reg As New HotelRegistration With {.GuestName = "Tx " & u, .RegistrationNumber = "TX" & u}
+        Using cn As New SqlConnection(ConnectionHelper.DefaultConnectionString)
+            cn.Open()
+            Using tx = cn.BeginTransaction()
+                Assert.True(dal.AddUpdateOrDeletePosting(p, Enums.Actions.Add, errorId, cn, tx))
+                Assert.True(dal.AddUpdateOrDeleteHotelRegistration(reg, Enums.Actions.Add, errorId, cn, tx))
+                Assert.True(p.PostingID > 0 AndAlso reg.RegistrationID > 0)
+                tx.Rollback()
+            End Using
+        End Using
+        Assert.Empty(dal.RetrievePostingsByTicketNumber(p.TicketNumber))
+        Assert.Empty(dal.RetrieveHotelRegistrations(reg.RegistrationID))
+    End Sub
+
 #End Region
 
 #Region "Rules the jobs rest on"
