@@ -22,9 +22,8 @@ Public Class ConnectionHelper
     ''' <summary>
     ''' Runs the command and returns every result set. A command without a connection, or whose
     ''' connection has no connection string yet, gets one from ConnectionString, else from the
-    ''' default. A connection that was closed is opened for
-    ''' the call and closed after it unless LeaveOpen is set; an open one (a caller's, perhaps in
-    ''' a transaction) stays open.
+    ''' default. A connection that was closed is opened for the call and closed after it unless
+    ''' LeaveOpen is set; an open one (a caller's, perhaps in a transaction) stays open.
     ''' </summary>
     Public Shared Function GetDataSetFromCommand(ByVal cmd As SqlCommand, Optional ByVal ConnectionString As String = "", Optional ByVal LeaveOpen As Boolean = False) As DataSet
         If cmd.Connection Is Nothing Then cmd.Connection = GetConnection(ConnectionString)
