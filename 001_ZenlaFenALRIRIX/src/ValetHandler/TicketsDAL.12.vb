@@ -435,7 +435,7 @@ Partial Public Class TicketsDAL
                         If ds.Tables(0).Rows.Count > 0 Then
                             ValetAppImagePaths = New List(Of String)
                             For Each ImgRow As DataRow In ds.Tables(0).Rows
-                                ValetAppImagePaths.Add(CStr(ImgRow("ÏmagePath")))
+                                ValetAppImagePaths.Add(CStr(ImgRow("ImagePath")))
                             Next
                         End If
                     End If

@@ -581,10 +581,10 @@ Namespace ValetHandler
             Dim GType As BRAMEVEX_Objects.GuestType
 
             Try
-                ' Val reads only the leading numeric part, ignoring spaces, so "1234X" becomes
-                ' 1234 and a string with no leading digits becomes 0. Its Double result is rounded
-                ' into the Long.
-                Dim tNumber As Long = Val(TicketNumber)
+                ' The ticket prefix (leading non-digits) is dropped first, so "VP0123" gives 123.
+                ' Val then reads the leading numeric part, ignoring spaces, so "1234X" becomes
+                ' 1234. Its Double result is rounded into the Long.
+                Dim tNumber As Long = Val(System.Text.RegularExpressions.Regex.Replace(TicketNumber, "^\D+", ""))
 
                 Dim cmd As New SqlCommand("val.RetrieveTicketGuestTypeByRange")
                 cmd.CommandType = CommandType.StoredProcedure
@@ -733,7 +733,7 @@ Namespace ValetHandler
 
                 ' SQL Server fills output parameters only after every result set has been
                 ' consumed, which the DataSet fill has done by this point.
-                If Not IsDBNull(cmd.Parameters("@pRecordCount")) Then
+                If Not IsDBNull(cmd.Parameters("@pRecordCount").Value) Then
                     RecordCount = CInt(cmd.Parameters("@pRecordCount").Value)
                 End If
 

@@ -336,7 +336,7 @@ Partial Public Class TicketsDAL
 
             End If
 
-            If Not IsDBNull(dcView.Parameters("@pRecordCount")) Then
+            If Not IsDBNull(dcView.Parameters("@pRecordCount").Value) Then
                 RecordCount = CInt(dcView.Parameters("@pRecordCount").Value)
             End If
         Catch ex As Exception

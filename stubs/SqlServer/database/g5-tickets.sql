@@ -241,8 +241,9 @@ BEGIN
     ORDER BY d.ParkingDamageID; RETURN NEXT c3;
 END $$;
 
+-- The latest transaction of the number; 0 when there is none.
 CREATE OR REPLACE FUNCTION val.RetrieveTicketTransID(TicketNumber text DEFAULT NULL, PropertyID int DEFAULT NULL)
-RETURNS TABLE(ParkingTransID bigint) LANGUAGE sql AS $$ SELECT l.ParkingTransID FROM val.g5LastTicket($1, $2) l $$;
+RETURNS TABLE(ParkingTransID bigint) LANGUAGE sql AS $$ SELECT coalesce((SELECT l.ParkingTransID FROM val.g5LastTicket($1, $2) l), 0) $$;
 
 CREATE OR REPLACE FUNCTION val.RetrieveTicketInformation(ParkingTransID bigint DEFAULT NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
