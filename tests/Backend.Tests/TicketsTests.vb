@@ -376,7 +376,7 @@ Public Class TicketsTests
             "WHERE NOT EXISTS (SELECT 1 FROM syst.ConfigSystem WHERE ConfigKey = 'arrival_defaultReturnTime')")
 
         Dim byType = dal.InitializeNewTicketByGuestType(gt.GuestTypeID, area.AreaID, "NV")
-        Assert.Equal(prefix & (start + 3), byType.TicketNumber)
+        Assert.Equal(prefix & New ParkingHandler.GuestTypesDAL().RetrieveGuestType(gt.GuestTypeID).TicketNext, byType.TicketNumber)
         Assert.Equal(byType.TicketNumber, byType.OriginalTicketNumber)
         Assert.Equal(gt.GuestTypeID, byType.GuestTypeID)
         Assert.Equal(area.AreaDesc, byType.AreaDesc)

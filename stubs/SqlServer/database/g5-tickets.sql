@@ -649,7 +649,8 @@ BEGIN
   OPEN c1 FOR SELECT 0 AS ResultError, id AS Identity; RETURN NEXT c1;
 END $$;
 
--- Replaces the transaction's services with the list (jsonb array of {ServiceID, IsPrebooked}).
+-- Replaces the transaction's services with the list (the table-valued parameter as jsonb: rows of
+-- ServiceID, IsPrebooked, keyed c0, c1 by position, or by column name).
 CREATE OR REPLACE FUNCTION prk.UpdateTicketServices(ParkingTransID bigint DEFAULT NULL, Services jsonb DEFAULT NULL)
 RETURNS SETOF val.tG5Status LANGUAGE plpgsql AS $$
 DECLARE n int;
@@ -659,7 +660,8 @@ BEGIN
   END IF;
   DELETE FROM prk.TicketServices s WHERE s.ParkingTransID = $1;
   INSERT INTO prk.TicketServices (ParkingTransID, ServiceID, IsPrebooked)
-    SELECT $1, (e->>'ServiceID')::int, coalesce((e->>'IsPrebooked')::boolean, false) FROM jsonb_array_elements(coalesce($2, '[]')) e;
+    SELECT $1, coalesce(e->>'c0', e->>'ServiceID')::int, coalesce(e->>'c1', e->>'IsPrebooked', 'false')::boolean
+    FROM jsonb_array_elements(coalesce($2, '[]')) e;
   GET DIAGNOSTICS n = ROW_COUNT;
   RETURN NEXT val.g5Status(0, NULL, n, $1, 'prk.UpdateTicketServices');
 END $$;
@@ -800,7 +802,8 @@ BEGIN
 END $$;
 
 -- Action 1 (Add) adds the list to the damages of the ticket's latest transaction, 2 and 8
--- (SaveData) replace them with it, 3 deletes them. An unknown ticket gives ErrorNumber 50001.
+-- (SaveData) replace them with it, 3 deletes them. An unknown ticket gives ErrorNumber 50001. The
+-- list's rows are DamageTypeID, DamageNotes, Top, left (keyed c0..c3 by position, or by name).
 CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteParkingDamages(TicketNumber text DEFAULT NULL, Action int DEFAULT NULL,
   ParkingDamagesList jsonb DEFAULT NULL, PropertyID int DEFAULT NULL) RETURNS SETOF val.tG5Status LANGUAGE plpgsql AS $$
 DECLARE id bigint; n int := 0;
@@ -813,7 +816,8 @@ BEGIN
   IF $2 <> 1 THEN DELETE FROM prk.ParkingDamages d WHERE d.ParkingTransID = id; GET DIAGNOSTICS n = ROW_COUNT; END IF;
   IF $2 <> 3 THEN
     INSERT INTO prk.ParkingDamages (ParkingTransID, TicketNumber, DamageTypeID, DamageNotes, "Top", "Left")
-      SELECT id, $1, (e->>'DamageTypeID')::int, e->>'DamageNotes', (e->>'Top')::int, (e->>'left')::int
+      SELECT id, $1, coalesce(e->>'c0', e->>'DamageTypeID')::int, coalesce(e->>'c1', e->>'DamageNotes'),
+        coalesce(e->>'c2', e->>'Top')::int, coalesce(e->>'c3', e->>'left')::int
       FROM jsonb_array_elements(coalesce($3, '[]')) e;
     GET DIAGNOSTICS n = ROW_COUNT;
   END IF;
