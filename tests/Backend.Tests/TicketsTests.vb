@@ -580,7 +580,7 @@ Public Class TicketsTests
     End Sub
 
     <Fact>
-    Public Sub TicketPhotos_FromTheDatabaseConfigAndTheValetAppImageRows()
+    Public Sub TicketPhotos_FromTheDatabaseConfigAndTheValetAppImageRows_AndTheVisualSearchPaths()
         Dim cfg As New SystemHandler.ConfigSystemItemsDAL()
         For Each item In ImageConfig("unused").Where(Function(c) c.ConfigKey.Contains("image"))
             If cfg.GetConfigByKey(item.ConfigKey, "").ConfigValue <> item.ConfigValue Then
@@ -593,6 +593,13 @@ Public Class TicketsTests
         Dim paths = dal.RetrieveTicketImages("T77", New DateTime(2026, 2, 3, 14, 5, 0))
         Assert.EndsWith("20260203\T77_1405A.jpg", paths.EntryLicensePlateImageURL)
         Assert.EndsWith("20260203\T77_1405Q.jpg", paths.ExitHoodImageURL)
+
+        Dim make = "VM" & Uid()
+        Dim shown = SaveTicket(Sub(x) x.MakeDesc = make)
+        Dim count As Integer
+        Dim visual = dal.RetrieveAllTimeOrCurrentlyParkedVehiclesVisualMode("", "", "", "", make, "", -1, -1, "", "", "CURRENTLY", "", "", 1, 10, "", "", count, "/srv/vis")
+        Assert.Equal("/srv/vis\20260102\" & shown.TicketNumber & "_1005X.jpg", Assert.Single(visual).ImagePath)
+        Assert.Equal(1, count)
 
         Dim t = SaveTicket(Sub(x) x.ArrivalDateTime = New DateTime(2026, 2, 4, 9, 30, 0))
         Dim images As New ValetHandler.ImagesDAL()
