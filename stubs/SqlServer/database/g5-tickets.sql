@@ -459,14 +459,7 @@ BEGIN
 END $$;
 
 -- ---------------------------------------------------------------- J5.8 config probe
-CREATE OR REPLACE FUNCTION syst.GetConfigByKey(ConfigKey text DEFAULT NULL, PropertyID int DEFAULT NULL)
-RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
-DECLARE c refcursor;
-BEGIN
-  OPEN c FOR SELECT s.ConfigID, s.ConfigKey, s.ConfigValue, s.ConfigSystemTypeID, s.DeviceID FROM syst.ConfigSystem s
-    WHERE s.ConfigKey = $1 AND ($2 IS NULL OR coalesce(s.PropertyID, 1) = $2) ORDER BY s.ConfigID;
-  RETURN NEXT c;
-END $$;
+-- syst.GetConfigByKey (ConfigKey, DeviceID, PropertyID) is in g4-system.sql, shared with ConfigSystemItemsDAL.
 
 -- ---------------------------------------------------------------- J5.9 save a ticket
 -- A new ticket; a number still open (not delivered) on another transaction is refused with
