@@ -12,8 +12,18 @@ Public Class LogHandler
         _logger = LogManager.GetLogger(GetType(LogHandler).Assembly, LoggerName)
     End Sub
 
-    Public Sub Info(ByVal Message As Object, Optional ByVal ex As Exception = Nothing)
-        _logger.Info(Message, ex)
+    ''' <summary>
+    ''' Logs information: with one Exception after the message, the exception too; with other
+    ''' values, the message's {n} placeholders filled from them.
+    ''' </summary>
+    Public Sub Info(ByVal Message As Object, ByVal ParamArray Args() As Object)
+        If Args.Length = 1 AndAlso TypeOf Args(0) Is Exception Then
+            _logger.Info(Message, DirectCast(Args(0), Exception))
+        ElseIf Args.Length > 0 Then
+            _logger.InfoFormat(CStr(Message), Args)
+        Else
+            _logger.Info(Message)
+        End If
     End Sub
 
     Public Sub Warn(ByVal Message As Object, Optional ByVal ex As Exception = Nothing)

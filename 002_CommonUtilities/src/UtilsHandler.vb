@@ -344,6 +344,9 @@ Public Class UtilsHandler
             returnObject = currentJsonSerializer.Deserialize(Of T)(responseContent)
 
             '6. Cleanup the mess
+            ' Closing the response hands its connection back; left open, a third call to the same
+            ' host waits for one until it times out.
+            currentHttpWebResponse.Close()
             currentHttpWebResponse = Nothing
             currentHttpWebRequest = Nothing
 
@@ -374,7 +377,7 @@ Public Class UtilsHandler
 
             Dim jsonSerializer = New JavaScriptSerializer()
 
-            request.Method = "GET"
+            request.Method = "POST"
             request.Credentials = CredentialCache.DefaultCredentials
 
             ' The body sent is the URL itself in UTF-8, and ContentLength is its byte count, not
@@ -424,7 +427,7 @@ Public Class UtilsHandler
                 returnValue = "'" + sp.Value.ToString().Replace("'", "''") + "'"
 
             Case SqlDbType.Bit
-                returnValue = If(sp.Value.ToBooleanOrDefault(False), "1", "0")
+                returnValue = If(Extensions.ToBooleanOrDefault(sp.Value, False), "1", "0")
 
             Case Else
                 returnValue = sp.Value.ToString().Replace("'", "''")
@@ -453,7 +456,7 @@ Public Class UtilsHandler
                         ' prefix. Output starts as null, and InputOutput starts from its current
                         ' value.
                         sql.Append("declare " + sp.ParameterName + vbTab + sp.SqlDbType.ToString() + vbTab + "= ")
-                        sql.AppendLine(If(sp.Direction = ParameterDirection.Output, "null", sp.Value) + ";")
+                        sql.AppendLine(If(sp.Direction = ParameterDirection.Output, "null", sp.Value) & ";")
                     End If
                 Next
 
@@ -471,7 +474,7 @@ Public Class UtilsHandler
                         If sp.Direction = ParameterDirection.Input Then
                             ' Input values are appended as plain text, not formatted through
                             ' ParameterValueForSQL.
-                            sql.AppendLine(sp.ParameterName + " = " + sp.Value)
+                            sql.AppendLine(sp.ParameterName & " = " & sp.Value)
                         Else
                             sql.AppendLine(sp.ParameterName + " = " + sp.ParameterName + " output")
                         End If

@@ -787,4 +787,241 @@ Public Class G4SystemTests
         Assert.False(dal.AddUpdateOrDeleteUserProfile(profile, Nothing, Nothing, Nothing, Nothing, 3, "tests", Nothing))
     End Sub
 
+    ' ==== Issue 10: J4.36-J4.40 ==================================================================
+
+    ''' <summary>A loopback HTTP listener of the test's own: answers each request with Answer and keeps what came in.</summary>
+    Private NotInheritable Class TestListener
+        Implements IDisposable
+        Private ReadOnly listener As New System.Net.HttpListener()
+        Public ReadOnly Url As String
+        Public Property Answer As Func(Of System.Net.HttpListenerRequest, String, (Status As Integer, Body As String))
+        Public ReadOnly Requests As New Concurrent.ConcurrentQueue(Of (Method As String, Path As String, Auth As String, Body As String))
+
+        Public Sub New()
+            For attempt = 1 To 20
+                Dim port = 20000 + NewId() Mod 20000
+                Try
+                    listener.Prefixes.Clear()
+                    listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+                    listener.Start()
+                    Url = $"http://127.0.0.1:{port}/"
+                    Exit For
+                Catch ex As System.Net.HttpListenerException
+                End Try
+            Next
+            Dim loopThread As New Threading.Thread(AddressOf Serve) With {.IsBackground = True}
+            loopThread.Start()
+        End Sub
+
+        Private Sub Serve()
+            Try
+                Do
+                    Dim ctx = listener.GetContext()
+                    Dim body = New StreamReader(ctx.Request.InputStream).ReadToEnd()
+                    Requests.Enqueue((ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.Headers("Authorization"), body))
+                    Dim reply = Answer(ctx.Request, body)
+                    Dim bytes = Text.Encoding.UTF8.GetBytes(reply.Body)
+                    ctx.Response.StatusCode = reply.Status
+                    ctx.Response.ContentLength64 = bytes.Length
+                    ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                    ctx.Response.Close()
+                Loop
+            Catch
+            End Try
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            listener.Close()
+        End Sub
+    End Class
+
+    ' ---- J4.36 Publish a transaction (SOAP) -------------------------------------------------------
+
+    ''' <summary>
+    ''' Calls the SOAP client in an application domain of its own, at the URL of this config's
+    ''' applicationSettings. (A program gets the URL through My.Settings. Under the test host, Mono's
+    ''' settings provider reads the host program's config instead and, once loaded, leaves
+    ''' ConfigurationManager.AppSettings empty for the rest of the domain; the own domain keeps that
+    ''' away from the other tests.)
+    ''' </summary>
+    Public Class PublishingRunner
+        Inherits MarshalByRefObject
+
+        Public Shared Function Create() As PublishingRunner
+            Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.SetupInformation.ApplicationBase,
+                                                  .ConfigurationFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
+            Dim domain = AppDomain.CreateDomain("publishing " & Tag(), Nothing, setup)
+            Return CType(domain.CreateInstanceAndUnwrap(GetType(PublishingRunner).Assembly.FullName, GetType(PublishingRunner).FullName), PublishingRunner)
+        End Function
+
+        Public Function Publish(request As TransactionPublishingService.PublishTransactionRequest, Optional Async As Boolean = False) As TransactionPublishingService.PublishTransactionResponse
+            Dim client As New TransactionPublishingService.TransactionPublishingService() With {.Url = PublishingUrl.Value}
+            If Not Async Then Return client.PublishTransaction(request)
+            Dim done As New Threading.ManualResetEventSlim()
+            Dim result As TransactionPublishingService.PublishTransactionResponse = Nothing
+            AddHandler client.PublishTransactionCompleted, Sub(sender, e)
+                                                               result = e.Result
+                                                               done.Set()
+                                                           End Sub
+            client.PublishTransactionAsync(request, "call " & Tag())
+            If Not done.Wait(20000) Then Throw New TimeoutException("PublishTransactionCompleted was not raised.")
+            Return result
+        End Function
+    End Class
+
+    Private Shared ReadOnly PublishingUrl As New Lazy(Of String)(
+        Function() Xml.Linq.XDocument.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile).Descendants("setting").
+            Single(Function(e) e.Attribute("name").Value = "ALRIRIX_TransactionPublishingService_TransactionPublishingService").Value.Trim())
+
+    <Fact>
+    Public Sub J4_36_PublishTransaction_IsAnsweredFromTheRequest()
+        Dim runner = PublishingRunner.Create()
+        Dim trans As New TransactionPublishingService.TransactionContract With {
+            .TicketNumber = "T" & Tag(), .ParkingTransId = 4321, .ParkingTransIdSpecified = True,
+            .ArrivalDateTime = New DateTime(2026, 1, 2, 9, 0, 0), .ArrivalDateTimeSpecified = True,
+            .Employee = New TransactionPublishingService.EmployeeContract With {.EmployeeNumber = "E1", .FirstName = "Ana"},
+            .Details = {New TransactionPublishingService.TransactionDetailContract With {.Amount = 12.5D, .AmountSpecified = True,
+                        .DetailType = TransactionPublishingService.DetailTypeEnum.ParkingFee, .DetailTypeSpecified = True}}}
+        Dim answer = runner.Publish(New TransactionPublishingService.PublishTransactionRequest With {
+            .PropertyId = 7, .PropertyIdSpecified = True, .Transaction = trans})
+        Assert.True(answer.IsSuccess)
+        Assert.Null(answer.ErrorMessage)
+        Assert.Equal(7000004321L, answer.TransactionId)
+
+        ' Without its Specified flag PropertyId is not sent, and the service refuses the request.
+        Dim refused = runner.Publish(New TransactionPublishingService.PublishTransactionRequest With {.PropertyId = 7, .Transaction = trans})
+        Assert.False(refused.IsSuccess)
+        Assert.Equal("The request has no PropertyId.", refused.ErrorMessage)
+        Dim noTransaction = runner.Publish(New TransactionPublishingService.PublishTransactionRequest With {.PropertyId = 7, .PropertyIdSpecified = True})
+        Assert.Equal("The request has no transaction.", noTransaction.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub J4_36_PublishTransactionAsync_RaisesCompletedWithTheAnswer()
+        Dim result = PublishingRunner.Create().Publish(New TransactionPublishingService.PublishTransactionRequest With {.PropertyId = 2, .PropertyIdSpecified = True,
+            .Transaction = New TransactionPublishingService.TransactionContract With {.ParkingTransId = 15, .ParkingTransIdSpecified = True,
+                                                                                    .TransactionId = 99, .TransactionIdSpecified = True}}, Async:=True)
+        Assert.True(result.IsSuccess)
+        Assert.Equal(99L, result.TransactionId)
+    End Sub
+
+    ' ---- J4.37 Image exists -----------------------------------------------------------------------
+
+    <Fact>
+    Public Sub J4_37_ImageExists_LocalFiles_AndOverHttpWithImageExists2()
+        Dim folder = Path.Combine(Path.GetTempPath(), "g4img" & Tag())
+        Directory.CreateDirectory(folder)
+        Dim image = Path.Combine(folder, "car.jpg")
+        File.WriteAllBytes(image, {&HFF, &HD8, &HFF, &HE0})
+        Assert.True(UtilsHandler.ImageExists(image))
+        Assert.False(UtilsHandler.ImageExists(Path.Combine(folder, "none.jpg")))
+        Assert.True(UtilsHandler.ImageExists(""))
+
+        Using web As New TestListener()
+            web.Answer = Function(req, body) If(req.Url.AbsolutePath = "/car.jpg", (200, "jpg"), (404, "missing"))
+            Assert.True(UtilsHandler.ImageExists2(web.Url & "car.jpg"))
+            Assert.False(UtilsHandler.ImageExists2(web.Url & "none.jpg"))
+        End Using
+        Assert.False(UtilsHandler.ImageExists2(""))
+    End Sub
+
+    ' ---- J4.38 HTTP/REST JSON calls ---------------------------------------------------------------
+
+    Public Class Greeting
+        Public Property Name As String
+        Public Property Count As Integer
+    End Class
+
+    <Fact>
+    Public Sub J4_38_CallRestJsonService_SendsJsonWithBasicAuth_AndReadsTheReply()
+        Using web As New TestListener()
+            web.Answer = Function(req, body) (200, "{""Name"":""echo " & body.Length & """,""Count"":" & req.HttpMethod.Length & "}")
+            Dim reply = UtilsHandler.CallRestJsonService(Of Greeting)(web.Url & "greet", New Greeting With {.Name = "Ana", .Count = 2}, "PUT", "user", "secret")
+            Assert.NotNull(reply)
+            Dim seen As (Method As String, Path As String, Auth As String, Body As String) = Nothing
+            Assert.True(web.Requests.TryDequeue(seen))
+            Assert.Equal("PUT", seen.Method)
+            Assert.Equal("{""Name"":""Ana"",""Count"":2}", seen.Body)
+            Assert.Equal("Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("user:secret")), seen.Auth)
+            Assert.Equal("echo " & seen.Body.Length, reply.Name)
+            Assert.Equal(3, reply.Count)
+
+            Dim got = UtilsHandler.CallRestJsonService(Of Greeting)(web.Url & "list", Nothing, "GET")
+            Assert.Equal(3, got.Count)
+            web.Answer = Function(req, body) (500, "failed")
+            Assert.Null(UtilsHandler.CallRestJsonService(Of Greeting)(web.Url & "greet", Nothing, "GET"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J4_38_ProcessRequest_ReturnsTheBody_OrTheErrorText()
+        Using web As New TestListener()
+            web.Answer = Function(req, body) (200, "clients:" & req.HttpMethod & ":" & body)
+            Dim url = web.Url & "arrivals?day=1"
+            Assert.Equal("clients:POST:" & url, UtilsHandler.ProcessRequest(url))
+        End Using
+        Assert.Contains("WebException", UtilsHandler.ProcessRequest("http://127.0.0.1:1/none"))
+    End Sub
+
+    ' ---- J4.39 SMTP mail --------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub J4_39_SendEmail_ToEachAddress_WithTheAttachments()
+        Dim t = Tag()
+        Dim folder = Path.Combine(Path.GetTempPath(), "g4mail" & t)
+        Directory.CreateDirectory(folder)
+        Dim a = Path.Combine(folder, "report" & t & ".txt"), b = Path.Combine(folder, "totals" & t & ".csv")
+        File.WriteAllText(a, "report")
+        File.WriteAllText(b, "1,2")
+        Dim port = ConfigHandler.GetConfigValue("SMTPPort", "25")
+        UtilsHandler.SendEmail("one." & t & "@mail.example; two." & t & "@mail.example;", a & ";" & b & ";", "Mail " & t,
+                               "alerts@mailer.example", "Body " & t, "127.0.0.1", "", "", port)
+        ' With a login the message goes over SSL, which this server does not offer; without a
+        ' server it is not sent. Neither arrives, and neither throws.
+        UtilsHandler.SendEmail("x@mail.example", "", "Secure " & t, "alerts@mailer.example", "b", "127.0.0.1", "user", "pwd", port)
+        UtilsHandler.SendEmail("x@mail.example", "", "Nowhere " & t, "alerts@mailer.example", "b", "", "", "", port)
+
+        Dim log = ConfigHandler.GetConfigValue("SmtpLogForTests", "/tmp/backend-smtp.log")
+        Dim text = ""
+        For i = 1 To 50
+            text = File.ReadAllText(log)
+            If text.Contains("Subject: Mail " & t) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains("Subject: Mail " & t, text)
+        Assert.Contains("one." & t & "@mail.example", text)
+        Assert.Contains("two." & t & "@mail.example", text)
+        Assert.Contains("report" & t & ".txt", text)
+        Assert.Contains("totals" & t & ".csv", text)
+        Assert.DoesNotContain("Secure " & t, text)
+        Assert.DoesNotContain("Nowhere " & t, text)
+    End Sub
+
+    ' ---- J4.40 Diagnostics ------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub J4_40_CommandAsSql_ParameterValues_AndProcessMemory()
+        Dim cmd As New SqlCommand("syst.AddUpdateOrDeleteDevice") With {.CommandType = CommandType.StoredProcedure}
+        cmd.Parameters.Add("@DeviceID", SqlDbType.Int).Value = 5
+        cmd.Parameters.Add("@DeviceName", SqlDbType.NVarChar).Value = "Gate"
+        cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = True
+        cmd.Parameters.Add("@Attempts", SqlDbType.Int).Direction = ParameterDirection.InputOutput
+        cmd.Parameters("@Attempts").Value = 2
+        cmd.Parameters.Add("@RowCount", SqlDbType.Int).Direction = ParameterDirection.Output
+        Dim sql = UtilsHandler.CommandAsSql(cmd).Replace(vbCr, "")
+        Assert.Contains("declare @Attempts" & vbTab & "Int" & vbTab & "= 2;", sql)
+        Assert.Contains("declare @RowCount" & vbTab & "Int" & vbTab & "= null;", sql)
+        Assert.Contains("exec [syst.AddUpdateOrDeleteDevice]" & vbLf & vbTab & "@DeviceID = 5" & vbLf & vbTab & ", @DeviceName = Gate", sql)
+        Assert.Contains(", @RowCount = @RowCount output", sql)
+        Assert.Contains("select '@RowCount' = convert(varchar, @RowCount);", sql)
+        Assert.Equal("select 1" & vbLf, UtilsHandler.CommandAsSql(New SqlCommand("select 1")).Replace(vbCr, ""))
+
+        Assert.Equal("'O''Brien'", UtilsHandler.ParameterValueForSQL(New SqlParameter("@N", SqlDbType.NVarChar) With {.Value = "O'Brien"}))
+        Assert.Equal("1", UtilsHandler.ParameterValueForSQL(cmd.Parameters("@IsActive")))
+        Assert.Equal("0", UtilsHandler.ParameterValueForSQL(New SqlParameter("@B", SqlDbType.Bit) With {.Value = "false"}))
+        Assert.Equal("5", UtilsHandler.ParameterValueForSQL(cmd.Parameters("@DeviceID")))
+
+        Assert.True(UtilsHandler.GetCurrentMemory() > 0)
+    End Sub
+
 End Class
