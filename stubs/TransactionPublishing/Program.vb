@@ -10,7 +10,7 @@ Imports System.Xml.Linq
 ''' TransactionId is PropertyId * 1000000000 + ParkingTransId (or the transaction's own TransactionId
 ''' when it has one); a request that lacks one of them is answered IsSuccess false with the reason.
 ''' Anything that is not a PublishTransaction call gets a SOAP fault.
-''' Port: the first argument, else TRANSACTION_PUBLISHING_PORT, else 8733.
+''' Port: the first argument, else BACKEND_PUBLISHING_PORT, else 8733.
 ''' </summary>
 Module Program
 
@@ -22,7 +22,7 @@ Module Program
     Private Const Action As String = "http://tempuri.org/ITransactionPublishingService/PublishTransaction"
 
     Function Main(args As String()) As Integer
-        Dim port = If(args.Length > 0, args(0), If(Environment.GetEnvironmentVariable("TRANSACTION_PUBLISHING_PORT"), "8733"))
+        Dim port = If(args.Length > 0, args(0), If(Environment.GetEnvironmentVariable("BACKEND_PUBLISHING_PORT"), "8733"))
         Dim listener As New HttpListener()
         listener.Prefixes.Add($"http://127.0.0.1:{port}/")
         listener.Start()
