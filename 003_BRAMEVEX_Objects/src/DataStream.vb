@@ -12,6 +12,8 @@ Public Class DataStream
     Public Property LocationID As Integer
     Public Property Parameters As List(Of DataStreamParameter)
     Public Property PropertyID As Integer
+    Public Property RetrievedDateTime As DateTime
     Public Property UserID As Integer
+    Public Property Value As Decimal
 
 End Class

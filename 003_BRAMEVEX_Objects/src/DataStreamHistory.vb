@@ -7,6 +7,8 @@ Public Class DataStreamHistory
     Public Property DataStreamID As Long
     Public Property ForceUpdate As Boolean
     Public Property LocationID As Integer
+    Public Property ParametersUsed As String
+    Public Property RetrievedDateTime As DateTime
     Public Property Value As Decimal
 
 End Class

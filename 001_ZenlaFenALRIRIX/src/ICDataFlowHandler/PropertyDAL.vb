@@ -96,7 +96,7 @@ Namespace ICDataFlowHandler
                                     ' logged and the loop moves on to the next stream and the
                                     ' remaining properties.
                                     Try
-                                        Dim value As Decimal
+                                        Dim value As Decimal = 0
                                         Dim UserName As String = String.Empty
                                         Select Case PPT.ConnectionTypeID
                                             Case BRAMEVEX_DataAcquisition.ConnectionType.SQLServer
