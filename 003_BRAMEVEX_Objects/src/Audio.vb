@@ -5,6 +5,7 @@
 Public Class Audio
 
     Public Property Audio As String
+    Public Property AudioID As Integer
     Public Property ParkingTransID As Long
 
 End Class

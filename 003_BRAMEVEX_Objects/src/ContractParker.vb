@@ -14,7 +14,7 @@ Public Class ContractParker
     Public Property IsPassbackControlled As Boolean
     Public Property SharedAccountID As Integer
     Public Property TicketNumber As String
-    Public Property ValidThroughDate As String
+    Public Property ValidThroughDate As DateTime
     Public Property Vehicle As Vehicle
     Public Property VehicleID As Long
 

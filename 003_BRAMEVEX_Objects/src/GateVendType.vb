@@ -1,2 +1,6 @@
 Public Class GateVendType
+
+    Public Property GateVendTypeDesc As String
+    Public Property GateVendTypeID As Integer
+
 End Class

@@ -22,7 +22,7 @@ Public Class IncidentReport
     Public Property EmailAddress As String
     Public Property FollowUpResolution As String
     Public Property Images As DataTable
-    Public Property IncidentDate As String
+    Public Property IncidentDate As DateTime
     Public Property IncidentReportID As Integer
     Public Property LocationID As Integer
     Public Property ParkedByEmployeeName As String
@@ -37,7 +37,7 @@ Public Class IncidentReport
     Public Property Question7 As String
     Public Property Question8 As String
     Public Property Question9 As String
-    Public Property ReportDateTime As String
+    Public Property ReportDateTime As DateTime
     Public Property RetrieveByEmployeeName As String
     Public Property TelephoneNumber As String
     Public Property TimeOfIncident As String

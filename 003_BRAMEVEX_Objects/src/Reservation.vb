@@ -26,6 +26,7 @@ Public Class Reservation
     Public Property FrequentFlyerLastName As String
     Public Property FrequentFlyerNumber As String
     Public Property IsPrePaid As Boolean
+    Public Property IsSynced As Boolean
     Public Property License As String
     Public Property LicenseStateAbbrev As String
     Public Property LotID As String

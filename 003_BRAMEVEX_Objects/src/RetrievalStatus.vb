@@ -1,2 +1,6 @@
 Public Class RetrievalStatus
+
+    Public Property AverageMinutes As Decimal
+    Public Property NumberOfRecords As Integer
+
 End Class

@@ -248,7 +248,7 @@ Namespace ValetHandler
                 ' All report fields are left off.
                 If Action <> Enums.Actions.Delete Then
 
-                    If Not DBHelper.IsEmptyDotNetDateTime(IncidentReport.ReportDateTime) Then
+                    If Not DBHelper.IsEmptyDotNetDateTime(IncidentReport.IncidentDate) Then
                         SqlCmd.Parameters.Add("@IncidentDate", SqlDbType.NVarChar).Value = IncidentReport.IncidentDate.ToString("yyyy-MM-dd")
                     Else
                         SqlCmd.Parameters.Add("@IncidentDate", SqlDbType.NVarChar).Value = DBNull.Value
@@ -333,6 +333,7 @@ Namespace ValetHandler
                                 If SqlCmd.Parameters.Contains("@RowCount") Then
                                     If CInt(SqlCmd.Parameters("@RowCount").Value) > 0 Then
                                         blnResult = True
+                                        Transaccion.Commit()
                                         If Action = Enums.Actions.Add Then
                                             If SqlCmd.Parameters.Contains("@Identity") Then
                                                 ' The identity is read only for Add. Updates keep

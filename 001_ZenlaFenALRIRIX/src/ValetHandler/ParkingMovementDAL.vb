@@ -150,6 +150,7 @@ Public Class ParkingMovementDAL
             cmd.Parameters.Add(New SqlClient.SqlParameter("@NewValue", SqlDbType.Int)).Value = ParkingLog.NewValue
             cmd.Parameters.Add(New SqlClient.SqlParameter("@Reason", SqlDbType.NVarChar)).Value = ParkingLog.Reason
             cmd.Parameters.Add(New SqlClient.SqlParameter("@UserName", SqlDbType.NVarChar)).Value = UserName
+            cmd.Parameters.Add(New SqlClient.SqlParameter("@RowCount", SqlDbType.Int)).Direction = ParameterDirection.Output
             cmd.CommandType = CommandType.StoredProcedure
 
             ' A supplied connection string goes to the helper overload instead of being set on the

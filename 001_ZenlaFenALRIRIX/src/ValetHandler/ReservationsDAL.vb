@@ -477,10 +477,10 @@ Namespace ValetHandler
                 _Cmd = New SqlCommand("res.RetrieveReservations")
                 _Cmd.CommandType = CommandType.StoredProcedure
                 _Cmd.Parameters.Add(New SqlParameter("@Barcode", SqlDbType.NVarChar)).Value = Barcode
-                ' Without a caller connection, one is built from ConnectionString. The command
-                ' therefore always carries a connection before the fetch.
+                ' Without a caller connection, one is built from ConnectionString (the default one
+                ' when it is empty). The command therefore always carries a connection before the fetch.
                 If conn Is Nothing Then
-                    conn = New SqlConnection(ConnectionString)
+                    conn = CommonUtilities.ConnectionHelper.GetConnection(ConnectionString)
                 End If
 
 
