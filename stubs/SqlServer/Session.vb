@@ -238,7 +238,9 @@ Public Class Session
             End If
             If Not Ident.IsMatch(nm) Then Throw New ArgumentException($"Bad parameter name '{p.Name}'.")
             cmd.Parameters.Add(New NpgsqlParameter With {.NpgsqlDbType = NpgsqlDbType.Unknown, .Value = AsText(p.Value)})
-            args.Add($"{nm} => ${cmd.Parameters.Count}")
+            ' quoted (folded to lower case, as PostgreSQL folds unquoted names), so that a name that is a
+            ' PostgreSQL keyword (@End, @InOut) still reaches its parameter
+            args.Add($"""{nm.ToLowerInvariant()}"" => ${cmd.Parameters.Count}")
         Next
         cmd.CommandText = $"SELECT * FROM {schema}.{proc}({String.Join(", ", args)})"
         Return Query(cmd)

@@ -471,7 +471,7 @@ BEGIN
   IF id IS NOT NULL AND AccessGroupList IS NOT NULL THEN
     DELETE FROM val.ContractParkerAccessGroups g WHERE g.ContractParkerID = id;
     INSERT INTO val.ContractParkerAccessGroups (ContractParkerID, AccessGroupID)
-      SELECT DISTINCT id, (e->>'AccessGroupID')::int FROM jsonb_array_elements(AccessGroupList) e;
+      SELECT DISTINCT id, (e->>'c1')::int FROM jsonb_array_elements(AccessGroupList) e;
   END IF;
   RETURN NEXT val.g6_ok(n, CASE WHEN Action = 1 THEN id END);
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteContractParker', SQLSTATE, SQLERRM);
@@ -481,12 +481,12 @@ END $$;
 CREATE OR REPLACE FUNCTION val.ResetContractParkerGarageStatus(ContractParkerID int DEFAULT NULL) RETURNS SETOF val.g6_status
 LANGUAGE sql AS $$
   WITH u AS (UPDATE val.ContractParkers cp SET GarageStatus = NULL WHERE $1 IS NULL OR cp.ContractParkerID = $1 RETURNING 1)
-  SELECT val.g6_ok(count(*)) FROM u $$;
+  SELECT (val.g6_ok(count(*))).* FROM u $$;
 
 CREATE OR REPLACE FUNCTION val.UpdateContractParkerGarageStatus(ContractParkerID int DEFAULT NULL, GarageStatus text DEFAULT NULL,
   RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE sql AS $$
   WITH u AS (UPDATE val.ContractParkers cp SET GarageStatus = $2 WHERE cp.ContractParkerID = $1 AND NOT cp.IsDeleted RETURNING 1)
-  SELECT val.g6_ok(count(*)) FROM u $$;
+  SELECT (val.g6_ok(count(*))).* FROM u $$;
 
 -- J6.12 Contract parker payments; a payment moves the parker's valid-through date.
 CALL val.g6_table('val.ContractParkersPayments', ARRAY['ContractParkerPaymentID bigserial PRIMARY KEY', 'ContractParkerID bigint',
@@ -639,7 +639,8 @@ BEGIN
 END $$;
 
 ---------------------------------------------------------------------------------------------------
--- J6.16 Incident / damage-claim reports and their images (@Images: rows with ImageName, ImagePath)
+-- J6.16 Incident / damage-claim reports and their images (@Images: rows of ImageName, ImagePath, read
+-- back in that order first, so that a loaded report saves again as it came)
 CALL val.g6_table('val.IncidentReports', ARRAY['IncidentReportID serial PRIMARY KEY', 'IncidentDate timestamp',
   'ParkingTransID bigint', 'ReportDateTime timestamp', 'ClaimsNumber text', 'ParkedByEmployeeName text',
   'RetrieveByEmployeeName text', 'CustomerLastName text', 'CustomerFirstName text', 'CustomerAddress text', 'ContactName text',
@@ -672,7 +673,7 @@ BEGIN
   IF IncidentReportID IS NOT NULL THEN
     OPEN c1 FOR SELECT l.*, 1 AS pRecordCount FROM val.g6_IncidentReportList l WHERE l.IncidentReportID = IncidentReportID;
     RETURN NEXT c1;
-    OPEN c2 FOR SELECT m.IncidentReportImageID, m.IncidentReportID, m.ImageName, m.ImagePath FROM val.IncidentReportImages m
+    OPEN c2 FOR SELECT m.ImageName, m.ImagePath, m.IncidentReportImageID, m.IncidentReportID FROM val.IncidentReportImages m
       WHERE m.IncidentReportID = IncidentReportID ORDER BY m.IncidentReportImageID;
     RETURN NEXT c2;
     RETURN;
@@ -748,7 +749,7 @@ BEGIN
   IF id IS NOT NULL AND jsonb_typeof(Images) = 'array' THEN
     DELETE FROM val.IncidentReportImages m WHERE m.IncidentReportID = id;
     INSERT INTO val.IncidentReportImages (IncidentReportID, ImageName, ImagePath)
-      SELECT id, e->>'ImageName', e->>'ImagePath' FROM jsonb_array_elements(Images) e;
+      SELECT id, e->>'c0', e->>'c1' FROM jsonb_array_elements(Images) e;
   END IF;
   RETURN NEXT val.g6_ok(n, CASE WHEN Action = 1 THEN id END);
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteIncidentReport', SQLSTATE, SQLERRM);
@@ -1057,7 +1058,7 @@ END $$;
 CREATE OR REPLACE FUNCTION res.UpdateReservationsWithSync(ReservationID bigint DEFAULT NULL) RETURNS SETOF val.g6_status
 LANGUAGE sql AS $$
   WITH u AS (UPDATE res.Reservations r SET IsSynced = true, SyncDateTime = now() WHERE r.ReservationID = $1 RETURNING 1)
-  SELECT val.g6_ok(count(*)) FROM u $$;
+  SELECT (val.g6_ok(count(*))).* FROM u $$;
 
 ---------------------------------------------------------------------------------------------------
 -- J6.27 Average retrieval (request to car retrieved) or delivery (retrieved to handed over) times,
