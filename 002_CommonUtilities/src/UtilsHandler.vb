@@ -190,7 +190,7 @@ Public Class UtilsHandler
 
                     Dim SmtpMail As New SmtpClient()
                     ' A login switches to explicit credentials with SSL. Without one, the Windows
-                    ' identity is used and SSL is off.
+                    ' identity is used (Mono has none and sends without credentials) and SSL is off.
                     If Not String.IsNullOrEmpty(Login) Then
                         _log.Info("Email sent  UseDefaultCredentials = False ")
                         ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf AcceptAllCertifications)
@@ -204,7 +204,7 @@ Public Class UtilsHandler
                         SmtpMail.Send(message)
                     Else
                         _log.Info("Email sent  UseDefaultCredentials = True ")
-                        SmtpMail.UseDefaultCredentials = True
+                        If Type.GetType("Mono.Runtime") Is Nothing Then SmtpMail.UseDefaultCredentials = True
                         SmtpMail.Host = Server
                         SmtpMail.Port = port
                         SmtpMail.EnableSsl = False

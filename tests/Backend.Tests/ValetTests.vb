@@ -422,7 +422,7 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_16_IncidentReport_SavedWithImages_Committed_LoadedAndFound_ThenDeleted()
         Dim dal As New IncidentReportDAL(), tag = U(), ptid = NewId(), ticket = "T" & tag, errorId As Integer
-        Sql("INSERT INTO val.ParkingTransactions (ParkingTransID, TicketNumber, License) VALUES (@p0, @p1, @p2)", ptid, ticket, "PL" & tag)
+        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber, License) VALUES (@p0, @p1, @p2)", ptid, ticket, "PL" & tag)
         Dim images As New DataTable()
         images.Columns.Add("ImageName", GetType(String))
         images.Columns.Add("ImagePath", GetType(String))
@@ -469,7 +469,7 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_20_CarMovements_AddedThenListedByTicketAndByTransaction()
         Dim dal As New ParkingMovementDAL(), ptid = NewId(), ticket = "T" & U()
-        Sql("INSERT INTO val.ParkingTransactions (ParkingTransID, TicketNumber) VALUES (@p0, @p1)", ptid, ticket)
+        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber) VALUES (@p0, @p1)", ptid, ticket)
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "A12", .ParkedBy_EmployeeID = 7, .AreaID = 3, .Reason = "VIP row"}, "tester"))
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "B01", .AreaID = 4, .Reason = "Re-park"}, "tester"))
         Assert.Equal({"A12", "B01"}, dal.RetrievParkingMovementsByTicketNumber(ticket).Select(Function(m) m.ParkedSpace).ToArray())
@@ -595,10 +595,10 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_27_RetrievalAndDeliveryAverages_OverTheLastRecords_OverallAndByLocation()
         ' two transactions later than any other, so that they are the last two
-        Dim b = Now.AddYears(50).AddSeconds(1), loc = NewId()
-        Sql("INSERT INTO val.ParkingTransactions (ParkingTransID, LocationID, RequestDateTime, RetrievedDateTime, DeliveredDateTime) VALUES " &
+        Dim b = CDate(Sql("SELECT COALESCE(max(RequestDateTime), localtimestamp) + interval '10 years' FROM prk.ParkingTransactions").Rows(0)(0)), loc = NewId()
+        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, RequestLocationID, RequestDateTime, RetrievalDateTime, DeliveryDateTime) VALUES " &
             "(@p0, @p2, @p3, @p4, @p5), (@p1, @p2, @p6, @p7, @p8)", CLng(NewId()), CLng(NewId()), loc,
-            b, b.AddMinutes(6), b.AddMinutes(8), b.AddMinutes(1), b.AddMinutes(11), b.AddMinutes(14))
+            b, b.AddMinutes(6), b.AddMinutes(8), b.AddSeconds(1), b.AddSeconds(1).AddMinutes(10), b.AddSeconds(1).AddMinutes(13))
         Dim overall = New RetrievalsDAL().RetrievalDeliveryAverageTime(2, False).Single()
         Assert.Equal(8D, overall.AverageMinutes)
         Assert.Equal(2, overall.NumberOfRecords)
