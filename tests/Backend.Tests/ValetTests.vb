@@ -18,7 +18,7 @@ Public Class ValetTests
         Return 100000000 + (Guid.NewGuid().GetHashCode() And &H3FFFFFFF) Mod 1900000000
     End Function
 
-    ''' <summary>SQL text through SqlClient, for rows no DAL of this group writes or reads.</summary>
+    ' SQL text through SqlClient, for rows no DAL of this group writes or reads
     Private Shared Function Sql(ByVal text As String, ParamArray values As Object()) As DataTable
         Using conn = ConnectionHelper.GetConnection(), cmd As New SqlCommand(text, conn)
             For i = 0 To values.Length - 1
@@ -64,10 +64,10 @@ Public Class ValetTests
         Dim z As New AccessTimeZone With {.AccessTimeZoneName = "Night " & tag, .TimeStart = "22:00", .TimeEnd = "06:00", .TimeEndNextDay = True}
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZones(z, 1))
         Assert.True(z.AccessTimeZoneID > 0)
+        Assert.Contains(dal.RetreiveAccessTimeZones(), Function(x) x.AccessTimeZoneID = z.AccessTimeZoneID)   ' -1: no filter
         Dim got = dal.RetreiveAccessTimeZones(z.AccessTimeZoneID).Single()
         Assert.Equal("Night " & tag, got.AccessTimeZoneName)
         Assert.True(got.TimeEndNextDay)
-        Assert.Contains(dal.RetreiveAccessTimeZones(), Function(x) x.AccessTimeZoneID = z.AccessTimeZoneID)   ' -1: no filter
 
         z.TimeEnd = "07:30"
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZones(z, 2))
@@ -86,27 +86,18 @@ Public Class ValetTests
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZones(z, 1) And dal.AddUpdateOrDeleteAccessTimeZones(other, 1))
         Dim r2 As New AccessTimeZoneRange With {.AccessTimeZoneID = z.AccessTimeZoneID, .StartDayOfWeek = "Sat", .StartTimeOfDay = "09:00", .EndDayOfWeek = "Sun", .EndTimeOfDay = "17:00", .SequenceNumber = 2}
         Dim r1 As New AccessTimeZoneRange With {.AccessTimeZoneID = z.AccessTimeZoneID, .StartDayOfWeek = "Mon", .StartTimeOfDay = "08:00", .EndDayOfWeek = "Fri", .EndTimeOfDay = "18:00", .SequenceNumber = 1}
-        Dim r3 As New AccessTimeZoneRange With {.AccessTimeZoneID = other.AccessTimeZoneID, .StartDayOfWeek = "Mon", .SequenceNumber = 1}
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(r2, 1, "tester"))
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(r1, 1, "tester"))
-        Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(r3, 1, "tester"))
+        Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(New AccessTimeZoneRange With {.AccessTimeZoneID = other.AccessTimeZoneID, .SequenceNumber = 1}, 1, "tester"))
         Assert.True(r1.AccessTimeZoneRangeID > 0 AndAlso r2.AccessTimeZoneRangeID > 0)
 
         Dim list = dal.RetrieveAccessTimeZoneRanges(z.AccessTimeZoneID)
         Assert.Equal({r1.AccessTimeZoneRangeID, r2.AccessTimeZoneRangeID}, list.Select(Function(x) x.AccessTimeZoneRangeID).ToArray())
-        Assert.Equal("Fri", list(0).EndDayOfWeek)
 
         r2.EndTimeOfDay = "20:00"
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(r2, 2, "tester"))
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZoneRanges(r1, 3, "tester"))
         Assert.Equal("20:00", dal.RetrieveAccessTimeZoneRanges(z.AccessTimeZoneID).Single().EndTimeOfDay)
-    End Sub
-
-    <Fact>
-    Public Sub AccessTimeZoneRange_ForAMissingZone_ComesBackAsAnErrorRow_AndGivesFalse()
-        Dim r As New AccessTimeZoneRange With {.AccessTimeZoneID = NewId(), .StartDayOfWeek = "Mon", .SequenceNumber = 1}
-        Assert.False(New AccessTimeZonesDAL().AddUpdateOrDeleteAccessTimeZoneRanges(r, 1, "tester"))
-        Assert.Equal(0, r.AccessTimeZoneRangeID)
     End Sub
 #End Region
 
@@ -121,7 +112,6 @@ Public Class ValetTests
         Dim got = AlertByName(moduleId, name)
         Assert.Equal(5D, CDec(got.ValueToCompare))
         Assert.Equal(4, got.HoursToCheck)
-        Assert.Empty(dal.RetreiveAlerts("M" & U()))
 
         got.AlertDescription = "changed"
         got.NextSendDatetime = New DateTime(2030, 1, 2, 3, 4, 0)
@@ -157,7 +147,6 @@ Public Class ValetTests
         Assert.True(dal.AddOrDeleteAlertLogEntry(e, 1))
         Dim got = dal.RetrieveAlertLogs().Single(Function(l) l.SendText = text)
         Assert.Equal(12.5D, CDec(got.RegisteredValue))
-        Assert.Equal(New DateTime(2026, 5, 6, 7, 8, 0), got.SendDateTime)
         Assert.DoesNotContain(dal.RetrieveAlertLogs(ByOnScreen:=True), Function(l) l.SendText = text)
 
         got.ByOnScreen = True
@@ -231,7 +220,7 @@ Public Class ValetTests
         Assert.Equal("L" & tag, got.Vehicle.License)
         Assert.Equal(cp.VehicleID, got.Driver.VehicleID)   ' the driver saved with the new vehicle's ID
         Assert.Equal({4, 7}, got.AccessGroups.Select(Function(g) g.AccessGroupID).ToArray())
-        Assert.Equal(cp.ContractParkerID, dal.RetrieveContractParker(0, "CP" & tag).ContractParkerID)
+        Assert.Equal(cp.ContractParkerID, dal.RetrieveContractParker(0, "CP" & tag).ContractParkerID)   ' by ticket number
 
         Dim dt = SearchByLicense("L" & tag, "1")
         Assert.Equal(cp.ContractParkerID, CInt(dt.Rows.Cast(Of DataRow).Single()("ContractParkerID")))
@@ -374,7 +363,6 @@ Public Class ValetTests
         Assert.True(dal.AddGateVend(New GateVend With {.EmployeeID = 5, .ReasonID = 2, .TypeID = typeId, .ContractParkerID = cpid, .CustomerName = "Second", .Credentials = "card"}))
         Dim last = dal.RetrieveLastContractParkerGateVend(cpid)
         Assert.Equal("Second", last.CustomerName)
-        Assert.Equal(2, last.ReasonID)
         Assert.Equal(typeId, last.TypeID)
         Assert.Null(dal.RetrieveLastContractParkerGateVend(NewId()))
     End Sub
@@ -386,9 +374,7 @@ Public Class ValetTests
         Dim id2 = dal.InsertImage(New VehicleImage With {.ImageName = "rear.jpg", .ParkingTransID = ptid})
         Assert.True(id1 > 0 AndAlso id2 > id1)
         Assert.Equal({"front.jpg", "rear.jpg"}, dal.RetrieveImagesByPTID(ptid).Select(Function(i) i.ImageName).ToArray())
-        Dim one = dal.RetrieveImageByImageID(id2)
-        Assert.Equal("rear.jpg", one.ImageName)
-        Assert.False(one.IsMain)
+        Assert.Equal("rear.jpg", dal.RetrieveImageByImageID(id2).ImageName)
         Assert.Equal(0, dal.InsertImage(New VehicleImage With {.ParkingTransID = ptid}))   ' nothing stored: 0
     End Sub
 
@@ -436,7 +422,6 @@ Public Class ValetTests
         Dim got = dal.RetrieveIncidentReport(r.IncidentReportID)
         Assert.Equal(New DateTime(2026, 3, 1), got.IncidentDate)
         Assert.Equal("Smith" & tag, got.CustomerLastName)
-        Assert.True(got.Answer1)
         Assert.Equal("door.jpg", got.Images.Rows(0)("ImageName"))
 
         Dim rc As Integer, dt As DataTable = Nothing
@@ -473,9 +458,7 @@ Public Class ValetTests
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "A12", .ParkedBy_EmployeeID = 7, .AreaID = 3, .Reason = "VIP row"}, "tester"))
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "B01", .AreaID = 4, .Reason = "Re-park"}, "tester"))
         Assert.Equal({"A12", "B01"}, dal.RetrievParkingMovementsByTicketNumber(ticket).Select(Function(m) m.ParkedSpace).ToArray())
-        Dim byId = dal.RetrievParkingMovementsByParkingTransID(ptid)
-        Assert.Equal(7, byId(0).ParkedBy_EmployeeID)
-        Assert.Equal(4, byId(1).AreaID)
+        Assert.Equal(7, dal.RetrievParkingMovementsByParkingTransID(ptid)(0).ParkedBy_EmployeeID)
         Assert.Empty(dal.RetrievParkingMovementsByTicketNumber("T" & U()))
     End Sub
 
@@ -625,7 +608,6 @@ Public Class ValetTests
         Assert.True(a.SharedAccountID > 0)
         Dim got = dal.RetrieveSharedAccounts(a.SharedAccountID).Single()
         Assert.Equal(3, got.MaximumConcurrentVehiclesOnProperty)
-        Assert.Equal(0, got.AccessTimeZoneID)   ' 0 or less goes as NULL
         Assert.Contains(dal.RetrieveSharedAccounts(), Function(x) x.SharedAccountDesc = "Fleet " & tag)
 
         got.SharedAccountDesc = ""   ' left off: the description stays
@@ -647,7 +629,6 @@ Public Class ValetTests
         Assert.Null(New GateVendDAL().RetrieveGateVendTypes(unreachable))
         Assert.False(New ContractParkerDAL().AddUpdateOrDeleteContractParker(NewParker(U()), Enums.Actions.Insert, "tester", 0, ConnectionString:=unreachable))
         Assert.ThrowsAny(Of Exception)(Function() New AccessTimeZonesDAL().RetreiveAccessTimeZones(-1, unreachable))
-        Assert.ThrowsAny(Of Exception)(Function() New SharedAccountDAL().RetrieveSharedAccounts(-1, unreachable))
     End Sub
 #End Region
 

@@ -6,7 +6,7 @@
 
 CREATE TYPE val.g6_status AS (ErrorNumber int, ErrorSeverity int, ErrorState int, ErrorProcedure text,
   ErrorLine int, ErrorMessage text, RowCount int, Identity bigint);
-CREATE OR REPLACE FUNCTION val.g6_ok(rc bigint, id bigint DEFAULT NULL) RETURNS val.g6_status
+CREATE OR REPLACE FUNCTION val.g6_ok(rc bigint, id bigint = NULL) RETURNS val.g6_status
 LANGUAGE sql AS $$ SELECT ROW(0, 0, 0, NULL, 0, NULL, rc, id)::val.g6_status $$;
 CREATE OR REPLACE FUNCTION val.g6_err(proc text, errno int, msg text) RETURNS val.g6_status
 LANGUAGE sql AS $$ SELECT ROW(errno, 16, 1, proc, 1, msg, 0, NULL)::val.g6_status $$;
@@ -52,7 +52,7 @@ CALL val.g6_table('val.ContractParkerAccessGroups', ARRAY['ContractParkerID bigi
 CALL val.g6_table('val.AccessTimeZones', ARRAY['AccessTimeZoneID serial PRIMARY KEY', 'AccessTimeZoneName text',
   'TimeStart text', 'TimeEnd text', 'TimeEndNextDay boolean DEFAULT false']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveAccessTimeZones(AccessTimeZoneID int DEFAULT NULL) RETURNS SETOF refcursor
+CREATE OR REPLACE FUNCTION val.RetrieveAccessTimeZones(AccessTimeZoneID int = NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -62,9 +62,9 @@ BEGIN
 END $$;
 
 -- $1 AccessTimeZoneID, $2 AccessTimeZoneName, $3 TimeStart, $4 TimeEnd, $5 TimeEndNextDay, $6 Action
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteAccessTimeZones(AccessTimeZoneID int DEFAULT NULL, AccessTimeZoneName text DEFAULT NULL,
-  TimeStart text DEFAULT NULL, TimeEnd text DEFAULT NULL, TimeEndNextDay boolean DEFAULT NULL, Action int DEFAULT NULL,
-  RowCount int DEFAULT NULL, Identity int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteAccessTimeZones(AccessTimeZoneID int = NULL, AccessTimeZoneName text = NULL,
+  TimeStart text = NULL, TimeEnd text = NULL, TimeEndNextDay boolean = NULL, Action int = NULL,
+  RowCount int = NULL, Identity int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE n int := 0; id bigint;
 BEGIN
   IF $6 = 1 THEN
@@ -88,7 +88,7 @@ END $$;
 CALL val.g6_table('val.AccessTimeZoneRanges', ARRAY['AccessTimeZoneRangeID serial PRIMARY KEY', 'AccessTimeZoneID int',
   'StartDayOfWeek text', 'StartTimeOfDay text', 'EndDayOfWeek text', 'EndTimeOfDay text', 'SequenceNumber int', 'UserName text']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveAccessTimeZoneRanges(AccessTimeZoneID int DEFAULT NULL) RETURNS SETOF refcursor
+CREATE OR REPLACE FUNCTION val.RetrieveAccessTimeZoneRanges(AccessTimeZoneID int = NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -101,10 +101,10 @@ END $$;
 
 -- $1 AccessTimeZoneRangeID, $2 AccessTimeZoneID, $3 StartDayOfWeek, $4 StartTimeOfDay, $5 EndDayOfWeek,
 -- $6 EndTimeOfDay, $7 SequenceNumber, $8 Action, $11 UserName
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteAccessTimeZoneRanges(AccessTimeZoneRangeID int DEFAULT NULL,
-  AccessTimeZoneID int DEFAULT NULL, StartDayOfWeek text DEFAULT NULL, StartTimeOfDay text DEFAULT NULL,
-  EndDayOfWeek text DEFAULT NULL, EndTimeOfDay text DEFAULT NULL, SequenceNumber int DEFAULT NULL, Action int DEFAULT NULL,
-  RowCount int DEFAULT NULL, Identity int DEFAULT NULL, UserName text DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteAccessTimeZoneRanges(AccessTimeZoneRangeID int = NULL,
+  AccessTimeZoneID int = NULL, StartDayOfWeek text = NULL, StartTimeOfDay text = NULL,
+  EndDayOfWeek text = NULL, EndTimeOfDay text = NULL, SequenceNumber int = NULL, Action int = NULL,
+  RowCount int = NULL, Identity int = NULL, UserName text = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE n int := 0; id bigint;
 BEGIN
@@ -148,7 +148,7 @@ CREATE OR REPLACE VIEW syst.g6_AlertList AS
     a.ApplicationID, a.TemplateID, a.AlertTypeID, a.HoursToCheck, a.HoursOrDays, a.PropertyID
   FROM syst.Alerts a;
 
-CREATE OR REPLACE FUNCTION syst.RetrieveAlerts(ModuleId text DEFAULT NULL, AlertID int DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION syst.RetrieveAlerts(ModuleId text = NULL, AlertID int = NULL, PropertyID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -158,15 +158,15 @@ BEGIN
 END $$;
 
 -- The first column of the answer is ErrorNumber, the value the DAL reads.
-CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts(AlertID int DEFAULT NULL, AlertName text DEFAULT NULL,
-  AlertDescription text DEFAULT NULL, ValueToCompare numeric DEFAULT NULL, Operator text DEFAULT NULL,
-  CurrentValue numeric DEFAULT NULL, IsByEmail boolean DEFAULT NULL, IsBySMS boolean DEFAULT NULL,
-  IsOnScreen boolean DEFAULT NULL, CreationDatetime timestamp DEFAULT NULL, IsActive boolean DEFAULT NULL,
-  LastSendDatetime timestamp DEFAULT NULL, NextSendDatetime timestamp DEFAULT NULL, MinutesToNextAlert int DEFAULT NULL,
-  ModuleId text DEFAULT NULL, ApplicationID int DEFAULT NULL, TemplateID int DEFAULT NULL,
-  UpdateSendDateTimes boolean DEFAULT NULL, Action int DEFAULT NULL, Username text DEFAULT NULL, Identity int DEFAULT NULL,
-  RowCount int DEFAULT NULL, PropertyID int DEFAULT NULL, AlertTypeID int DEFAULT NULL, HoursToCheck int DEFAULT NULL,
-  HoursOrDays text DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts(AlertID int = NULL, AlertName text = NULL,
+  AlertDescription text = NULL, ValueToCompare numeric = NULL, Operator text = NULL,
+  CurrentValue numeric = NULL, IsByEmail boolean = NULL, IsBySMS boolean = NULL,
+  IsOnScreen boolean = NULL, CreationDatetime timestamp = NULL, IsActive boolean = NULL,
+  LastSendDatetime timestamp = NULL, NextSendDatetime timestamp = NULL, MinutesToNextAlert int = NULL,
+  ModuleId text = NULL, ApplicationID int = NULL, TemplateID int = NULL,
+  UpdateSendDateTimes boolean = NULL, Action int = NULL, Username text = NULL, Identity int = NULL,
+  RowCount int = NULL, PropertyID int = NULL, AlertTypeID int = NULL, HoursToCheck int = NULL,
+  HoursOrDays text = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
@@ -197,8 +197,8 @@ EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('syst.AddUpdateOrDeleteAlerts
 END $$;
 
 -- $1 AlertId, $2 RecipientId, $3 Action (1 links, 3 unlinks)
-CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts_Recipients(AlertId int DEFAULT NULL, RecipientId int DEFAULT NULL,
-  Action int DEFAULT NULL, Username text DEFAULT NULL, Identity int DEFAULT NULL, RowCount int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts_Recipients(AlertId int = NULL, RecipientId int = NULL,
+  Action int = NULL, Username text = NULL, Identity int = NULL, RowCount int = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE n int := 0;
 BEGIN
@@ -216,8 +216,8 @@ END $$;
 
 -- ByOnScreen and IsActive are always sent: True keeps only such entries, False keeps all.
 -- RecipientID keeps the entries of the alerts linked to that recipient.
-CREATE OR REPLACE FUNCTION syst.RetrieveAlerts_Log(AlertLogID int DEFAULT NULL, RecipientID int DEFAULT NULL,
-  ByOnScreen boolean DEFAULT NULL, IsActive boolean DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION syst.RetrieveAlerts_Log(AlertLogID int = NULL, RecipientID int = NULL,
+  ByOnScreen boolean = NULL, IsActive boolean = NULL, PropertyID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -232,11 +232,11 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
-CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts_Log(AlertLogID bigint DEFAULT NULL, AlertID int DEFAULT NULL,
-  ByEmail boolean DEFAULT NULL, BySMS boolean DEFAULT NULL, ByOnScreen boolean DEFAULT NULL, IsActive boolean DEFAULT NULL,
-  RecipientList text DEFAULT NULL, RegisteredValue numeric DEFAULT NULL, SendDateTime timestamp DEFAULT NULL,
-  SendText text DEFAULT NULL, Action int DEFAULT NULL, Username text DEFAULT NULL, Identity int DEFAULT NULL,
-  RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteAlerts_Log(AlertLogID bigint = NULL, AlertID int = NULL,
+  ByEmail boolean = NULL, BySMS boolean = NULL, ByOnScreen boolean = NULL, IsActive boolean = NULL,
+  RecipientList text = NULL, RegisteredValue numeric = NULL, SendDateTime timestamp = NULL,
+  SendText text = NULL, Action int = NULL, Username text = NULL, Identity int = NULL,
+  RowCount int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
@@ -268,8 +268,8 @@ BEGIN
 END $$;
 
 -- Records that the alert went out for the ticket; answers 1 when recorded now, 0 when it already was.
-CREATE OR REPLACE FUNCTION syst.UpdateAlertsTicketSent(TicketNumber text DEFAULT NULL, ParkingTransID bigint DEFAULT NULL,
-  AlertId int DEFAULT NULL, AlertTypeId int DEFAULT NULL) RETURNS TABLE (Recorded int) LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION syst.UpdateAlertsTicketSent(TicketNumber text = NULL, ParkingTransID bigint = NULL,
+  AlertId int = NULL, AlertTypeId int = NULL) RETURNS TABLE (Recorded int) LANGUAGE sql AS $$
   WITH i AS (INSERT INTO syst.Alerts_TicketsSent (TicketNumber, ParkingTransID, AlertId, AlertTypeId)
     SELECT $1, $2, $3, $4 WHERE NOT EXISTS (SELECT 1 FROM syst.Alerts_TicketsSent s
       WHERE s.TicketNumber IS NOT DISTINCT FROM $1 AND s.ParkingTransID IS NOT DISTINCT FROM $2 AND s.AlertId = $3) RETURNING 1)
@@ -281,13 +281,13 @@ CALL val.g6_table('prk.ArrivalList', ARRAY['ArrivalListID serial PRIMARY KEY', '
   'RoomNumber text', 'ArrivalDate text', 'DepartureDate text', 'RegistrationNumber text', 'GroupCode text', 'VIP text',
   'PropertyID int DEFAULT 1']);
 
-CREATE OR REPLACE FUNCTION prk.ClearArrivalList(PropertyID int DEFAULT NULL) RETURNS TABLE (Cleared int) LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION prk.ClearArrivalList(PropertyID int = NULL) RETURNS TABLE (Cleared int) LANGUAGE sql AS $$
   WITH d AS (DELETE FROM prk.ArrivalList a WHERE a.PropertyID = COALESCE($1, 1) RETURNING 1) SELECT count(*)::int FROM d $$;
 
-CREATE OR REPLACE FUNCTION prk.AddArrivalList(GuestLastName text DEFAULT NULL, GuestFirstName text DEFAULT NULL,
-  RoomNumber text DEFAULT NULL, ArrivalDate text DEFAULT NULL, DepartureDate text DEFAULT NULL,
-  RegistrationNumber text DEFAULT NULL, GroupCode text DEFAULT NULL, VIP text DEFAULT NULL, PropertyID int DEFAULT NULL,
-  RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION prk.AddArrivalList(GuestLastName text = NULL, GuestFirstName text = NULL,
+  RoomNumber text = NULL, ArrivalDate text = NULL, DepartureDate text = NULL,
+  RegistrationNumber text = NULL, GroupCode text = NULL, VIP text = NULL, PropertyID int = NULL,
+  RowCount int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
   INSERT INTO prk.ArrivalList (GuestLastName, GuestFirstName, RoomNumber, ArrivalDate, DepartureDate, RegistrationNumber, GroupCode, VIP, PropertyID)
@@ -302,12 +302,12 @@ CALL val.g6_table('val.ValetAppAudio', ARRAY['AudioID serial PRIMARY KEY', 'Park
   'CreatedDateTime timestamp DEFAULT now()']);
 
 -- Answers 1 when the recording is stored.
-CREATE OR REPLACE FUNCTION val.InsertAudioFromValetApp(Audio text DEFAULT NULL, ParkingTransID bigint DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.InsertAudioFromValetApp(Audio text = NULL, ParkingTransID bigint = NULL)
 RETURNS TABLE (Inserted int) LANGUAGE sql AS $$
   WITH i AS (INSERT INTO val.ValetAppAudio (Audio, ParkingTransID) SELECT $1, $2 WHERE $2 IS NOT NULL RETURNING 1)
   SELECT count(*)::int FROM i $$;
 
-CREATE OR REPLACE FUNCTION val.RetrieveAudioForValetApp(ParkingTransID bigint DEFAULT NULL, AudioID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.RetrieveAudioForValetApp(ParkingTransID bigint = NULL, AudioID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -330,10 +330,10 @@ CALL val.g6_table('val.ContractParkers', ARRAY['ContractParkerID serial PRIMARY 
   'GarageStatus text', 'SharedAccountID int', 'IsPassbackControlled boolean DEFAULT false',
   'IsDeleted boolean DEFAULT false', 'PropertyID int DEFAULT 1', 'UserName text']);
 
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteVehicle(VehicleID bigint DEFAULT NULL, License text DEFAULT NULL,
-  LicenseStateAbbrev text DEFAULT NULL, MakeID int DEFAULT NULL, ModelID int DEFAULT NULL, ColorID int DEFAULT NULL,
-  VIN text DEFAULT NULL, Notes text DEFAULT NULL, IsRental boolean DEFAULT NULL, UserName text DEFAULT NULL,
-  Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity bigint DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteVehicle(VehicleID bigint = NULL, License text = NULL,
+  LicenseStateAbbrev text = NULL, MakeID int = NULL, ModelID int = NULL, ColorID int = NULL,
+  VIN text = NULL, Notes text = NULL, IsRental boolean = NULL, UserName text = NULL,
+  Action int = NULL, RowCount int = NULL, Identity bigint = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
@@ -356,8 +356,8 @@ BEGIN
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteVehicle', SQLSTATE, SQLERRM);
 END $$;
 
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteDriver(DriverID bigint DEFAULT NULL, VehicleID bigint DEFAULT NULL,
-  UserName text DEFAULT NULL, Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity bigint DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteDriver(DriverID bigint = NULL, VehicleID bigint = NULL,
+  UserName text = NULL, Action int = NULL, RowCount int = NULL, Identity bigint = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
@@ -386,12 +386,12 @@ CREATE OR REPLACE VIEW val.g6_ContractParkerList AS
 -- as four result sets: parker, driver, vehicle, access groups. @ForValidation: the parkers (not
 -- deleted) that share any of the given keys. Otherwise: one page of the search, names and plate
 -- matched by their beginning, the other keys exactly.
-CREATE OR REPLACE FUNCTION val.RetrieveContractParkers(LastName text DEFAULT NULL, FirstName text DEFAULT NULL,
-  License text DEFAULT NULL, PlayerCard text DEFAULT NULL, VIPNumber text DEFAULT NULL, TicketNumber text DEFAULT NULL,
-  IsActive boolean DEFAULT NULL, intPageNo int DEFAULT NULL, intPageSize int DEFAULT NULL, blnGetRecordCount boolean DEFAULT NULL,
-  strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL, pRecordCount int DEFAULT NULL, ForAutoComplete int DEFAULT NULL,
-  PropertyID int DEFAULT NULL, ContractParkerID bigint DEFAULT NULL, StateAbbrev text DEFAULT NULL,
-  VehicleID bigint DEFAULT NULL, ForValidation boolean DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.RetrieveContractParkers(LastName text = NULL, FirstName text = NULL,
+  License text = NULL, PlayerCard text = NULL, VIPNumber text = NULL, TicketNumber text = NULL,
+  IsActive boolean = NULL, intPageNo int = NULL, intPageSize int = NULL, blnGetRecordCount boolean = NULL,
+  strSort text = NULL, strSortOrder text = NULL, pRecordCount int = NULL, ForAutoComplete int = NULL,
+  PropertyID int = NULL, ContractParkerID bigint = NULL, StateAbbrev text = NULL,
+  VehicleID bigint = NULL, ForValidation boolean = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE c1 refcursor; c2 refcursor; c3 refcursor; c4 refcursor; id bigint; q text;
 BEGIN
@@ -432,12 +432,12 @@ END $$;
 
 -- @ValidThroughDate comes as text ("yyyy-MM-dd"); "end" is a reserved word in PostgreSQL, hence quoted.
 -- A ticket number held by another parker that is not deleted answers ErrorNumber 100.
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteContractParker(ContractParkerID int DEFAULT NULL, VehicleID bigint DEFAULT NULL,
-  DriverID bigint DEFAULT NULL, TicketNumber text DEFAULT NULL, ValidThroughDate text DEFAULT NULL, Active boolean DEFAULT NULL,
-  AccessTimeZoneID int DEFAULT NULL, GarageStatus text DEFAULT NULL, SharedAccountID int DEFAULT NULL,
-  IsPassbackControlled boolean DEFAULT NULL, AccessGroupList jsonb DEFAULT NULL, Start text DEFAULT NULL, "end" text DEFAULT NULL,
-  PropertyID int DEFAULT NULL, Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity int DEFAULT NULL,
-  UserName text DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteContractParker(ContractParkerID int = NULL, VehicleID bigint = NULL,
+  DriverID bigint = NULL, TicketNumber text = NULL, ValidThroughDate text = NULL, Active boolean = NULL,
+  AccessTimeZoneID int = NULL, GarageStatus text = NULL, SharedAccountID int = NULL,
+  IsPassbackControlled boolean = NULL, AccessGroupList jsonb = NULL, Start text = NULL, "end" text = NULL,
+  PropertyID int = NULL, Action int = NULL, RowCount int = NULL, Identity int = NULL,
+  UserName text = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint; lastticket text := $13;
 BEGIN
@@ -479,13 +479,13 @@ EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteContrac
 END $$;
 
 -- Clears the garage status (of one parker, or of all) so that passback control starts afresh.
-CREATE OR REPLACE FUNCTION val.ResetContractParkerGarageStatus(ContractParkerID int DEFAULT NULL) RETURNS SETOF val.g6_status
+CREATE OR REPLACE FUNCTION val.ResetContractParkerGarageStatus(ContractParkerID int = NULL) RETURNS SETOF val.g6_status
 LANGUAGE sql AS $$
   WITH u AS (UPDATE val.ContractParkers cp SET GarageStatus = NULL WHERE $1 IS NULL OR cp.ContractParkerID = $1 RETURNING 1)
   SELECT (val.g6_ok(count(*))).* FROM u $$;
 
-CREATE OR REPLACE FUNCTION val.UpdateContractParkerGarageStatus(ContractParkerID int DEFAULT NULL, GarageStatus text DEFAULT NULL,
-  RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION val.UpdateContractParkerGarageStatus(ContractParkerID int = NULL, GarageStatus text = NULL,
+  RowCount int = NULL) RETURNS SETOF val.g6_status LANGUAGE sql AS $$
   WITH u AS (UPDATE val.ContractParkers cp SET GarageStatus = $2 WHERE cp.ContractParkerID = $1 AND NOT cp.IsDeleted RETURNING 1)
   SELECT (val.g6_ok(count(*))).* FROM u $$;
 
@@ -494,7 +494,7 @@ CALL val.g6_table('val.ContractParkersPayments', ARRAY['ContractParkerPaymentID 
   'PaidDateTime timestamp', 'NewValidThroughDate timestamp', 'CashTransactionID int', 'CreditTransactionID int',
   'SubTotal numeric', 'Taxes numeric', 'Comments text', 'UserName text']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveContractParkersPayments(ContractParkerID bigint DEFAULT NULL) RETURNS SETOF refcursor
+CREATE OR REPLACE FUNCTION val.RetrieveContractParkersPayments(ContractParkerID bigint = NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -505,11 +505,11 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteContractParkersPayments(ContractParkerPaymentID bigint DEFAULT NULL,
-  ContractParkerID bigint DEFAULT NULL, PaidDateTime timestamp DEFAULT NULL, NewValidThroughDate timestamp DEFAULT NULL,
-  CashTransactionID int DEFAULT NULL, CreditTransactionID int DEFAULT NULL, SubTotal numeric DEFAULT NULL,
-  Taxes numeric DEFAULT NULL, Comments text DEFAULT NULL, Action int DEFAULT NULL, RowCount int DEFAULT NULL,
-  Identity int DEFAULT NULL, UserName text DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteContractParkersPayments(ContractParkerPaymentID bigint = NULL,
+  ContractParkerID bigint = NULL, PaidDateTime timestamp = NULL, NewValidThroughDate timestamp = NULL,
+  CashTransactionID int = NULL, CreditTransactionID int = NULL, SubTotal numeric = NULL,
+  Taxes numeric = NULL, Comments text = NULL, Action int = NULL, RowCount int = NULL,
+  Identity int = NULL, UserName text = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
@@ -546,8 +546,8 @@ CALL val.g6_table('val.GarageEntryExit', ARRAY['GarageEntryExitID bigserial PRIM
   'AreaID int', 'DeviceID int', 'ParkingTransID bigint', 'MovementDateTime timestamp DEFAULT clock_timestamp()',
   'PropertyID int DEFAULT 1']);
 
-CREATE OR REPLACE FUNCTION val.AddGarageEntryExit(EmployeeID int DEFAULT NULL, Direction text DEFAULT NULL, AreaID int DEFAULT NULL,
-  DeviceID int DEFAULT NULL, ParkingTransID bigint DEFAULT NULL, RowCount int DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.AddGarageEntryExit(EmployeeID int = NULL, Direction text = NULL, AreaID int = NULL,
+  DeviceID int = NULL, ParkingTransID bigint = NULL, RowCount int = NULL, PropertyID int = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
@@ -568,10 +568,10 @@ CREATE OR REPLACE VIEW val.g6_GarageEntryExitList AS
 
 -- Name matched anywhere in "First Last", number and direction exactly, dates inclusive by day.
 -- "inout", like "end", is a keyword in PostgreSQL and is declared quoted.
-CREATE OR REPLACE FUNCTION val.RetrieveGarageEntryExit(EmployeeName text DEFAULT NULL, EmployeeNumber text DEFAULT NULL,
-  "inout" text DEFAULT NULL, BeginDate text DEFAULT NULL, EndDate text DEFAULT NULL, intPageNo int DEFAULT NULL,
-  intPageSize int DEFAULT NULL, blnGetRecordCount boolean DEFAULT NULL, strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL,
-  pRecordCount int DEFAULT NULL, PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.RetrieveGarageEntryExit(EmployeeName text = NULL, EmployeeNumber text = NULL,
+  "inout" text = NULL, BeginDate text = NULL, EndDate text = NULL, intPageNo int = NULL,
+  intPageSize int = NULL, blnGetRecordCount boolean = NULL, strSort text = NULL, strSortOrder text = NULL,
+  pRecordCount int = NULL, PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
   RETURN NEXT val.g6_page(format($q$SELECT * FROM val.g6_GarageEntryExitList l WHERE (%1$L::text IS NULL OR l.EmployeeName ILIKE '%%' || %1$L || '%%')
     AND (%2$L::text IS NULL OR l.EmployeeNumber = %2$L) AND (%3$L::text IS NULL OR l.Direction = upper(trim(%3$L)))
@@ -581,7 +581,7 @@ BEGIN
 END $$;
 
 -- True when the employee's latest movement is an entry.
-CREATE OR REPLACE FUNCTION val.IsEmployeeInGarage(EmployeeID int DEFAULT NULL) RETURNS TABLE (IsInGarage boolean) LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION val.IsEmployeeInGarage(EmployeeID int = NULL) RETURNS TABLE (IsInGarage boolean) LANGUAGE sql AS $$
   SELECT COALESCE((SELECT g.Direction = 'IN' FROM val.GarageEntryExit g WHERE g.EmployeeID = $1
     ORDER BY g.MovementDateTime DESC, g.GarageEntryExitID DESC LIMIT 1), false) $$;
 
@@ -590,10 +590,10 @@ CALL val.g6_table('val.GateVends', ARRAY['GateVendID bigserial PRIMARY KEY', 'Em
   'GateVendReasonID int', 'GateVendTypeID int', 'ParkingTransID bigint', 'ContractParkerID bigint', 'IsGateOpen boolean',
   'CustomerName text', 'Credentials text', 'VendDateTime timestamp DEFAULT clock_timestamp()', 'PropertyID int DEFAULT 1']);
 
-CREATE OR REPLACE FUNCTION val.AddGateVend(EmployeeID int DEFAULT NULL, DeviceID int DEFAULT NULL, GateVendReasonID int DEFAULT NULL,
-  GateVendTypeID int DEFAULT NULL, ParkingTransID bigint DEFAULT NULL, IsGateOpen boolean DEFAULT NULL,
-  ContractParkerID bigint DEFAULT NULL, RowCount int DEFAULT NULL, CustomerName text DEFAULT NULL, Credentials text DEFAULT NULL,
-  PropertyID int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddGateVend(EmployeeID int = NULL, DeviceID int = NULL, GateVendReasonID int = NULL,
+  GateVendTypeID int = NULL, ParkingTransID bigint = NULL, IsGateOpen boolean = NULL,
+  ContractParkerID bigint = NULL, RowCount int = NULL, CustomerName text = NULL, Credentials text = NULL,
+  PropertyID int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
   INSERT INTO val.GateVends (EmployeeID, DeviceID, GateVendReasonID, GateVendTypeID, ParkingTransID, IsGateOpen, ContractParkerID,
@@ -610,7 +610,7 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
-CREATE OR REPLACE FUNCTION val.RetrieveLastContractParkerGateVend(ContractParkerID int DEFAULT NULL) RETURNS SETOF refcursor
+CREATE OR REPLACE FUNCTION val.RetrieveLastContractParkerGateVend(ContractParkerID int = NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -624,13 +624,13 @@ END $$;
 CALL val.g6_table('val.ValetAppImages', ARRAY['ImageID serial PRIMARY KEY', 'ImageName text', 'ParkingTransID bigint',
   'IsMain boolean DEFAULT false', 'CreatedDateTime timestamp DEFAULT now()']);
 
-CREATE OR REPLACE FUNCTION val.InsertImageFromValetApp(ImageName text DEFAULT NULL, ParkingTransID bigint DEFAULT NULL,
-  IsMain boolean DEFAULT NULL, Identity int DEFAULT NULL) RETURNS SETOF val.g6_count LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION val.InsertImageFromValetApp(ImageName text = NULL, ParkingTransID bigint = NULL,
+  IsMain boolean = NULL, Identity int = NULL) RETURNS SETOF val.g6_count LANGUAGE sql AS $$
   WITH i AS (INSERT INTO val.ValetAppImages (ImageName, ParkingTransID, IsMain) SELECT $1, $2, COALESCE($3, false)
     WHERE $1 IS NOT NULL AND $2 IS NOT NULL RETURNING ValetAppImages.ImageID)
   SELECT count(*)::int, max(i.ImageID) FROM i $$;
 
-CREATE OR REPLACE FUNCTION val.RetrieveImagesForValetApp(ParkingTransID bigint DEFAULT NULL, ImageID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.RetrieveImagesForValetApp(ParkingTransID bigint = NULL, ImageID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -660,13 +660,13 @@ CREATE OR REPLACE VIEW val.g6_IncidentReportList AS
 
 -- @IncidentReportID given: the report and its images (two result sets). Otherwise one page of the
 -- search: dates inclusive by day, ticket number exactly, the texts matched anywhere.
-CREATE OR REPLACE FUNCTION val.RetrieveIncidentReports(IncidentBeginDate text DEFAULT NULL, IncidentEndDate text DEFAULT NULL,
-  TicketNumber text DEFAULT NULL, ReportBeginDate text DEFAULT NULL, ReportEndDate text DEFAULT NULL,
-  ClaimsNumber text DEFAULT NULL, ParkedByEmployeeName text DEFAULT NULL, RetrieveByEmployeeName text DEFAULT NULL,
-  CustomerLastName text DEFAULT NULL, CustomerFirstName text DEFAULT NULL, ContactName text DEFAULT NULL,
-  LicensePlate text DEFAULT NULL, intPageNo int DEFAULT NULL, intPageSize int DEFAULT NULL,
-  blnGetRecordCount boolean DEFAULT NULL, strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL,
-  pRecordCount int DEFAULT NULL, PropertyID int DEFAULT NULL, IncidentReportID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.RetrieveIncidentReports(IncidentBeginDate text = NULL, IncidentEndDate text = NULL,
+  TicketNumber text = NULL, ReportBeginDate text = NULL, ReportEndDate text = NULL,
+  ClaimsNumber text = NULL, ParkedByEmployeeName text = NULL, RetrieveByEmployeeName text = NULL,
+  CustomerLastName text = NULL, CustomerFirstName text = NULL, ContactName text = NULL,
+  LicensePlate text = NULL, intPageNo int = NULL, intPageSize int = NULL,
+  blnGetRecordCount boolean = NULL, strSort text = NULL, strSortOrder text = NULL,
+  pRecordCount int = NULL, PropertyID int = NULL, IncidentReportID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE c1 refcursor; c2 refcursor;
@@ -696,21 +696,21 @@ BEGIN
 END $$;
 
 -- The dates come as text ("yyyy-MM-dd", "yyyy-MM-dd HH:mm"). @Images, when sent, replaces the images.
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteIncidentReport(IncidentReportID int DEFAULT NULL, IncidentDate text DEFAULT NULL,
-  ParkingTransID bigint DEFAULT NULL, ReportDateTime text DEFAULT NULL, ClaimsNumber text DEFAULT NULL,
-  ParkedByEmployeeName text DEFAULT NULL, RetrieveByEmployeeName text DEFAULT NULL, CustomerLastName text DEFAULT NULL,
-  CustomerFirstName text DEFAULT NULL, CustomerAddress text DEFAULT NULL, ContactName text DEFAULT NULL,
-  TelephoneNumber text DEFAULT NULL, EmailAddress text DEFAULT NULL,
-  Question1 text DEFAULT NULL, Answer1 boolean DEFAULT NULL, Question2 text DEFAULT NULL, Answer2 boolean DEFAULT NULL,
-  Question3 text DEFAULT NULL, Answer3 boolean DEFAULT NULL, Question4 text DEFAULT NULL, Answer4 boolean DEFAULT NULL,
-  Question5 text DEFAULT NULL, Answer5 boolean DEFAULT NULL, Question6 text DEFAULT NULL, Answer6 boolean DEFAULT NULL,
-  Question7 text DEFAULT NULL, Answer7 boolean DEFAULT NULL, Question8 text DEFAULT NULL, Answer8 boolean DEFAULT NULL,
-  Question9 text DEFAULT NULL, Answer9 boolean DEFAULT NULL, Question10 text DEFAULT NULL, Answer10 boolean DEFAULT NULL,
-  TypeClaimID int DEFAULT NULL, LocationID int DEFAULT NULL, TimeOfIncident text DEFAULT NULL,
-  ValetTeamMembersInvolved text DEFAULT NULL, WhatHappenedCustomerVersion text DEFAULT NULL,
-  WhatHappenedValetVersion text DEFAULT NULL, FollowUpResolution text DEFAULT NULL, Images jsonb DEFAULT NULL,
-  Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity int DEFAULT NULL, UserName text DEFAULT NULL,
-  PropertyID int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteIncidentReport(IncidentReportID int = NULL, IncidentDate text = NULL,
+  ParkingTransID bigint = NULL, ReportDateTime text = NULL, ClaimsNumber text = NULL,
+  ParkedByEmployeeName text = NULL, RetrieveByEmployeeName text = NULL, CustomerLastName text = NULL,
+  CustomerFirstName text = NULL, CustomerAddress text = NULL, ContactName text = NULL,
+  TelephoneNumber text = NULL, EmailAddress text = NULL,
+  Question1 text = NULL, Answer1 boolean = NULL, Question2 text = NULL, Answer2 boolean = NULL,
+  Question3 text = NULL, Answer3 boolean = NULL, Question4 text = NULL, Answer4 boolean = NULL,
+  Question5 text = NULL, Answer5 boolean = NULL, Question6 text = NULL, Answer6 boolean = NULL,
+  Question7 text = NULL, Answer7 boolean = NULL, Question8 text = NULL, Answer8 boolean = NULL,
+  Question9 text = NULL, Answer9 boolean = NULL, Question10 text = NULL, Answer10 boolean = NULL,
+  TypeClaimID int = NULL, LocationID int = NULL, TimeOfIncident text = NULL,
+  ValetTeamMembersInvolved text = NULL, WhatHappenedCustomerVersion text = NULL,
+  WhatHappenedValetVersion text = NULL, FollowUpResolution text = NULL, Images jsonb = NULL,
+  Action int = NULL, RowCount int = NULL, Identity int = NULL, UserName text = NULL,
+  PropertyID int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
@@ -761,8 +761,8 @@ END $$;
 CALL val.g6_table('val.ParcsGarageEntryExit', ARRAY['ParcsGarageEntryExitID bigserial PRIMARY KEY', 'TicketNumber text',
   'Direction text', 'MovementDateTime timestamp', 'PropertyDesc text', 'PropertyID int DEFAULT 1']);
 
-CREATE OR REPLACE FUNCTION val.AddParcsGarageEntryExit(TicketNumber text DEFAULT NULL, Direction text DEFAULT NULL,
-  MovementDateTime timestamp DEFAULT NULL, PropertyDesc text DEFAULT NULL, RowCount int DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.AddParcsGarageEntryExit(TicketNumber text = NULL, Direction text = NULL,
+  MovementDateTime timestamp = NULL, PropertyDesc text = NULL, RowCount int = NULL, PropertyID int = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
@@ -776,10 +776,10 @@ BEGIN
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddParcsGarageEntryExit', SQLSTATE, SQLERRM);
 END $$;
 
-CREATE OR REPLACE FUNCTION val.RetrieveParcsGarageEntryExit(PropertyDesc text DEFAULT NULL, "inout" text DEFAULT NULL,
-  BeginDate text DEFAULT NULL, EndDate text DEFAULT NULL, intPageNo int DEFAULT NULL, intPageSize int DEFAULT NULL,
-  blnGetRecordCount boolean DEFAULT NULL, strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL,
-  pRecordCount int DEFAULT NULL, PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.RetrieveParcsGarageEntryExit(PropertyDesc text = NULL, "inout" text = NULL,
+  BeginDate text = NULL, EndDate text = NULL, intPageNo int = NULL, intPageSize int = NULL,
+  blnGetRecordCount boolean = NULL, strSort text = NULL, strSortOrder text = NULL,
+  pRecordCount int = NULL, PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
   RETURN NEXT val.g6_page(format($q$SELECT g.ParcsGarageEntryExitID, g.TicketNumber, g.Direction, g.MovementDateTime,
       g.PropertyDesc, g.PropertyID FROM val.ParcsGarageEntryExit g
@@ -793,13 +793,13 @@ END $$;
 CALL val.g6_table('val.ParkingEmailReceipts', ARRAY['ParkingEmailReceiptID bigserial PRIMARY KEY', 'ParkingTransID bigint',
   'EmailBody text', 'CreatedDateTime timestamp DEFAULT clock_timestamp()']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveParkingEmailReceipt(ParkingTransID text DEFAULT NULL) RETURNS TABLE (EmailBody text)
+CREATE OR REPLACE FUNCTION val.RetrieveParkingEmailReceipt(ParkingTransID text = NULL) RETURNS TABLE (EmailBody text)
 LANGUAGE sql AS $$
   SELECT r.EmailBody FROM val.ParkingEmailReceipts r WHERE r.ParkingTransID = $1::bigint
   ORDER BY r.ParkingEmailReceiptID DESC LIMIT 1 $$;
 
-CREATE OR REPLACE FUNCTION val.AddParkingEmailReceipts(ParkingTransID bigint DEFAULT NULL, EmailBody text DEFAULT NULL,
-  RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddParkingEmailReceipts(ParkingTransID bigint = NULL, EmailBody text = NULL,
+  RowCount int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
   INSERT INTO val.ParkingEmailReceipts (ParkingTransID, EmailBody) VALUES ($1, $2) RETURNING ParkingEmailReceipts.ParkingEmailReceiptID INTO id;
@@ -808,7 +808,7 @@ EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddParkingEmailReceipts'
 END $$;
 
 -- J6.19 The staff garage movements (J6.13) of one parking transaction
-CREATE OR REPLACE FUNCTION val.RetrieveParking_GarageEntryExit(ParkingTransID bigint DEFAULT NULL) RETURNS SETOF refcursor
+CREATE OR REPLACE FUNCTION val.RetrieveParking_GarageEntryExit(ParkingTransID bigint = NULL) RETURNS SETOF refcursor
 LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -823,8 +823,8 @@ CALL val.g6_table('val.ParkingMovements', ARRAY['ParkingMovementID bigserial PRI
 CALL val.g6_table('val.ParkingLog', ARRAY['ParkingLogID bigserial PRIMARY KEY', 'ParkingTransID bigint', 'FieldChanged text',
   'OldValue int', 'NewValue int', 'Reason text', 'UserName text', 'LogDateTime timestamp DEFAULT clock_timestamp()']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveParkingMovements(TicketNumber text DEFAULT NULL, ParkingTransID text DEFAULT NULL,
-  PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.RetrieveParkingMovements(TicketNumber text = NULL, ParkingTransID text = NULL,
+  PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
   OPEN c FOR SELECT m.ParkingMovementID, m.ParkingTransID, p.TicketNumber, m.ParkedSpace, m.ParkedBy_EmployeeID, m.AreaID, m.Reason,
@@ -836,9 +836,9 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
-CREATE OR REPLACE FUNCTION val.AddParkingMovement(ParkingTransID bigint DEFAULT NULL, ParkedSpace text DEFAULT NULL,
-  ParkedBy_EmployeeID int DEFAULT NULL, AreaID int DEFAULT NULL, Reason text DEFAULT NULL, RowCount int DEFAULT NULL,
-  Identity int DEFAULT NULL, UserName text DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddParkingMovement(ParkingTransID bigint = NULL, ParkedSpace text = NULL,
+  ParkedBy_EmployeeID int = NULL, AreaID int = NULL, Reason text = NULL, RowCount int = NULL,
+  Identity int = NULL, UserName text = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
   INSERT INTO val.ParkingMovements (ParkingTransID, ParkedSpace, ParkedBy_EmployeeID, AreaID, Reason, UserName)
@@ -847,9 +847,9 @@ BEGIN
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddParkingMovement', SQLSTATE, SQLERRM);
 END $$;
 
-CREATE OR REPLACE FUNCTION val.AddParkingLog(ParkingTransID bigint DEFAULT NULL, FieldChanged text DEFAULT NULL,
-  OldValue int DEFAULT NULL, NewValue int DEFAULT NULL, Reason text DEFAULT NULL, UserName text DEFAULT NULL,
-  RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddParkingLog(ParkingTransID bigint = NULL, FieldChanged text = NULL,
+  OldValue int = NULL, NewValue int = NULL, Reason text = NULL, UserName text = NULL,
+  RowCount int = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 DECLARE id bigint;
 BEGIN
   INSERT INTO val.ParkingLog (ParkingTransID, FieldChanged, OldValue, NewValue, Reason, UserName)
@@ -863,9 +863,9 @@ END $$;
 CALL val.g6_table('val.ParkingPagers', ARRAY['ParkingTransID bigint PRIMARY KEY', 'RequestDateTime timestamp',
   'DeliveryDateTime timestamp', 'PageDateTime timestamp', 'PagerNumber text', 'PropertyID int DEFAULT 1']);
 
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteParkingPager(ParkingTransID bigint DEFAULT NULL, RequestDateTime timestamp DEFAULT NULL,
-  DeliveryDateTime timestamp DEFAULT NULL, PageDateTime timestamp DEFAULT NULL, PagerNumber text DEFAULT NULL,
-  PropertyID int DEFAULT NULL, Action int DEFAULT NULL, RowCount int DEFAULT NULL) RETURNS SETOF val.g6_status
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteParkingPager(ParkingTransID bigint = NULL, RequestDateTime timestamp = NULL,
+  DeliveryDateTime timestamp = NULL, PageDateTime timestamp = NULL, PagerNumber text = NULL,
+  PropertyID int = NULL, Action int = NULL, RowCount int = NULL) RETURNS SETOF val.g6_status
 LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0;
@@ -887,8 +887,8 @@ BEGIN
 EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteParkingPager', SQLSTATE, SQLERRM);
 END $$;
 
-CREATE OR REPLACE FUNCTION val.RetrieveParkingPager(DeviceID int DEFAULT NULL, ParkingTransID bigint DEFAULT NULL,
-  PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.RetrieveParkingPager(DeviceID int = NULL, ParkingTransID bigint = NULL,
+  PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
   OPEN c FOR SELECT g.ParkingTransID, g.RequestDateTime, g.DeliveryDateTime, g.PageDateTime, g.PagerNumber FROM val.ParkingPagers g
@@ -905,9 +905,9 @@ CALL val.g6_table('syst.ParkingPlayerCardUsage', ARRAY['ParkingPlayerCardUsageID
   'ParkingTransID bigint', 'ArrivalOrRequest text', 'ArrivalOrRequestDatetime text', 'TicketNumber text',
   'PropertyID int DEFAULT 1', 'CreatedDateTime timestamp DEFAULT clock_timestamp()']);
 
-CREATE OR REPLACE FUNCTION syst.AddParkingPlayerCardUsageAndRetrieve(PlayerCard text DEFAULT NULL, ParkingTransID bigint DEFAULT NULL,
-  ArrivalOrRequest text DEFAULT NULL, ArrivalOrRequestDatetime text DEFAULT NULL, TicketNumber text DEFAULT NULL,
-  PropertyID int DEFAULT NULL, RowCount int DEFAULT NULL, Identity int DEFAULT NULL, SendAlert boolean DEFAULT NULL)
+CREATE OR REPLACE FUNCTION syst.AddParkingPlayerCardUsageAndRetrieve(PlayerCard text = NULL, ParkingTransID bigint = NULL,
+  ArrivalOrRequest text = NULL, ArrivalOrRequestDatetime text = NULL, TicketNumber text = NULL,
+  PropertyID int = NULL, RowCount int = NULL, Identity int = NULL, SendAlert boolean = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE c0 refcursor; c1 refcursor; c2 refcursor; c3 refcursor; id bigint; al syst.Alerts; since timestamp; uses int;
@@ -947,8 +947,8 @@ END $$;
 CALL val.g6_table('res.ReservationTypes', ARRAY['ReservationTypeID bigserial PRIMARY KEY', 'ReservationTypeDesc text',
   'ReservationPrefix text', 'ServiceVendorID int']);
 
-CREATE OR REPLACE FUNCTION res.RetrieveReservationType(ReservationTypeID bigint DEFAULT NULL, ReservationPrefix text DEFAULT NULL,
-  ServiceVendorID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION res.RetrieveReservationType(ReservationTypeID bigint = NULL, ReservationPrefix text = NULL,
+  ServiceVendorID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
   OPEN c FOR SELECT t.ReservationTypeID, t.ReservationTypeDesc, t.ReservationPrefix, t.ServiceVendorID FROM res.ReservationTypes t
@@ -968,8 +968,8 @@ CALL val.g6_table('res.Reservations', ARRAY['ReservationID bigserial PRIMARY KEY
   'VehicleID bigint', 'Status text', 'ParkingTransID bigint', 'IsSynced boolean DEFAULT false', 'SyncDateTime timestamp',
   'PropertyID int DEFAULT 1', 'UserName text']);
 
-CREATE OR REPLACE FUNCTION res.RetrieveReservations(ReservationID bigint DEFAULT NULL, ReservationNumber text DEFAULT NULL,
-  Barcode text DEFAULT NULL, MasterReservationID bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION res.RetrieveReservations(ReservationID bigint = NULL, ReservationNumber text = NULL,
+  Barcode text = NULL, MasterReservationID bigint = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
   OPEN c FOR SELECT * FROM res.Reservations r WHERE ($1 IS NULL OR r.ReservationID = $1) AND ($2 IS NULL OR r.ReservationNumber = $2)
@@ -977,7 +977,7 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
-CREATE OR REPLACE FUNCTION res.RetrieveReservationsByLotID(LotID text DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION res.RetrieveReservationsByLotID(LotID text = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
   OPEN c FOR SELECT * FROM res.Reservations r WHERE r.LotID = $1 ORDER BY r.ReservationID;
@@ -987,20 +987,20 @@ END $$;
 -- Called by both DAL variants: the fields only one of them sends keep their stored value on edit
 -- when left off. A reservation number already on file answers ErrorNumber 100. The identity goes
 -- back as text (@Identity is NVarChar(36)).
-CREATE OR REPLACE FUNCTION res.AddUpdateOrDeleteReservations(ReservationID bigint DEFAULT NULL, ReservationNumber text DEFAULT NULL,
-  ReservationDate timestamp DEFAULT NULL, BookedDateTime timestamp DEFAULT NULL, CustomerFirstName text DEFAULT NULL,
-  CustomerLastName text DEFAULT NULL, CustomerTitle text DEFAULT NULL, License text DEFAULT NULL,
-  LicenseStateAbbrev text DEFAULT NULL, MakeID int DEFAULT NULL, ModelID int DEFAULT NULL, ColorID int DEFAULT NULL,
-  SpecialRateID int DEFAULT NULL, ReturnDate timestamp DEFAULT NULL, IsPrePaid boolean DEFAULT NULL,
-  PrePaidAmount numeric DEFAULT NULL, CCNumber text DEFAULT NULL, CCExpDate text DEFAULT NULL,
-  CustomerEmailAddress text DEFAULT NULL, Airline text DEFAULT NULL, FlightNumber text DEFAULT NULL,
-  FrequentFlyerNumber text DEFAULT NULL, FrequentFlyerFirstName text DEFAULT NULL, FrequentFlyerLastName text DEFAULT NULL,
-  LotID text DEFAULT NULL, MasterDriverID bigint DEFAULT NULL, MasterVehicleID bigint DEFAULT NULL, BarCode text DEFAULT NULL,
-  AirlineDeparture text DEFAULT NULL, FlightNumberDeparture text DEFAULT NULL, CompanyID bigint DEFAULT NULL,
-  CompanyName text DEFAULT NULL, ArrivalDateTime timestamp DEFAULT NULL, CCToken text DEFAULT NULL,
-  MasterCompanyID bigint DEFAULT NULL, MasterReservationID bigint DEFAULT NULL, DriverID bigint DEFAULT NULL,
-  VehicleID bigint DEFAULT NULL, Status text DEFAULT NULL, ParkingTransID bigint DEFAULT NULL, PropertyID int DEFAULT NULL,
-  Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity text DEFAULT NULL, UserName text DEFAULT NULL)
+CREATE OR REPLACE FUNCTION res.AddUpdateOrDeleteReservations(ReservationID bigint = NULL, ReservationNumber text = NULL,
+  ReservationDate timestamp = NULL, BookedDateTime timestamp = NULL, CustomerFirstName text = NULL,
+  CustomerLastName text = NULL, CustomerTitle text = NULL, License text = NULL,
+  LicenseStateAbbrev text = NULL, MakeID int = NULL, ModelID int = NULL, ColorID int = NULL,
+  SpecialRateID int = NULL, ReturnDate timestamp = NULL, IsPrePaid boolean = NULL,
+  PrePaidAmount numeric = NULL, CCNumber text = NULL, CCExpDate text = NULL,
+  CustomerEmailAddress text = NULL, Airline text = NULL, FlightNumber text = NULL,
+  FrequentFlyerNumber text = NULL, FrequentFlyerFirstName text = NULL, FrequentFlyerLastName text = NULL,
+  LotID text = NULL, MasterDriverID bigint = NULL, MasterVehicleID bigint = NULL, BarCode text = NULL,
+  AirlineDeparture text = NULL, FlightNumberDeparture text = NULL, CompanyID bigint = NULL,
+  CompanyName text = NULL, ArrivalDateTime timestamp = NULL, CCToken text = NULL,
+  MasterCompanyID bigint = NULL, MasterReservationID bigint = NULL, DriverID bigint = NULL,
+  VehicleID bigint = NULL, Status text = NULL, ParkingTransID bigint = NULL, PropertyID int = NULL,
+  Action int = NULL, RowCount int = NULL, Identity text = NULL, UserName text = NULL)
 RETURNS SETOF val.g6_status_text LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint; s val.g6_status;
@@ -1056,7 +1056,7 @@ BEGIN
 END $$;
 
 -- Marks the reservation as synchronised (an edit clears the mark).
-CREATE OR REPLACE FUNCTION res.UpdateReservationsWithSync(ReservationID bigint DEFAULT NULL) RETURNS SETOF val.g6_status
+CREATE OR REPLACE FUNCTION res.UpdateReservationsWithSync(ReservationID bigint = NULL) RETURNS SETOF val.g6_status
 LANGUAGE sql AS $$
   WITH u AS (UPDATE res.Reservations r SET IsSynced = true, SyncDateTime = now() WHERE r.ReservationID = $1 RETURNING 1)
   SELECT (val.g6_ok(count(*))).* FROM u $$;
@@ -1071,7 +1071,7 @@ CREATE OR REPLACE VIEW prk.g6_RetrievalTimes AS
     extract(epoch FROM p.DeliveryDateTime - p.RetrievalDateTime) / 60 AS DeliveryMinutes
   FROM prk.ParkingTransactions p WHERE p.RequestDateTime IS NOT NULL AND p.RetrievalDateTime IS NOT NULL;
 
-CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalTime(PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalTime(PropertyID int = NULL)
 RETURNS TABLE (AverageMinutes numeric, NumberOfRecords int) LANGUAGE sql AS $$
   SELECT round(avg(t.RetrievalMinutes), 2), count(*)::int FROM prk.g6_RetrievalTimes t WHERE $1 IS NULL OR t.PropertyID = $1 $$;
 
@@ -1081,12 +1081,12 @@ RETURNS TABLE (LocationID int, Minutes numeric) LANGUAGE sql AS $$
   WHERE ($3 IS NULL OR t.PropertyID = $3) AND (NOT $2 OR t.DeliveryMinutes IS NOT NULL)
   ORDER BY t.RequestDateTime DESC, t.ParkingTransID DESC LIMIT GREATEST(COALESCE($1, 10), 1) $$;
 
-CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalDeliveryTime(Records int DEFAULT NULL, RetrievalOrDelivery boolean DEFAULT NULL,
-  PropertyID int DEFAULT NULL) RETURNS TABLE (AverageMinutes numeric, NumberOfRecords int) LANGUAGE sql AS $$
+CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalDeliveryTime(Records int = NULL, RetrievalOrDelivery boolean = NULL,
+  PropertyID int = NULL) RETURNS TABLE (AverageMinutes numeric, NumberOfRecords int) LANGUAGE sql AS $$
   SELECT round(avg(l.Minutes), 2), count(*)::int FROM prk.g6_lastrecords($1, COALESCE($2, false), $3) l $$;
 
-CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalDeliveryTimeByLocation(Records int DEFAULT NULL,
-  RetrievalOrDelivery boolean DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION prk.GetAverageRetrievalDeliveryTimeByLocation(Records int = NULL,
+  RetrievalOrDelivery boolean = NULL, PropertyID int = NULL)
 RETURNS TABLE (LocationID int, AverageMinutes numeric, NumberOfRecords int) LANGUAGE sql AS $$
   SELECT l.LocationID, round(avg(l.Minutes), 2), count(*)::int FROM prk.g6_lastrecords($1, COALESCE($2, false), $3) l
   GROUP BY l.LocationID ORDER BY l.LocationID $$;
@@ -1107,7 +1107,7 @@ CALL val.g6_table('val.SharedAccounts', ARRAY['SharedAccountID serial PRIMARY KE
   'Email text', 'AccessTimeZoneID int', 'MaximumConcurrentVehiclesOnProperty int', 'DoNotUseTimeZone boolean DEFAULT false',
   'PropertyID int DEFAULT 1', 'UserName text']);
 
-CREATE OR REPLACE FUNCTION val.RetrieveSharedAccounts(SharedAccountID int DEFAULT NULL, PropertyID int DEFAULT NULL)
+CREATE OR REPLACE FUNCTION val.RetrieveSharedAccounts(SharedAccountID int = NULL, PropertyID int = NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
@@ -1119,12 +1119,12 @@ BEGIN
 END $$;
 
 -- A description left off keeps the stored one on edit.
-CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteSharedAccounts(SharedAccountID int DEFAULT NULL, SharedAccountDesc text DEFAULT NULL,
-  FirstName text DEFAULT NULL, LastName text DEFAULT NULL, Address1 text DEFAULT NULL, Address2 text DEFAULT NULL,
-  City text DEFAULT NULL, StateAbbrev text DEFAULT NULL, ZipCode text DEFAULT NULL, Phone text DEFAULT NULL,
-  Email text DEFAULT NULL, AccessTimeZoneID int DEFAULT NULL, MaximumConcurrentVehiclesOnProperty int DEFAULT NULL,
-  DoNotUseTimeZone boolean DEFAULT NULL, PropertyID int DEFAULT NULL, Action int DEFAULT NULL, RowCount int DEFAULT NULL,
-  Identity int DEFAULT NULL, UserName text DEFAULT NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
+CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteSharedAccounts(SharedAccountID int = NULL, SharedAccountDesc text = NULL,
+  FirstName text = NULL, LastName text = NULL, Address1 text = NULL, Address2 text = NULL,
+  City text = NULL, StateAbbrev text = NULL, ZipCode text = NULL, Phone text = NULL,
+  Email text = NULL, AccessTimeZoneID int = NULL, MaximumConcurrentVehiclesOnProperty int = NULL,
+  DoNotUseTimeZone boolean = NULL, PropertyID int = NULL, Action int = NULL, RowCount int = NULL,
+  Identity int = NULL, UserName text = NULL) RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
