@@ -4,7 +4,9 @@
 ''' </summary>
 Public Class CashMachineActivity
 
+    Public Property ActivityDateTime As DateTime
     Public Property CashMachineActivityDescription As String
+    Public Property CashMachineActivityID As Integer
     Public Property CashMachineActivityTypeID As Integer
     Public Property DeviceID As Integer
 

@@ -1,2 +1,14 @@
+''' <summary>
+''' A valet waiting in an area to bring cars out as the DAL reads it; ConnectionHelper.ConvertToList fills
+''' each property from the result column of the same name.
+''' </summary>
 Public Class FrontingEmployee
+
+    Public Property AreaID As Integer
+    Public Property Balance As Integer
+    Public Property EmployeeID As Integer
+    Public Property EmployeeName As String
+    Public Property IsOnBreak As Boolean
+    Public Property QueuePosition As Integer
+
 End Class

@@ -44,7 +44,7 @@ Public Class FrequentParkerDAL
                 cmdToExecute.Parameters.Add(New SqlParameter("@FrequentParkerActivityID", SqlDbType.BigInt)).Value = DBHelper.CheckSqlBigInt(FrequentParker.FrequentParkerActivityID)
                 If Not String.IsNullOrEmpty(FrequentParker.MasterDriverID) Then cmdToExecute.Parameters.Add(New SqlParameter("@MasterDriverID", SqlDbType.BigInt)).Value = FrequentParker.MasterDriverID
                 If Not String.IsNullOrEmpty(FrequentParker.MasterVehicleID) Then cmdToExecute.Parameters.Add(New SqlParameter("@MasterVehicleID", SqlDbType.BigInt)).Value = FrequentParker.MasterVehicleID
-                If Not String.IsNullOrEmpty(FrequentParker.CheckIn_DateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@CheckInDateTime", SqlDbType.DateTime)).Value = FrequentParker.CheckIn_DateTime
+                If Not String.IsNullOrEmpty(FrequentParker.CheckIn_DateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@CheckIn_DateTime", SqlDbType.DateTime)).Value = FrequentParker.CheckIn_DateTime
                 If Not String.IsNullOrEmpty(FrequentParker.PaidDateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.DateTime)).Value = FrequentParker.PaidDateTime
                 If Not String.IsNullOrEmpty(FrequentParker.LotId) Then cmdToExecute.Parameters.Add(New SqlParameter("@LotID", SqlDbType.NVarChar)).Value = FrequentParker.LotId
                 If Not String.IsNullOrEmpty(FrequentParker.Points) Then cmdToExecute.Parameters.Add(New SqlParameter("@Points", SqlDbType.Int)).Value = FrequentParker.Points
@@ -162,7 +162,7 @@ Public Class FrequentParkerDAL
                 cmdToExecute.Parameters.Add(New SqlParameter("@FrequentParkerActivityID", SqlDbType.BigInt)).Value = DBHelper.CheckSqlBigInt(FrequentParker.FrequentParkerActivityID)
                 If Not String.IsNullOrEmpty(FrequentParker.MasterDriverID) Then cmdToExecute.Parameters.Add(New SqlParameter("@MasterDriverID", SqlDbType.BigInt)).Value = FrequentParker.MasterDriverID
                 If Not String.IsNullOrEmpty(FrequentParker.MasterVehicleID) Then cmdToExecute.Parameters.Add(New SqlParameter("@MasterVehicleID", SqlDbType.BigInt)).Value = FrequentParker.MasterVehicleID
-                If Not String.IsNullOrEmpty(FrequentParker.CheckIn_DateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@CheckInDateTime", SqlDbType.DateTime)).Value = FrequentParker.CheckIn_DateTime
+                If Not String.IsNullOrEmpty(FrequentParker.CheckIn_DateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@CheckIn_DateTime", SqlDbType.DateTime)).Value = FrequentParker.CheckIn_DateTime
                 If Not String.IsNullOrEmpty(FrequentParker.PaidDateTime) Then cmdToExecute.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.DateTime)).Value = FrequentParker.PaidDateTime
                 If Not String.IsNullOrEmpty(FrequentParker.LotId) Then cmdToExecute.Parameters.Add(New SqlParameter("@LotID", SqlDbType.NVarChar)).Value = FrequentParker.LotId
                 If Not String.IsNullOrEmpty(FrequentParker.Points) Then cmdToExecute.Parameters.Add(New SqlParameter("@Points", SqlDbType.Int)).Value = FrequentParker.Points
