@@ -624,3 +624,11 @@ BEGIN
   RETURN QUERY SELECT * FROM prk.g3_ok(rc, id);
 EXCEPTION WHEN OTHERS THEN RETURN QUERY SELECT * FROM prk.g3_err('AddUpdateOrDeleteGuestTypes', SQLSTATE, SQLERRM);
 END $$;
+
+-- The tax lines of a payment (read by TaxesDAL)
+CREATE OR REPLACE FUNCTION prk.RetrieveCash_taxes(TransactionID bigint DEFAULT NULL) RETURNS SETOF prk.Cash_Taxes LANGUAGE sql AS $$
+  SELECT * FROM prk.Cash_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
+CREATE OR REPLACE FUNCTION prk.RetrieveComp_taxes(TransactionID bigint DEFAULT NULL) RETURNS SETOF prk.Comp_Taxes LANGUAGE sql AS $$
+  SELECT * FROM prk.Comp_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
+CREATE OR REPLACE FUNCTION prk.RetrieveEftpos_taxes(TransactionID bigint DEFAULT NULL) RETURNS SETOF prk.Eftpos_Taxes LANGUAGE sql AS $$
+  SELECT * FROM prk.Eftpos_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
