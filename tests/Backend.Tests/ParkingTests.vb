@@ -472,6 +472,397 @@ Public Class ParkingTests
         Assert.Null(dal.RetrieveGuestType(g.GuestTypeID, Cs))
     End Sub
 
+    ' J3.21
+    <Fact>
+    Public Sub TicketRequests_IssueTheRangeInTurn_ThenMinus110_AndAreMarkedGenerated()
+        Dim g As New GuestType With {.GuestTypeDesc = "Kiosk " & U, .SystemGuestTypeID = 1, .TicketPrefix = "T" & U, .TicketStart = "0098", .TicketEnd = "0099"}
+        Dim errorId As Integer
+        Assert.True(New GuestTypesDAL().AddUpdateOrDeleteGuestType(g, 1, "tester", errorId))
+        Dim dal As New GuestTypesDAL()
+        Dim device = NewId(), ticket As String = Nothing, first As Long, second As Long
+        Assert.True(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, "tester", errorId, first))
+        Assert.Equal("T" & U & "0098", ticket)
+        Assert.True(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, "tester", errorId, second, Cs))
+        Assert.Equal("T" & U & "0099", ticket)
+        Assert.True(second > first)
+        Assert.False(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, "tester", errorId, second))
+        Assert.Equal(-110, errorId)
+
+        Assert.True(dal.AddGenerateTicketRequest_Generate())
+        Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM prk.GenerateTicketRequests WHERE NOT IsGenerated AND DeviceID = " & device)))
+        Using conn As New SqlConnection(Cs)
+            Assert.True(dal.AddGenerateTicketRequest_Generate("", conn))
+        End Using
+    End Sub
+
+    ' J3.22
+    <Fact>
+    Public Sub HotelInterfaceLog_Pending_Answered_ByTransaction_AndStatusEntry()
+        Dim dal As New HotelInterfaceDAL()
+        Dim hotel = NewId()
+        Dim t As New HotelInterfaceBatchTransaction With {.HotelID = hotel, .Message = "CHECKIN " & U, .MessageReceivedDateTime = New DateTime(2031, 1, 1, 9, 0, 0), .Port = 5001}
+        Assert.True(dal.AddUpdateOrDeleteHotelInterfaceBatchTransaction(t, Enums.ActionType.Add))
+        Assert.Equal(t.TransactionID, Assert.Single(dal.RetrieveHotelInterfaceBatchTransactions(1, hotel)).TransactionID)
+        t.Response = "ACK"
+        t.ResponseDateTime = New DateTime(2031, 1, 1, 9, 0, 5)
+        Using conn As New SqlConnection(Cs)
+            Assert.True(dal.AddUpdateOrDeleteHotelInterfaceBatchTransaction(t, Enums.ActionType.Update, conn))
+        End Using
+        Assert.Empty(dal.RetrieveHotelInterfaceBatchTransactions(1, hotel))
+        Assert.Equal("ACK", Assert.Single(dal.RetrieveHotelInterfaceBatchTransactions(0, hotel)).Response)
+        Assert.Equal("CHECKIN " & U, Assert.Single(dal.RetrieveHotelInterfaceBatchTransactions(2, 0, t.TransactionID, Cs)).Message)
+        Assert.True(dal.AddUpdateOrDeleteHotelInterfaceBatchTransaction(t, Enums.ActionType.Delete))
+        Assert.Empty(dal.RetrieveHotelInterfaceBatchTransactions(0, hotel))
+
+        Assert.True(dal.AddInterfaceStatus("Interface up " & U))
+        Using conn As New SqlConnection(Cs)
+            Assert.True(dal.AddInterfaceStatus("Interface down " & U, conn))
+        End Using
+        Assert.Equal(2L, CLng(Sql(String.Format("SELECT count(*) FROM htl.InterfaceStatus WHERE ResultText LIKE '% {0}'", U))))
+    End Sub
+
+    ' J3.23
+    <Fact>
+    Public Sub Hotels_Add_Read_Update_Delete()
+        Dim dal As New HotelsDAL()
+        Dim h As New Hotel With {.HotelDesc = "Inn " & U, .InterfaceType = "FIAS", .HotelIPAddress = "10.0.0.5", .HotelPort = "5010", .InterfacePort = 0}
+        Assert.True(dal.AddUpdateOrDeleteHotel(h, 1))
+        Assert.True(h.HotelID > 0)
+        Dim back = Assert.Single(dal.RetrieveHotels(h.HotelID, Cs))
+        Assert.Equal("FIAS", back.InterfaceType)
+        Assert.Equal(0, back.InterfacePort)
+        h.InterfacePort = 6020
+        h.ArrivalListURL = "http://arrivals/" & U
+        Assert.True(dal.AddUpdateOrDeleteHotel(h, 2, 0, Cs))
+        Assert.Equal(6020, dal.RetrieveHotels(h.HotelID)(0).InterfacePort)
+        Assert.Contains(dal.RetrieveHotels(), Function(x) x.ArrivalListURL = "http://arrivals/" & U)
+        Assert.True(dal.AddUpdateOrDeleteHotel(h, 3))
+        Assert.Empty(dal.RetrieveHotels(h.HotelID))
+    End Sub
+
+    ' J3.24, J3.28, J3.33
+    <Fact>
+    Public Sub KronosRows_Members_AndTextFilePlayers_AreRead()
+        Sql(String.Format("INSERT INTO prk.KronosPunches (EmployeeNumber, PunchDateTime, PunchType, PayCode) VALUES " &
+            "('K{0}', '2031-09-09 07:58', 'IN', 'REG'), ('K{0}', '2031-09-09 16:02', 'OUT', 'REG'), ('K{0}', '2031-09-10 08:00', 'IN', 'REG')", U))
+        Dim kronos = New KronosDAL().RetrieveKronosFileRecords("2031-09-09").Where(Function(k) k.EmployeeNumber = "K" & U).ToList()
+        Assert.Equal({"07:58", "16:02"}, kronos.Select(Function(k) k.PunchTime))
+        Using conn As New SqlConnection(Cs)
+            Assert.Single(New KronosDAL().RetrieveKronosFileRecords("2031-09-10", conn).Where(Function(k) k.EmployeeNumber = "K" & U))
+        End Using
+        Assert.Equal(2, New KronosDAL().RetrieveKronosFileRecords("2031-09-09", Nothing, Cs).Where(Function(k) k.EmployeeNumber = "K" & U).Count())
+
+        Sql(String.Format("INSERT INTO prk.MemberRecords (MemberNumber, FirstName, LastName, MemberLevel) VALUES ('N{0}', 'Ann', 'Lee', 'Gold')", U))
+        Assert.Equal("Gold", New MemberDAL().RetrieveMemberRecords().Single(Function(m) m.MemberNumber = "N" & U).MemberLevel)
+        Using conn As New SqlConnection(Cs)
+            Assert.Contains(New MemberDAL().RetrieveMemberRecords(conn), Function(m) m.MemberNumber = "N" & U)
+        End Using
+        Assert.Contains(New MemberDAL().RetrieveMemberRecords(Nothing, Cs), Function(m) m.LastName = "Lee")
+
+        Sql(String.Format("INSERT INTO prk.PlayersFromTextFile (PlayerCard, FirstName, LastName, Tier) VALUES ('X{0}', 'Bo', 'Ng', 'Gold')", U))
+        Assert.Equal("Ng", New PlayerCardTextDAL().RetrievePlayersFromTextFile().Single(Function(p) p.PlayerCard = "X" & U).LastName)
+    End Sub
+
+    ' J3.25
+    <Fact>
+    Public Sub States_Add_ReadByIdAndAbbreviation_ValidatePlates_Duplicates_Delete()
+        Dim dal As New LicensePlatesDAL()
+        Dim abbrev = U.Substring(0, 5).ToUpper()
+        Dim st As New State With {.StateDesc = "State " & U, .StateAbbrev = abbrev, .OrderBy = "1"}
+        Assert.True(dal.AddUpdateOrDeleteState(st, 1, User()))
+        Assert.Equal("State " & U, Assert.Single(dal.RetrieveStates(st.StateID)).StateDesc)
+        Assert.Equal(st.StateID, dal.RetrieveStateByAbbrev(abbrev, Cs).StateID)
+        Assert.True(dal.IsValidLicensePlate("ABC.123", abbrev))
+        Assert.False(dal.IsValidLicensePlate("AB-123", abbrev))
+        Assert.False(dal.IsValidLicensePlate("ABC123", "Q" & U.Substring(4, 4)))
+
+        Dim errNo As Integer, errMsg As String = ""
+        Assert.False(dal.AddUpdateOrDeleteState(New State With {.StateDesc = "Other " & U, .StateAbbrev = abbrev}, 1, User(), errNo, errMsg))
+        Assert.Equal(2601, errNo)
+        Assert.Equal("This State Abbreviation already exists", errMsg)
+        Assert.False(dal.AddUpdateOrDeleteState(New State With {.StateDesc = "State " & U, .StateAbbrev = "Z" & abbrev.Substring(1)}, 1, User(), errNo, errMsg))
+        Assert.Equal(2627, errNo)
+        Assert.Equal("This State already exists", errMsg)
+
+        st.StateDesc = "Renamed " & U
+        Assert.True(dal.AddUpdateOrDeleteState(st, 2, User()))
+        Assert.Equal("Renamed " & U, dal.RetrieveStateByAbbrev(abbrev).StateDesc)
+        Assert.True(dal.AddUpdateOrDeleteState(st, 3, User()))
+        Assert.Null(dal.RetrieveStateByAbbrev(abbrev))
+    End Sub
+
+    ' J3.26
+    <Fact>
+    Public Sub Locations_Add_ReadOneOrAll_Update_Delete()
+        Dim dal As New LocationsDAL()
+        Dim l As New Location With {.LocationDesc = "Lobby " & U, .LocationCode = "L" & U.Substring(0, 3), .LocationColor = "#fff", .HotelID = -1, .GroupArea = 2}
+        Assert.True(dal.AddUpdateOrDeleteLocation(l, 1, "tester"))
+        Assert.Equal(2, Assert.Single(dal.RetrieveLocations(l.LocationID)).GroupArea)
+        Assert.Contains(dal.RetrieveAllLocations(Cs), Function(x) x.LocationID = l.LocationID)
+        l.LocationPrinter = "P1"
+        Assert.True(dal.AddUpdateOrDeleteLocation(l, 2, "tester"))
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal("P1", Assert.Single(dal.RetrieveLocations(l.LocationID, "", conn)).LocationPrinter)
+        End Using
+        Assert.True(dal.AddUpdateOrDeleteLocation(l, 3, "tester"))
+        Assert.Empty(dal.RetrieveLocations(l.LocationID, Cs))
+    End Sub
+
+    ' J3.27
+    <Fact>
+    Public Sub ManagersEventLog_IsRecorded()
+        Dim emp = NewId()
+        Assert.True(New ManagersLogEventDAL().AddManagersEventLog(3, emp, "M" & U, "Key handed over"))
+        Using conn As New SqlConnection(Cs)
+            Assert.True(New ManagersLogEventDAL().AddManagersEventLog(4, emp, "M" & U, "Key returned", conn))
+        End Using
+        Assert.Equal("3,4", CStr(Sql("SELECT string_agg(EventTypeID::text, ',' ORDER BY EventTypeID) FROM prk.ManagersEventLog WHERE EventEmployeeID = " & emp)))
+    End Sub
+
+    ' J3.29
+    <Fact>
+    Public Sub MobilePayments_Add_Lookups_Taxes_Prepaid_Update_Delete()
+        Dim dal As New MobilePaymentTransactionDAL()
+        Dim ptid = NewId(), ticket = "W" & U, last4 = CStr(NewId() Mod 10000).PadLeft(4, "0"c)
+        Dim paid = New DateTime(2031, 2, 6, 13, 0, 0)
+        Dim tx As New MobilePaymentTransaction With {.TransactionType = "S", .Comment = "app", .Amount = 8D, .ConvenienceFee = 0.5, .Approval = "OK",
+            .StatusCode = "A", .TransactionDateTime = paid, .ParkingTransID = CStr(ptid), .MobilePaymentTypeID = "1", .CustomerName = "Kim",
+            .TicketNumber = ticket, .TransactionNumber = "MP" & U, .CardType = "VISA", .ExpirationDate = "1231", .CardLast4Numbers = last4,
+            .ReferenceNumber = "R", .TipAmount = 1.5, .LocationID = 1}
+        Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 1, User()))
+        Assert.True(tx.TransactionID > 0)
+        Assert.Equal(7, Assert.Single(dal.RetrieveMobilePaymentTransactionByParkingTransID(ptid)).UserID)
+        Assert.Equal(tx.TransactionID, dal.RetrieveMobilePaymentTransactionByTransactionNumber("MP" & U, Cs).TransactionID)
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal(0.5, Assert.Single(dal.RetrieveMobilePaymentTransactionByTicketNumber(ticket, "", conn)).ConvenienceFee)
+        End Using
+        Assert.Contains(dal.RetrieveMobilePaymentTransactionByLast4Numbers(last4, Cs), Function(m) m.TransactionID = tx.TransactionID)
+        Assert.True(dal.UpdateMobilePaymentTaxes(tx.TransactionID, New List(Of TicketTaxesInformation) From {
+            New TicketTaxesInformation With {.TaxID = 5, .Amount = 0.4D, .ApplyOrder = 1}}, Cs))
+        Assert.Equal(0.4D, Assert.Single(New TaxesDAL().RetrieveMobilePaymentTaxes(tx.TransactionID)).Amount)
+        Assert.Equal(8D, dal.GetPrepaidMobilePaymentAmount(ticket, paid, Cs))
+
+        tx.Amount = 9D
+        Using conn As New SqlConnection(Cs)
+            Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 2, User(), conn))
+            Assert.Equal(9D, dal.GetPrepaidMobilePaymentAmount(ticket, paid, "", conn))
+        End Using
+        Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 3, User(), Nothing, Cs))
+        Assert.Empty(dal.RetrieveMobilePaymentTransactionByTicketNumber(ticket))
+    End Sub
+
+    ' J3.30
+    <Fact>
+    Public Sub GateOpenings_Add_ReadByIdAndDevice_Update_Delete()
+        Dim dal As New OpenGateDAL()
+        Dim device = NewId()
+        Dim o As New OpenGate With {.DeviceID = device, .COMPort = 3, .OpenGateDateTime = New DateTime(2031, 3, 3, 3, 3, 0), .IsGateOpen = True, .EmployeeID = 12}
+        Assert.True(dal.AddUpdateOrDeleteOpenGate(o, ActionType.Insert, "tester"))
+        Assert.Equal(3, Assert.Single(dal.RetrieveOpenGate(o.OpenGateID)).COMPort)
+        o.IsGateOpen = False
+        Assert.True(dal.AddUpdateOrDeleteOpenGate(o, ActionType.Update, "tester"))
+        Assert.False(Assert.Single(dal.RetrieveOpenGate(-1, device)).IsGateOpen)
+        Assert.True(dal.AddUpdateOrDeleteOpenGate(o, ActionType.Delete, "tester"))
+        Assert.Empty(dal.RetrieveOpenGate(-1, device))
+    End Sub
+
+    ' J3.31
+    <Fact>
+    Public Sub Parties_Add_GetListAvailable_DuplicateNameGives1030_Delete()
+        Dim dal As New PartiesDAL()
+        Dim p As New Party With {.PartyDesc = "Gala " & U, .Size = 40, .RateID = 2, .StartDateTime = "2031-08-01 18:00", .EndDateTime = "2031-08-01 23:00",
+            .Notes = "VIP", .HostedAmount = 150D}
+        Dim errorId As Integer
+        Assert.True(dal.AddUpdateOrDeleteParties(p, enumAction.Add, "tester", errorId))
+        Assert.Equal(150D, dal.RetrieveParty(p.PartyID).HostedAmount)
+        Assert.Equal(40, dal.RetrieveParty(p.PartyID, Cs).Size)
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal("VIP", dal.RetrieveParty(p.PartyID, "", conn).Notes)
+        End Using
+        Assert.Contains(dal.RetrieveParties(), Function(x) x.PartyID = p.PartyID)
+        Assert.Contains(dal.RetrieveAvailableParties(New DateTime(2031, 8, 1, 19, 0, 0)), Function(x) x.PartyID = p.PartyID)
+        Assert.DoesNotContain(dal.RetrieveAvailableParties(New DateTime(2031, 8, 2, 19, 0, 0)), Function(x) x.PartyID = p.PartyID)
+
+        Assert.False(dal.AddUpdateOrDeleteParties(New Party With {.PartyDesc = "Gala " & U, .StartDateTime = "2031-09-01", .EndDateTime = "2031-09-02"}, enumAction.Add, "tester", errorId))
+        Assert.Equal(1030, errorId)
+        Assert.True(dal.AddUpdateOrDeleteParties(p, enumAction.Delete, "tester", errorId))
+        Assert.Null(dal.RetrieveParty(p.PartyID))
+    End Sub
+
+    ' J3.32, J3.35
+    <Fact>
+    Public Sub PlayerCardEntries_CountTodaysVisits_AndTheTierAllowance()
+        Dim dal As New PlayerCardEntryDAL()
+        Dim card = "PC" & U, tier = "Gold" & U
+        Sql(String.Format("INSERT INTO prk.PlayerCardTiers (Tier, VisitsPerDay) VALUES ('{0}', 1)", tier))
+        Dim tiers As New PlayerCardTransactionDAL()
+        Assert.True(tiers.AllowToUsePlayerCardBasisOnTheTier(card, tier))
+
+        Dim e As New PlayerCardEntry With {.EntryEmployeeID = 4, .PlayerCard = card, .GuestName = "Lou", .EntryType = "V", .Direction = "IN", .LocationID = 1}
+        Assert.True(dal.AddUpdateOrDeletePlayerCardEntry(e, ActionType.Insert, "tester"))
+        Assert.Equal("Lou", Assert.Single(dal.RetrievePlayerCardEntry(e.PlayerCardEntryID)).GuestName)
+        Assert.Equal(1, dal.RetrieveNumberOfDailyVisits(card))
+        Assert.False(tiers.AllowToUsePlayerCardBasisOnTheTier(card, tier))
+        Assert.False(tiers.AllowToUsePlayerCardBasisOnTheTier(card, "None" & U))
+
+        Dim second As New PlayerCardEntry With {.EntryEmployeeID = 4, .PlayerCard = card, .EntryType = "V", .Direction = "IN", .LocationID = 1}
+        Assert.True(dal.AddUpdateOrDeletePlayerCardEntry(second, ActionType.Insert, "tester"))
+        Assert.Equal(2, dal.RetrieveNumberOfDailyVisits(card, "12:00 AM"))
+        second.GuestName = "Sam"
+        Assert.True(dal.AddUpdateOrDeletePlayerCardEntry(second, ActionType.Update, "tester"))
+        Assert.Equal("Sam", dal.RetrievePlayerCardEntry(second.PlayerCardEntryID)(0).GuestName)
+        Assert.True(dal.AddUpdateOrDeletePlayerCardEntry(second, ActionType.Delete, "tester"))
+        Assert.Equal(1, dal.RetrieveNumberOfDailyVisits(card))
+    End Sub
+
+    ' J3.34
+    <Fact>
+    Public Sub PlayerCardPayments_Add_Lookups_Taxes_Prepaid_Delete()
+        Dim dal As New PlayerCardTransactionDAL()
+        Dim ptid = NewId(), ticket = "Y" & U
+        Dim paid = New DateTime(2031, 2, 7, 14, 0, 0)
+        Dim tx As New PlayerCardTransaction With {.Notes = "n", .PlayerCard = "PC" & U, .PlayerCardLevel = "Gold", .DiscountID = 1, .Amount = 6D,
+            .ParkingTransID = CStr(ptid), .CustomerName = "Lou", .TicketNumber = ticket, .TransactionDateTime = paid, .PointsRedeemed = "60", .LocationID = 1}
+        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.AddValue, User()))
+        Assert.True(tx.TransactionID > 0)
+        Assert.Equal("60", Assert.Single(dal.RetrievePlayerCardTransactionByParkingTransID(ptid, Cs)).PointsRedeemed)
+        Assert.Equal(tx.TransactionID, Assert.Single(dal.RetrievePlayerCardTransactionByTicketNumber(ticket)).TransactionID)
+        Using conn As New SqlConnection(Cs)
+            Assert.Single(dal.RetrievePlayerCardTransactionByParkingTransIDUsingConn(ptid, conn))
+            Assert.Equal(6D, dal.GetPrepaidPlayerCardAmount(ticket, paid, "", conn))
+        End Using
+        Assert.True(dal.UpdatePlayerCardTaxes(tx.TransactionID, New List(Of TicketTaxesInformation) From {
+            New TicketTaxesInformation With {.TaxID = 6, .Amount = 0.3D, .ApplyOrder = 1}}))
+        Assert.Equal(6, Assert.Single(New TaxesDAL().RetrievePlayerCardTaxes(tx.TransactionID, Cs)).TaxID)
+        Assert.Equal(0D, dal.GetPrepaidPlayerCardAmount(ticket, paid.AddHours(-1), Cs))
+        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.DeleteValue, User()))
+        Assert.Empty(dal.RetrievePlayerCardTransactionByParkingTransID(ptid))
+    End Sub
+
+    ' J3.36, J3.39
+    <Fact>
+    Public Sub PlayerInterests_AndClaimTypes_Add_Read_Update_Delete()
+        Dim pi As New PlayerInterestDAL()
+        Dim i As New PlayerInterest With {.InterestNumber = "I" & U, .PlayerInterestDesc = "Slots", .TransientRateID = 1, .OvernightRateID = 2}
+        Assert.True(pi.AddUpdateOrDeletePlayerInterest(i, BaseObject.ActionType.AddValue, "tester"))
+        Assert.Equal("Slots", Assert.Single(pi.RetrievePlayerInterest(i.PlayerInterestID)).PlayerInterestDesc)
+        i.OvernightRateID = 3
+        Assert.True(pi.AddUpdateOrDeletePlayerInterest(i, BaseObject.ActionType.UpdateValue, "tester"))
+        Assert.Equal(3, pi.RetrievePlayerInterest().Single(Function(x) x.PlayerInterestID = i.PlayerInterestID).OvernightRateID)
+        Assert.True(pi.AddUpdateOrDeletePlayerInterest(i, BaseObject.ActionType.DeleteValue, "tester"))
+        Assert.Empty(pi.RetrievePlayerInterest(i.PlayerInterestID))
+
+        Dim tc As New TypeClaimsDAL()
+        Dim c As New TypeClaim With {.TypeClaimDesc = "Scratch " & U}
+        Assert.True(tc.AddUpdateOrDeleteTypeClaim(c, enumAction.Add, "tester"))
+        Assert.Equal("Scratch " & U, Assert.Single(tc.RetrieveTypeClaims(c.TypeClaimID)).TypeClaimDesc)
+        c.TypeClaimDesc = "Dent " & U
+        Assert.True(tc.AddUpdateOrDeleteTypeClaim(c, enumAction.Update, "tester"))
+        Assert.Contains(tc.RetrieveTypeClaims(), Function(x) x.TypeClaimDesc = "Dent " & U)
+        Assert.True(tc.AddUpdateOrDeleteTypeClaim(c, enumAction.Delete, "tester"))
+        Assert.Empty(tc.RetrieveTypeClaims(c.TypeClaimID))
+    End Sub
+
+    ' J3.37
+    <Fact>
+    Public Sub Taxes_Add_Read_Update_Delete_AndTheBracketAmount()
+        Dim dal As New TaxesDAL()
+        Dim t As New Tax With {.TaxDesc = "City " & U, .TaxRate = 7.5D, .IsPercentage = True, .TaxPerDay = True}
+        Assert.True(dal.AddUpdateOrDeleteTax(t, 1, "tester"))
+        Assert.True(Assert.Single(dal.RetreiveTaxes(t.TaxID)).IsPercentage)
+        t.TaxRate = 8.25D
+        Assert.True(dal.AddUpdateOrDeleteTax(t, 2, "tester"))
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal(8.25D, Assert.Single(dal.RetreiveTaxes(t.TaxID, conn)).TaxRate)
+        End Using
+        Assert.True(dal.AddUpdateOrDeleteTax(t, 3, "tester"))
+        Assert.Empty(dal.RetreiveTaxes(t.TaxID))
+
+        Dim rate = 1000D + NewId() Mod 100000
+        Sql(String.Format(Globalization.CultureInfo.InvariantCulture, "INSERT INTO prk.TaxBrackets VALUES ({0}, 0, 9.99, 0.5), ({0}, 10, 19.99, 1.25)", rate))
+        Assert.Equal(1.25D, dal.RetrieveTaxAmountFromBracket(rate, 12D))
+        Assert.Equal(0.5D, dal.RetrieveTaxAmountFromBracket(rate, 3D, Cs))
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal(0D, dal.RetrieveTaxAmountFromBracket(rate, 50D, "", conn))
+        End Using
+    End Sub
+
+    ' J3.38
+    <Fact>
+    Public Sub TicketAndPaymentTaxes_WrittenAndRead_AndPrepaidTaxesSummed()
+        Dim dal As New TaxesDAL()
+        Dim ptid As Long = NewId()
+        Dim taxes As New List(Of TicketTaxesInformation) From {
+            New TicketTaxesInformation With {.TaxID = 1, .Amount = 1.1D, .ApplyOrder = 1}, New TicketTaxesInformation With {.TaxID = 2, .Amount = 2.2D, .ApplyOrder = 2}}
+        Assert.True(dal.UpdateTicketTaxes(ptid, taxes))
+        Assert.Equal({1.1D, 2.2D}, dal.RetrieveTicketTaxes(ptid).Select(Function(x) x.Amount))
+        Using conn As New SqlConnection(Cs)
+            Assert.Equal(2, dal.RetrieveTicketTaxesUsingConn(ptid, conn).Count)
+        End Using
+        Assert.Equal(2, dal.RetrieveTicketTaxes(ptid, Cs).Count)
+
+        Dim ticket = "Q" & U, paid = New DateTime(2031, 4, 4, 10, 0, 0)
+        Dim cash As New CashTransaction With {.Amount = 5D, .StatusCode = "A", .TransactionDateTime = paid, .TicketNumber = ticket}
+        Assert.True(New CashTransactionDAL().AddUpdateOrDeleteCashTransaction(cash, 1, User()))
+        Assert.True(New CashTransactionDAL().UpdateCashTaxes(cash.TransactionID, taxes))
+        Dim comp As New CompTransaction With {.Amount = 3D, .StatusCode = "A", .TransactionDateTime = paid.AddHours(2), .TicketNumber = ticket}
+        Assert.True(New CompTransactionDAL().AddUpdateOrDeleteCompTransaction(comp, 1, User()))
+        Assert.True(New CompTransactionDAL().UpdateCompTaxes(comp.TransactionID, taxes.Take(1).ToList()))
+        Assert.Equal({2.2D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(3)).Select(Function(x) x.Amount))
+        Assert.Equal({1.1D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(1), Cs).Select(Function(x) x.Amount))
+
+        Dim tid = NewId()
+        Sql(String.Format("INSERT INTO prk.CreditCard_Taxes VALUES ({0}, 3, 0.7, 1); INSERT INTO htl.Posting_Taxes VALUES ({0}, 4, 0.9, 1)", tid))
+        Assert.Equal(0.7D, Assert.Single(dal.RetrieveCreditCardTaxes(tid)).Amount)
+        Assert.Equal(4, Assert.Single(dal.RetrievePostingTaxes(tid, Cs)).TaxID)
+    End Sub
+
+    ' J3.40
+    <Fact>
+    Public Sub Vehicles_MakesModelsColours_Validate_CheckAndAdd_Delete()
+        Dim dal As New VehiclesDAL()
+        Dim mk As New VehicleMake With {.MakeDesc = "Make " & U, .ImageFileName = "m.png"}
+        Assert.True(dal.AddUpdateOrDeleteMake(mk, 1, User()))
+        Assert.Equal("m.png", Assert.Single(dal.RetrieveVehicleMakes(mk.MakeID, Cs)).ImageFileName)
+        Assert.True(dal.IsValidVehicleMake(mk.MakeID))
+        Assert.False(dal.IsValidVehicleMake(-NewId()))
+
+        Dim md As New VehicleModel With {.MakeID = mk.MakeID, .ModelDesc = "Model " & U, .OversizedRateID = 0}
+        Assert.True(dal.AddUpdateOrDeleteModel(md, 1, User()))
+        Assert.Equal(0, Assert.Single(dal.RetrieveVehicleModels(md.ModelID)).OversizedRateID)
+        Assert.True(dal.IsValidVehicleModel(md.ModelID, Cs))
+        md.OversizedRateID = 5
+        Assert.True(dal.AddUpdateOrDeleteModel(md, 2, User()))
+        Assert.Equal(5, Assert.Single(dal.RetrieveVehicleModesByMake(mk.MakeID)).OversizedRateID)
+
+        Assert.True(dal.CheckAndAddMakeAndModel("Make " & U, "Other " & U))
+        Assert.True(dal.CheckAndAddMakeAndModel("MAKE " & U, "other " & U))
+        Assert.Equal(2, dal.RetrieveVehicleModesByMake(mk.MakeID, Cs).Count)
+        Assert.True(dal.CheckAndAddMakeAndModel("New make " & U, "New model " & U))
+        Assert.Contains(dal.RetrieveVehicleMakes(), Function(m) m.MakeDesc = "New make " & U)
+
+        Dim col As New VehicleColor With {.ColorDesc = "Teal " & U, .ColorHex = "#008080", .LabelColorHex = "#fff"}
+        Assert.True(dal.AddUpdateOrDeleteColors(col, 1, User()))
+        Assert.Equal("#008080", Assert.Single(dal.RetrieveVehicleColors(col.ColorID)).ColorHex)
+        Assert.True(dal.IsValidVehicleColor(col.ColorID))
+        Assert.True(dal.AddUpdateOrDeleteColors(col, 3, User()))
+        Assert.False(dal.IsValidVehicleColor(col.ColorID, Cs))
+        Assert.True(dal.AddUpdateOrDeleteModel(md, 3, User()))
+        Assert.True(dal.AddUpdateOrDeleteMake(mk, 3, User()))
+        Assert.Empty(dal.RetrieveVehicleMakes(mk.MakeID))
+    End Sub
+
+    ' J3.41
+    <Fact>
+    Public Sub VinData_Add_LookUpByPartAndYear_DuplicateGivesFalse()
+        Dim dal As New VINDataDAL()
+        Dim vin = "1HG" & U.ToUpper()
+        Assert.True(dal.AddVINData(vin, "Honda", "Civic", "2019"))
+        Assert.Equal("Civic", Assert.Single(dal.RetrieveVINData(vin, "2019")).Model)
+        Assert.Empty(dal.RetrieveVINData(vin, "2020"))
+        Assert.False(dal.AddVINData(vin, "Honda", "Civic", "2019"))
+    End Sub
+
     ' The write protocol: ErrorNumber not 0 or RowCount 0 give False; the identity comes back on insert only.
     <Fact>
     Public Sub Writes_AReportedErrorOrNoRowGiveFalse_AndOnlyAnInsertTakesTheIdentity()

@@ -212,10 +212,10 @@ Namespace ParkingHandler
                                 ' The match compares the whole formatted log text, so any change
                                 ' to the format string above, or to the procedure's name, line or
                                 ' message text, sends that error to the general message below.
-                                If errm.Contains("An error ocurred on method AddUpdateOrDeleteService, StateDAL. ErrorNumer:2601, Severity:14, State:1, Procedure:AddUpdateOrDeleteState, Line:61, Message:Cannot insert duplicate key row in object 'prk.States' with unique index 'IX_state'.") Then
+                                If errm.Contains("An error ocurred on method AddUpdateOrDeleteState, StateDAL. ErrorNumer:2601, Severity:14, State:1, Procedure:AddUpdateOrDeleteState, Line:61, Message:Cannot insert duplicate key row in object 'prk.States' with unique index 'IX_state'.") Then
                                     'Fails because a state with the same abbreviation already exists
                                     errorMessage = "This State Abbreviation already exists"
-                                ElseIf errm.Contains("An error ocurred on method AddUpdateOrDeleteService, StateDAL. ErrorNumer:2627, Severity:14, State:1, Procedure:AddUpdateOrDeleteState, Line:61, Message:Violation of UNIQUE KEY constraint 'UK_StateDesc'. Cannot insert duplicate key in object 'prk.States'.") Then
+                                ElseIf errm.Contains("An error ocurred on method AddUpdateOrDeleteState, StateDAL. ErrorNumer:2627, Severity:14, State:1, Procedure:AddUpdateOrDeleteState, Line:61, Message:Violation of UNIQUE KEY constraint 'UK_StateDesc'. Cannot insert duplicate key in object 'prk.States'.") Then
                                     'Fails because a state with the same Description already exists
                                     errorMessage = "This State already exists"
                                 Else
