@@ -77,9 +77,10 @@ BEGIN
     GET DIAGNOSTICS rc = ROW_COUNT;
   END IF;
   IF rc > 0 AND $5 IN (1, 2) AND $3 IS NOT NULL THEN
-    -- The rows' own AccessGroupID is the caller's before an insert; the group's ID is used.
+    -- The rows (AccessGroupID, DeviceID; keys c0, c1 when unnamed) carry the caller's group ID, which
+    -- before an insert is not the new one; the group's ID is used.
     DELETE FROM prk.AccessGroupDevices x WHERE x.AccessGroupID = id;
-    INSERT INTO prk.AccessGroupDevices SELECT DISTINCT id, (e->>'DeviceID')::int FROM jsonb_array_elements($3) e;
+    INSERT INTO prk.AccessGroupDevices SELECT DISTINCT id, COALESCE(e->>'DeviceID', e->>'c1')::int FROM jsonb_array_elements($3) e;
   END IF;
   RETURN QUERY SELECT * FROM prk.g3_ok(rc, CASE WHEN $5 = 1 THEN id END);
 EXCEPTION WHEN OTHERS THEN RETURN QUERY SELECT * FROM prk.g3_err('AddUpdateOrDeleteAccessGroups', SQLSTATE, SQLERRM);
