@@ -95,9 +95,12 @@ RETURNS TABLE(IsInGroup boolean) LANGUAGE sql AS $$
 CREATE TABLE prk.AlaskaMileageRecords (MileageRecordID serial PRIMARY KEY, MileagePlanNumber text, TicketNumber text,
   Miles int, RecordDateTime timestamp);
 CREATE OR REPLACE FUNCTION prk.RetrieveAlaskaMileageRecords(StartDate text = NULL, EndDate text = NULL)
-RETURNS SETOF prk.AlaskaMileageRecords LANGUAGE sql AS $$
-  SELECT * FROM prk.AlaskaMileageRecords m WHERE (NULLIF($1, '') IS NULL OR m.RecordDateTime >= $1::date)
-    AND (NULLIF($2, '') IS NULL OR m.RecordDateTime < $2::date + 1) ORDER BY m.RecordDateTime, m.MileageRecordID $$;
+RETURNS SETOF prk.AlaskaMileageRecords LANGUAGE plpgsql AS $$
+DECLARE s date := NULLIF($1, ''); e date := NULLIF($2, '');  -- text that is no date fails here, rows or not
+BEGIN
+  RETURN QUERY SELECT * FROM prk.AlaskaMileageRecords m WHERE (s IS NULL OR m.RecordDateTime >= s) AND (e IS NULL OR m.RecordDateTime < e + 1)
+    ORDER BY m.RecordDateTime, m.MileageRecordID;
+END $$;
 
 -- J3.6 Parking areas; occupancy counts (count type 1 current occupancy, 2 reserved spaces)
 CREATE TABLE prk.Areas (AreaID serial PRIMARY KEY, AreaDesc text, TotalSpaces int DEFAULT 0, TotalOccupied int DEFAULT 0,
