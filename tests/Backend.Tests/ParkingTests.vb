@@ -366,7 +366,7 @@ Public Class ParkingTests
     <Fact>
     Public Sub GuestTypes_Add_ListGetByRangeAndDefault_SystemTypes_Update_Delete()
         Dim dal As New GuestTypesDAL()
-        Dim g As New GuestType With {.GuestTypeDesc = "Hotel guest " & U, .SystemGuestTypeID = 2, .TicketPrefix = "H" & U, .TicketStart = "1000",
+        Dim g As New GuestType With {.GuestTypeDesc = "Hotel guest " & U, .SystemGuestTypeID = 1, .TicketPrefix = "H" & U, .TicketStart = "1000",
             .TicketEnd = "1999", .AllowSMSRequest = True, .UseAsDefault = True}
         Dim errorId As Integer = -1
         Assert.True(dal.AddUpdateOrDeleteGuestType(g, 1, T, errorId, Cs))
@@ -380,7 +380,7 @@ Public Class ParkingTests
         Assert.Null(dal.RetrieveGuestTypeByTicketRange(2500, "H" & U, Cs))
         Assert.Equal(g.GuestTypeID, dal.RetrieveDefaultGuestType().GuestTypeID)
         Assert.Contains(dal.RetrieveSystemGuestTypes(), Function(s) s.SystemGuestTypeID = 2)
-        Assert.Equal("Monthly", dal.RetrieveSystemGuestType(3).SystemGuestTypeDesc)
+        Assert.Equal("Monthly", dal.RetrieveSystemGuestType(4).SystemGuestTypeDesc)
         g.TicketEnd = "2999"
         g.UseAsDefault = False
         Assert.True(dal.AddUpdateOrDeleteGuestType(g, 2, T, errorId))
@@ -670,7 +670,7 @@ Public Class ParkingTests
         Assert.Equal({2.2D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(3)).Select(Function(x) x.Amount))
         Assert.Equal({1.1D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(1), Cs).Select(Function(x) x.Amount))
         Dim tid = NewId()
-        Sql("INSERT INTO prk.CreditCard_Taxes VALUES ({0}, 3, 0.7, 1); INSERT INTO htl.Posting_Taxes VALUES ({0}, 4, 0.9, 1)", tid)
+        Sql("INSERT INTO prk.CreditCard_Taxes VALUES ({0}, 3, 0.7, 1); INSERT INTO htl.PostingTaxes VALUES ({0}, 4, 0.9, 1)", tid)
         Assert.Equal(0.7D, Assert.Single(dal.RetrieveCreditCardTaxes(tid)).Amount)
         Assert.Equal(4, Assert.Single(dal.RetrievePostingTaxes(tid, Cs)).TaxID)
     End Sub

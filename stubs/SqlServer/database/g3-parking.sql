@@ -415,7 +415,8 @@ RETURNS SETOF prk.g3_status LANGUAGE sql AS $$ SELECT * FROM prk.g3_write('AddUp
 -- TicketEnd (numbers, with TicketPrefix); ranges of one prefix may not overlap (ErrorNumber 1030).
 -- One guest type per property is the default. TicketNext is the next number to issue (J3.21).
 CREATE TABLE IF NOT EXISTS syst.SystemGuestTypes (SystemGuestTypeID int PRIMARY KEY, SystemGuestTypeDesc text);
-INSERT INTO syst.SystemGuestTypes VALUES (1, 'Transient'), (2, 'Hotel'), (3, 'Monthly'), (4, 'Employee') ON CONFLICT DO NOTHING;
+INSERT INTO syst.SystemGuestTypes VALUES (1, 'Hotel'), (2, 'Hotel Alternate Transportation'), (3, 'Transient'), (4, 'Monthly')
+  ON CONFLICT DO NOTHING;
 CREATE TABLE prk.GuestTypes (GuestTypeID serial PRIMARY KEY, GuestTypeDesc text, SystemGuestTypeID int, TicketPrefix text,
   TicketStart text, TicketEnd text, TicketNext text, DefaultRateID int, RequestPriority int,
   AllowValetPleaseRequest boolean DEFAULT false, AllowSMSRequest boolean DEFAULT false, UseAsDefault boolean DEFAULT false,

@@ -350,18 +350,17 @@ CREATE OR REPLACE FUNCTION val.RetrieveTicketTaxes(ParkingTransID bigint = NULL)
   SELECT * FROM val.TicketTaxes t WHERE t.ParkingTransID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
 CREATE TABLE IF NOT EXISTS prk.CreditCard_Taxes (TransactionID bigint, TaxID int, Amount numeric(19,4), ApplyOrder int,
   PRIMARY KEY (TransactionID, TaxID));
-CREATE TABLE IF NOT EXISTS htl.Posting_Taxes (TransactionID bigint, TaxID int, Amount numeric(19,4), ApplyOrder int,
-  PRIMARY KEY (TransactionID, TaxID));
+CREATE TABLE IF NOT EXISTS htl.PostingTaxes (PostingID bigint NOT NULL, TaxID int NOT NULL, Amount numeric, ApplyOrder int);
 CREATE OR REPLACE FUNCTION prk.RetrieveCreditCard_taxes(TransactionID bigint = NULL) RETURNS SETOF prk.CreditCard_Taxes
 LANGUAGE sql AS $$ SELECT * FROM prk.CreditCard_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
 CREATE OR REPLACE FUNCTION prk.RetrievePlayerCard_taxes(TransactionID bigint = NULL) RETURNS SETOF prk.PlayerCard_Taxes
 LANGUAGE sql AS $$ SELECT * FROM prk.PlayerCard_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
 CREATE OR REPLACE FUNCTION prk.RetrieveMobilePayment_taxes(TransactionID bigint = NULL) RETURNS SETOF prk.MobilePayment_Taxes
 LANGUAGE sql AS $$ SELECT * FROM prk.MobilePayment_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID $$;
-DO $$ BEGIN  -- the posting group may define it too
+DO $$ BEGIN  -- the postings' taxes (G2's table); that group may define the reader too
   IF to_regprocedure('htl.retrieveposting_taxes(bigint)') IS NULL THEN
     CREATE FUNCTION htl.RetrievePosting_taxes(TransactionID bigint = NULL) RETURNS TABLE(TaxID int, Amount numeric, ApplyOrder int)
-    LANGUAGE sql AS 'SELECT t.TaxID, t.Amount, t.ApplyOrder FROM htl.Posting_Taxes t WHERE t.TransactionID = $1 ORDER BY t.ApplyOrder, t.TaxID';
+    LANGUAGE sql AS 'SELECT t.TaxID, t.Amount, t.ApplyOrder FROM htl.PostingTaxes t WHERE t.PostingID = $1 ORDER BY t.ApplyOrder, t.TaxID';
   END IF;
 END $$;
 CREATE OR REPLACE FUNCTION prk.RetrievePrepaidTaxes(TicketNumber text = NULL, PaidDateTime timestamp = NULL)
