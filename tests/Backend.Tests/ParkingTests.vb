@@ -227,9 +227,9 @@ Public Class ParkingTests
         Assert.Equal(tx.TransactionID, Assert.Single(dal.RetrieveCompTransactionByTicketNumber(ticket, Cs)).TransactionID)
         Assert.Single(dal.RetrieveCompTransactionByParkingTransIDUsingConn(ptid, Caller()))
         Assert.Equal(9D, dal.GetPrepaidCompAmount(ticket, paid, "", Caller()))
-        Assert.Equal(0D, dal.GetPrepaidCompAmount(ticket, paid.AddDays(-1)))
+        Assert.Equal(0D, dal.GetPrepaidCompAmount(ticket, paid.AddDays(-1), Cs))
         Assert.True(dal.UpdateCompTaxes(tx.TransactionID, TaxLines(4, 0.5D), Cs))
-        Assert.Equal(4, Assert.Single(New TaxesDAL().RetrieveCompTaxes(tx.TransactionID)).TaxID)
+        Assert.Equal(4, Assert.Single(New TaxesDAL().RetrieveCompTaxes(tx.TransactionID, Cs)).TaxID)
         Assert.True(dal.AddUpdateOrDeleteCompTransaction(tx, 3, User(), Caller()))
         Assert.Empty(dal.RetrieveCompTransactionByParkingTransID(ptid, Cs))
     End Sub
@@ -378,7 +378,7 @@ Public Class ParkingTests
         Assert.Contains(dal.RetrieveGuestTypes(Cs), Function(x) x.GuestTypeID = g.GuestTypeID)
         Assert.Equal(g.GuestTypeID, dal.RetrieveGuestTypeByTicketRange(1500, "H" & U).GuestTypeID)
         Assert.Null(dal.RetrieveGuestTypeByTicketRange(2500, "H" & U, Cs))
-        Assert.Equal(g.GuestTypeID, dal.RetrieveDefaultGuestType().GuestTypeID)
+        Assert.Equal(g.GuestTypeID, dal.RetrieveDefaultGuestType(Cs).GuestTypeID)
         Assert.Contains(dal.RetrieveSystemGuestTypes(), Function(s) s.SystemGuestTypeID = 2)
         Assert.Equal("Monthly", dal.RetrieveSystemGuestType(4).SystemGuestTypeDesc)
         g.TicketEnd = "2999"
@@ -403,7 +403,7 @@ Public Class ParkingTests
         Assert.True(second > first)
         Assert.False(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, T, errorId, second))
         Assert.Equal(-110, errorId)
-        Assert.True(dal.AddGenerateTicketRequest_Generate())
+        Assert.True(dal.AddGenerateTicketRequest_Generate(Cs))
         Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM prk.GenerateTicketRequests WHERE NOT IsGenerated AND DeviceID = {0}", device)))
         Assert.True(dal.AddGenerateTicketRequest_Generate("", Caller()))
     End Sub
@@ -468,7 +468,7 @@ Public Class ParkingTests
         Dim abbrev = U.Substring(0, 5).ToUpper(), errNo As Integer, errMsg As String = ""
         Dim st As New State With {.StateDesc = "State " & U, .StateAbbrev = abbrev, .OrderBy = "1"}
         Assert.True(dal.AddUpdateOrDeleteState(st, 1, User()))
-        Assert.Equal("State " & U, Assert.Single(dal.RetrieveStates(st.StateID)).StateDesc)
+        Assert.Equal("State " & U, Assert.Single(dal.RetrieveStates(st.StateID, Cs)).StateDesc)
         Assert.Equal(st.StateID, dal.RetrieveStateByAbbrev(abbrev, Cs).StateID)
         Assert.True(dal.IsValidLicensePlate("ABC.123", abbrev))
         Assert.False(dal.IsValidLicensePlate("AB-123", abbrev))
@@ -518,18 +518,18 @@ Public Class ParkingTests
         Dim tx As New MobilePaymentTransaction With {.TransactionType = "S", .Amount = 8D, .ConvenienceFee = 0.5, .StatusCode = "A",
             .TransactionDateTime = paid, .ParkingTransID = CStr(ptid), .TicketNumber = ticket, .TransactionNumber = "MP" & U, .CardLast4Numbers = last4}
         Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 1, User()))
-        Assert.Equal(7, Assert.Single(dal.RetrieveMobilePaymentTransactionByParkingTransID(ptid)).UserID)
+        Assert.Equal(7, Assert.Single(dal.RetrieveMobilePaymentTransactionByParkingTransID(ptid, Cs)).UserID)
         Assert.Equal(tx.TransactionID, dal.RetrieveMobilePaymentTransactionByTransactionNumber("MP" & U, Cs).TransactionID)
         Assert.Equal(0.5, Assert.Single(dal.RetrieveMobilePaymentTransactionByTicketNumber(ticket, "", Caller())).ConvenienceFee)
         Assert.Contains(dal.RetrieveMobilePaymentTransactionByLast4Numbers(last4, Cs), Function(m) m.TransactionID = tx.TransactionID)
-        Assert.True(dal.UpdateMobilePaymentTaxes(tx.TransactionID, TaxLines(5, 0.4D), Cs))
-        Assert.Equal(0.4D, Assert.Single(New TaxesDAL().RetrieveMobilePaymentTaxes(tx.TransactionID)).Amount)
+        Assert.True(dal.UpdateMobilePaymentTaxes(tx.TransactionID, TaxLines(5, 0.4D), "", Caller()))
+        Assert.Equal(0.4D, Assert.Single(New TaxesDAL().RetrieveMobilePaymentTaxes(tx.TransactionID, Cs)).Amount)
         Assert.Equal(8D, dal.GetPrepaidMobilePaymentAmount(ticket, paid, Cs))
         tx.Amount = 9D
         Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 2, User(), Caller()))
         Assert.Equal(9D, dal.GetPrepaidMobilePaymentAmount(ticket, paid, "", Caller()))
         Assert.True(dal.AddUpdateOrDeleteMobilePaymentTransaction(tx, 3, User(), Nothing, Cs))
-        Assert.Empty(dal.RetrieveMobilePaymentTransactionByTicketNumber(ticket))
+        Assert.Empty(dal.RetrieveMobilePaymentTransactionByTicketNumber(ticket, Cs))
     End Sub
 
     ' J3.30
@@ -597,16 +597,16 @@ Public Class ParkingTests
         Dim ptid = NewId(), ticket = "Y" & U, paid = New DateTime(2031, 2, 7, 14, 0, 0)
         Dim tx As New PlayerCardTransaction With {.PlayerCard = "PC" & U, .Amount = 6D, .ParkingTransID = CStr(ptid), .TicketNumber = ticket,
             .TransactionDateTime = paid, .PointsRedeemed = "60"}
-        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.AddValue, User()))
+        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.AddValue, User(), Caller()))
         Assert.Equal("60", Assert.Single(dal.RetrievePlayerCardTransactionByParkingTransID(ptid, Cs)).PointsRedeemed)
-        Assert.Equal(tx.TransactionID, Assert.Single(dal.RetrievePlayerCardTransactionByTicketNumber(ticket)).TransactionID)
+        Assert.Equal(tx.TransactionID, Assert.Single(dal.RetrievePlayerCardTransactionByTicketNumber(ticket, Cs)).TransactionID)
         Assert.Single(dal.RetrievePlayerCardTransactionByParkingTransIDUsingConn(ptid, Caller()))
         Assert.Equal(6D, dal.GetPrepaidPlayerCardAmount(ticket, paid, "", Caller()))
         Assert.Equal(0D, dal.GetPrepaidPlayerCardAmount(ticket, paid.AddHours(-1), Cs))
-        Assert.True(dal.UpdatePlayerCardTaxes(tx.TransactionID, TaxLines(6, 0.3D)))
+        Assert.True(dal.UpdatePlayerCardTaxes(tx.TransactionID, TaxLines(6, 0.3D), Cs))
         Assert.Equal(6, Assert.Single(New TaxesDAL().RetrievePlayerCardTaxes(tx.TransactionID, Cs)).TaxID)
-        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.DeleteValue, User()))
-        Assert.Empty(dal.RetrievePlayerCardTransactionByParkingTransID(ptid))
+        Assert.True(dal.AddUpdateOrDeletePlayerCardTransaction(tx, BaseObject.ActionType.DeleteValue, User(), Nothing, Cs))
+        Assert.Empty(dal.RetrievePlayerCardTransactionByParkingTransID(ptid, "", Caller()))
     End Sub
 
     ' J3.36, J3.39
@@ -656,7 +656,7 @@ Public Class ParkingTests
     Public Sub TicketAndPaymentTaxes_WrittenAndRead_AndPrepaidTaxesSummed()
         Dim dal As New TaxesDAL()
         Dim ptid As Long = NewId(), taxes = TaxLines(1, 1.1D, 2.2D)
-        Assert.True(dal.UpdateTicketTaxes(ptid, taxes))
+        Assert.True(dal.UpdateTicketTaxes(ptid, taxes, Cs))
         Assert.Equal({1.1D, 2.2D}, dal.RetrieveTicketTaxes(ptid).Select(Function(x) x.Amount))
         Assert.Equal(2, dal.RetrieveTicketTaxesUsingConn(ptid, Caller()).Count)
         Assert.Equal(2, dal.RetrieveTicketTaxes(ptid, Cs).Count)
@@ -665,13 +665,13 @@ Public Class ParkingTests
         Assert.True(New CashTransactionDAL().AddUpdateOrDeleteCashTransaction(cash, 1, User()))
         Assert.True(New CashTransactionDAL().UpdateCashTaxes(cash.TransactionID, taxes))
         Dim comp As New CompTransaction With {.Amount = 3D, .TransactionDateTime = paid.AddHours(2), .TicketNumber = ticket}
-        Assert.True(New CompTransactionDAL().AddUpdateOrDeleteCompTransaction(comp, 1, User()))
+        Assert.True(New CompTransactionDAL().AddUpdateOrDeleteCompTransaction(comp, 1, User(), Nothing, Cs))
         Assert.True(New CompTransactionDAL().UpdateCompTaxes(comp.TransactionID, TaxLines(1, 1.1D)))
-        Assert.Equal({2.2D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(3)).Select(Function(x) x.Amount))
+        Assert.Equal({2.2D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(3), "", Caller()).Select(Function(x) x.Amount))
         Assert.Equal({1.1D, 2.2D}, dal.RetrievePrepaidTaxes(ticket, paid.AddHours(1), Cs).Select(Function(x) x.Amount))
         Dim tid = NewId()
         Sql("INSERT INTO prk.CreditCard_Taxes VALUES ({0}, 3, 0.7, 1); INSERT INTO htl.PostingTaxes VALUES ({0}, 4, 0.9, 1)", tid)
-        Assert.Equal(0.7D, Assert.Single(dal.RetrieveCreditCardTaxes(tid)).Amount)
+        Assert.Equal(0.7D, Assert.Single(dal.RetrieveCreditCardTaxes(tid, Cs)).Amount)
         Assert.Equal(4, Assert.Single(dal.RetrievePostingTaxes(tid, Cs)).TaxID)
     End Sub
 
@@ -682,7 +682,7 @@ Public Class ParkingTests
         Dim mk As New VehicleMake With {.MakeDesc = "Make " & U, .ImageFileName = "m.png"}
         Assert.True(dal.AddUpdateOrDeleteMake(mk, 1, User()))
         Assert.Equal("m.png", Assert.Single(dal.RetrieveVehicleMakes(mk.MakeID, Cs)).ImageFileName)
-        Assert.True(dal.IsValidVehicleMake(mk.MakeID))
+        Assert.True(dal.IsValidVehicleMake(mk.MakeID, Cs))
         Assert.False(dal.IsValidVehicleMake(-NewId()))
         Dim md As New VehicleModel With {.MakeID = mk.MakeID, .ModelDesc = "Model " & U}
         Assert.True(dal.AddUpdateOrDeleteModel(md, 1, User()))
@@ -698,7 +698,7 @@ Public Class ParkingTests
         Assert.Contains(dal.RetrieveVehicleMakes(), Function(m) m.MakeDesc = "New make " & U)
         Dim col As New VehicleColor With {.ColorDesc = "Teal " & U, .ColorHex = "#008080"}
         Assert.True(dal.AddUpdateOrDeleteColors(col, 1, User()))
-        Assert.Equal("#008080", Assert.Single(dal.RetrieveVehicleColors(col.ColorID)).ColorHex)
+        Assert.Equal("#008080", Assert.Single(dal.RetrieveVehicleColors(col.ColorID, Cs)).ColorHex)
         Assert.True(dal.IsValidVehicleColor(col.ColorID))
         Assert.True(dal.AddUpdateOrDeleteColors(col, 3, User()))
         Assert.False(dal.IsValidVehicleColor(col.ColorID, Cs))
