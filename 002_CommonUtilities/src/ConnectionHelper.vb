@@ -20,13 +20,14 @@ Public Class ConnectionHelper
     End Function
 
     ''' <summary>
-    ''' Runs the command and returns every result set. A command without a connection gets one
-    ''' from ConnectionString, else from the default. A connection that was closed is opened for
-    ''' the call and closed after it unless LeaveOpen is set; an open one (a caller's, perhaps in
-    ''' a transaction) stays open.
+    ''' Runs the command and returns every result set. A command without a connection, or with a
+    ''' connection that has no connection string, gets one from ConnectionString, else the default.
+    ''' A connection that was closed is opened for the call and closed after it unless LeaveOpen is
+    ''' set; an open one (a caller's, perhaps in a transaction) stays open.
     ''' </summary>
     Public Shared Function GetDataSetFromCommand(ByVal cmd As SqlCommand, Optional ByVal ConnectionString As String = "", Optional ByVal LeaveOpen As Boolean = False) As DataSet
         If cmd.Connection Is Nothing Then cmd.Connection = GetConnection(ConnectionString)
+        If String.IsNullOrEmpty(cmd.Connection.ConnectionString) Then cmd.Connection.ConnectionString = GetConnection(ConnectionString).ConnectionString
         Dim opened As Boolean = False
         If cmd.Connection.State <> ConnectionState.Open Then
             cmd.Connection.Open()
