@@ -184,7 +184,7 @@ Public Class ErrorHandlerDAL
             ' The default log file name is String.Empty, and StreamWriter throws on an empty path.
             ' Unless LogFileName or a constructor sets it, the fallback always fails and SaveError
             ' drops the error silently.
-            objLogFile = New StreamWriter(m_sLogFileName)
+            objLogFile = New StreamWriter(m_sLogFileName, True)
             ' The line reads as, for example, "<date>: Billing, Timeout, 42". DateTime.ToString
             ' uses the current culture, so the date format varies by machine.
             objLogFile.WriteLine(dErrorDateTime.ToString & ": " & sErrorSource & ", " & sErrorDescription & _

@@ -1,2 +1,6 @@
 Public Class Report
+    Public Property ReportDesc As String
+    Public Property ReportFileName As String
+    Public Property ReportID As Integer
+    Public Property ReportName As String
 End Class

@@ -19,7 +19,7 @@ Namespace ExpressPayReservationHandler
 
             Try
 
-                cmd = New SqlClient.SqlCommand("val.AddUpdateOrDeleteVehicles")
+                cmd = New SqlClient.SqlCommand("val.AddUpdateOrDeleteVehicles", Connection, transaction)
 
                 cmd.CommandType = CommandType.StoredProcedure
 
