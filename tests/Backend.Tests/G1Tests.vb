@@ -1,4 +1,9 @@
+Imports System.IO
 Imports ZenlaFen.ALRIRIX.EmployeesHandler
+Imports ZenlaFen.ALRIRIX.ExpressPayReservationHandler
+Imports ZenlaFen.ALRIRIX.ReportsHandler
+Imports ZenlaFen.ALRIRIX.SessionHandler
+Imports ZenlaFen.ALRIRIX.ValetPleaseHandler
 
 ''' <summary>
 ''' Group 1 jobs against the SQL Server stand-in: employees (J1.1-J1.12), then the error log,
@@ -11,6 +16,17 @@ Public Class G1Tests
     Private Shared ReadOnly User As New AuthenticatedUserInformation With {.UserID = 1, .Username = "g1tester"}
     ''' <summary>A connection string to a port where nothing listens.</summary>
     Private Const DeadConnection As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=backend;Password=backend;Encrypt=False;Connect Timeout=3"
+
+    ''' <summary>Runs SQL text (parameters @p0, @p1, ...) and gives the first value, for seeding and checks.</summary>
+    Private Shared Function Sql(text As String, ParamArray args() As Object) As Object
+        Using conn As New SqlConnection(ConnectionHelper.DefaultConnectionString), cmd As New SqlCommand(text, conn)
+            For i = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, args(i))
+            Next
+            conn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
 
     Private Shared Function NewTag() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 10)
@@ -311,6 +327,318 @@ Public Class G1Tests
         Assert.Null(New EmployeesDAL().RetrieveEmployees(DeadConnection))
         Assert.Null(New EmployeesDAL().RetrieveClockedInEmployees(DeadConnection))
         Assert.Null(New EmployeeTimeDAL().RetrieveEmployeeTimeByEmployeeID(1, DeadConnection))
+    End Sub
+
+#End Region
+
+
+#Region "J1.13-J1.29 Error log, tickets, vehicles, sessions, companies, ValetPlease, reports"
+
+    <Fact>
+    Public Sub J1_13_SaveError_WritesTheDatabaseLog_OrTheLocalFileWhenTheDatabaseFails()
+        Dim tag = NewTag()
+        Dim folder = Path.Combine(Path.GetTempPath(), "g1-" & tag)
+        Directory.CreateDirectory(folder)
+        Dim logFile = Path.Combine(folder, "errors.log")
+        Using eh As New ErrorHandlerDAL(ConnectionHelper.DefaultConnectionString, logFile, "G1Tests", 42)
+            eh.SaveError("Plain " & tag)
+            eh.SaveError(Now, Enums.ErrorType.GeneralError, "Full " & tag, "Billing", 0, 777L)
+        End Using
+        Assert.Equal("G1Tests|42|1|", Sql("SELECT ErrorSource || '|' || UserID || '|' || ErrorType || '|' || COALESCE(TransID::text, '') FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Plain " & tag))
+        Assert.Equal("Billing||777", Sql("SELECT ErrorSource || '|' || COALESCE(UserID::text, '') || '|' || TransID FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Full " & tag))
+        Assert.False(File.Exists(logFile))
+
+        ' The database can't be reached: each error becomes a line of the local file.
+        Using eh As New ErrorHandlerDAL(DeadConnection, logFile)
+            eh.SaveError("First " & tag, "Billing", 7)
+            eh.SaveError("Second " & tag, "Gate")
+        End Using
+        Dim lines = File.ReadAllLines(logFile)
+        Assert.Equal(2, lines.Length)
+        Assert.EndsWith(": Billing, First " & tag & ", 7", lines(0))
+        Assert.EndsWith(": Gate, Second " & tag & ", 0", lines(1))
+        Directory.Delete(folder, True)
+        ' Neither the database nor a file: nothing is thrown.
+        Using eh As New ErrorHandlerDAL(DeadConnection)
+            eh.SaveError("Lost " & tag)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J1_14_ExpiringTickets_ListedUntilTheirSmsIsMarkedSent()
+        Dim dal As New ExpiredTicketHandler.ExpiredTicketDAL()
+        Dim tag = NewTag()
+        Dim seed = Function(minutes As Integer, phone As String) CLng(Sql("INSERT INTO val.ParkingTransactions (TicketNumber, PhoneNumber, ArrivalDateTime, ExpirationDateTime) VALUES (@p0, @p1, localtimestamp, localtimestamp + make_interval(mins => @p2)) RETURNING ParkingTransID", tag, phone, minutes))
+        Dim soon = seed(10, "555-0101"), later = seed(120, "555-0102"), noPhone = seed(10, "")
+        Dim ids = Function() If(dal.RetrieveExpiredTickets(), New List(Of ExpiredTicket)).Where(Function(x) x.TicketNumber = tag).Select(Function(x) x.ParkingTransID).ToList()
+        Assert.Equal({soon}, ids())
+        Assert.Equal("555-0101", dal.RetrieveExpiredTickets().Single(Function(x) x.ParkingTransID = soon).PhoneNumber)
+
+        Assert.True(dal.UpdateAlertSmsExpirationSend(soon))
+        Assert.Empty(ids())
+        Assert.False(dal.UpdateAlertSmsExpirationSend(soon))
+    End Sub
+
+    Private Shared Function NewVehicle(tag As String) As Vehicle
+        Dim v As New Vehicle With {.License = "ab-" & tag, .LicenseStateAbbrev = "NV", .VIN = "VIN" & tag, .MakeID = 3, .ModelID = 4,
+            .ColorID = 5, .Notes = "Blue sedan", .IsRental = True}
+        Assert.True(New MasterVehicleDAL().AddUpdateOrDeleteVehicle(v, 1, "g1tester", LotID:="A"))
+        Assert.True(v.MasterVehicleID > 0)
+        Return v
+    End Function
+
+    <Fact>
+    Public Sub J1_15_MasterVehicles_AddUpdateDelete_LookedUpByIDOrPlate()
+        Dim dal As New MasterVehicleDAL()
+        Dim tag = NewTag()
+        Dim v = NewVehicle(tag)
+        Dim found = Assert.Single(dal.RetrieveVehicles("AB " & tag.ToUpper(), "nv"))
+        Assert.Equal(Tuple.Create(v.MasterVehicleID, "ab-" & tag, "VIN" & tag, 4, True), Tuple.Create(found.MasterVehicleID, found.License, found.VIN, found.ModelID, found.IsRental))
+        Assert.Null(dal.RetrieveVehicles("AB" & tag, "CA"))
+
+        v.Notes = "Red sedan"
+        Assert.True(dal.AddUpdateOrDeleteVehicle(v, 2, "g1tester"))
+        Assert.Equal("Red sedan", Assert.Single(dal.RetrieveVehicles(MasterVehicleID:=v.MasterVehicleID)).Notes)
+        Assert.True(dal.AddUpdateOrDeleteVehicle(v, 3, "g1tester"))
+        Assert.Null(dal.RetrieveVehicles(MasterVehicleID:=v.MasterVehicleID))
+    End Sub
+
+    <Fact>
+    Public Sub J1_15_MasterVehicleWrite_JoinsTheCallersTransaction()
+        Dim v As New Vehicle With {.License = "TX" & NewTag()}
+        Using conn As New SqlConnection(ConnectionHelper.DefaultConnectionString)
+            conn.Open()
+            Using tx = conn.BeginTransaction()
+                Assert.True(New MasterVehicleDAL().AddUpdateOrDeleteVehicle(v, 1, "g1tester", 0, "", conn, tx))
+                tx.Rollback()
+            End Using
+        End Using
+        Assert.True(v.MasterVehicleID > 0)
+        Assert.Null(New MasterVehicleDAL().RetrieveVehicles(MasterVehicleID:=v.MasterVehicleID))
+    End Sub
+
+    <Fact>
+    Public Sub J1_16_VehicleDriverLinks_AddUpdateDelete_AndTheDriversOfAVehicle()
+        Dim dal As New MasterVehicleDAL()
+        Dim v = NewVehicle(NewTag())
+        Dim linkID As String = Nothing, errNo = 0, errMsg = ""
+        Assert.True(dal.AddUpdateOrDeleteMasterVehicleDriver(v.MasterVehicleID, 501, linkID, 1, User, errNo, errMsg, LotID:="B"))
+        Assert.Equal(36, linkID.Length)
+        Dim link = Assert.Single(dal.RetrieveVehicles_Drivers(v.MasterVehicleID))
+        Assert.Equal(Tuple.Create(linkID, 501L, "B"), Tuple.Create(link.MasterVehicleDriverID, link.MasterDriverID, link.LotID))
+        Assert.Equal(501, Assert.Single(dal.RetrieveVehicles(MasterVehicleID:=v.MasterVehicleID)(0).Drivers).DriverID)
+
+        Assert.True(dal.AddUpdateOrDeleteMasterVehicleDriver(v.MasterVehicleID, 502, linkID, 2, Nothing))
+        Assert.Equal(502L, Assert.Single(dal.RetrieveVehicles_Drivers(v.MasterVehicleID)).MasterDriverID)
+        Assert.True(dal.AddUpdateOrDeleteMasterVehicleDriver(v.MasterVehicleID, 502, linkID, 3, User))
+        Assert.Null(dal.RetrieveVehicles_Drivers(v.MasterVehicleID))
+
+        ' The procedure refuses a link to a vehicle it doesn't hold; its message reaches the caller.
+        Dim noLink As String = Nothing
+        Assert.False(dal.AddUpdateOrDeleteMasterVehicleDriver(-1 - v.MasterVehicleID, 501, noLink, 1, User, errNo, errMsg))
+        Assert.Equal(-1, errNo)
+        Assert.Contains("does not exist", errMsg)
+    End Sub
+
+    <Fact>
+    Public Sub J1_17_LocalVehicleRecordFromTheMaster()
+        Dim dal As New MasterVehicleDAL()
+        Dim v = NewVehicle(NewTag())
+        Assert.True(dal.AddUpdateVehicleFromMaster(v, 1, "g1tester"))
+        Assert.True(v.VehicleID > 0)
+        v.Notes = "Local note"
+        Assert.True(dal.AddUpdateVehicleFromMaster(v, 2, "g1tester"))
+        Assert.Equal(v.MasterVehicleID & "|Local note", Sql("SELECT MasterVehicleID || '|' || Notes FROM val.LocalVehicles WHERE VehicleID = @p0", v.VehicleID))
+        Dim other = NewVehicle(NewTag())
+        Assert.False(dal.AddUpdateVehicleFromMaster(other, 2, "g1tester"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_18_SessionKeys_InsertReplaceAndDelete()
+        Dim dal As New SessionKeysDAL()
+        Dim userID = NewID().ToString()
+        Assert.True(dal.InsertSessionKey(userID, "Key1", "AA:BB", 2))
+        Dim key = Assert.Single(dal.RetrieveSessionKey(userID, 2))
+        Assert.Equal(Tuple.Create("Key1", "AA:BB"), Tuple.Create(key.SessionKey, key.MAC))
+        Assert.True(dal.InsertSessionKey(userID, "Key2", ApplicationID:=2))
+        Assert.Equal("Key2", Assert.Single(dal.RetrieveSessionKey(userID, 2)).SessionKey)
+        Assert.Empty(dal.RetrieveSessionKey(userID))
+
+        Assert.True(dal.DeleteSessionKey(userID, 2))
+        Assert.Empty(dal.RetrieveSessionKey(userID, 2))
+        Assert.False(dal.InsertSessionKey("not a number", "Key3"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_19_AuthorizationToken_SetAndResolvedToTheSessionKey()
+        Dim dal As New SessionKeysDAL()
+        Dim userID = NewID(), token = "T" & NewTag()
+        Assert.True(dal.InsertSessionKey(userID.ToString(), "Key" & token, ApplicationID:=5))
+        Assert.True(dal.UpdateAuthorizationToken(userID.ToString(), token, "CC:DD", 5))
+        Dim key = dal.RetrieveSessionKeyByAuthorizationToken(token)
+        Assert.Equal(Tuple.Create(userID, 5, "Key" & token, "CC:DD"), Tuple.Create(key.UserID, key.ApplicationID, key.SessionKey, key.MAC))
+        Assert.False(dal.UpdateAuthorizationToken(userID.ToString(), token, ApplicationID:=6))
+        Assert.Null(dal.RetrieveSessionKeyByAuthorizationToken("Unknown" & token))
+    End Sub
+
+    <Fact>
+    Public Sub J1_20_Companies_ListedWithoutTheLotUntilAssigned()
+        Dim dal As New ReservationsHandler.CompaniesDAL()
+        Dim lot = NewTag()
+        Dim c1 = CLng(Sql("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Acme " & lot))
+        Dim c2 = CLng(Sql("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Zenith " & lot))
+        Dim ids = Function() dal.RetrieveCompaniesWithoutBy(lot).Tables("[res].[companies]").Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("CompanyID"))).ToList()
+        Assert.Contains(c1, ids())
+        Assert.True(dal.UpdateCompanyWithLotID(c1, lot))
+        Assert.DoesNotContain(c1, ids())
+        Assert.Contains(c2, ids())
+        Assert.Equal(lot, Sql("SELECT LotID FROM res.Companies WHERE CompanyID = @p0", c1))
+    End Sub
+
+    <Fact>
+    Public Sub J1_21_WeeklyRequestSchedules_CreatedAndListed()
+        Dim dal As New ValetPleaseDAL()
+        Dim ticket = "T" & NewTag()
+        Assert.True(dal.InsertRequestSchedule(ticket, "08:00", "", "07:30", "", "", "", "", "Gym", "Weekday mornings"))
+        Dim r = Assert.Single(dal.RetrieveScheduledRequests(ticket))
+        Assert.Equal({"08:00", Nothing, "07:30", "Gym", "Weekday mornings"}, {r.Sunday, r.Monday, r.Tuesday, r.Title, r.Description})
+        Assert.Contains(dal.RetrieveScheduledRequests(), Function(x) x.TicketNumber = ticket)
+        Assert.Empty(dal.RetrieveScheduledRequests(ticket & "X"))
+    End Sub
+
+    <Fact>
+    Public Sub J1_22_Blackouts_CreatedAndListed_ABackwardPeriodIsRefused()
+        Dim dal As New ValetPleaseDAL()
+        Dim msg = "Closed for event " & NewTag()
+        Dim start = New DateTime(2027, 1, 2, 18, 0, 0)
+        Assert.True(dal.InsertBlackOut(start, start.AddHours(4), msg))
+        Dim b = dal.RetrieveBlackOuts().Single(Function(x) x.FeedbackMsg = msg)
+        Assert.Equal(Tuple.Create(start, start.AddHours(4)), Tuple.Create(b.BlackOutStartDateTime, b.BlackOutEndDateTime))
+
+        Dim errNo = 0, errMsg = ""
+        Assert.False(dal.InsertBlackOut(start, start.AddHours(-1), msg & " backward", errNo, errMsg))
+        Assert.Equal(Tuple.Create(-1, "An error ocurred trying to perform the operation."), Tuple.Create(errNo, errMsg))
+        Assert.DoesNotContain(dal.RetrieveBlackOuts(), Function(x) x.FeedbackMsg = msg & " backward")
+    End Sub
+
+    <Fact>
+    Public Sub J1_23_J1_24_ReportsOfAUser_AndAutomatedReportsOfAGroup()
+        Dim tag = NewTag(), userID = NewID(), groupID = NewID()
+        Dim r1 = CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", "Daily " & tag))
+        Dim r2 = CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", "Weekly " & tag))
+        Sql("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
+        Sql("INSERT INTO rpt.AutomatedReports (GroupID, ReportID, ExportFormat) VALUES (@p0, @p1, 'PDF')", groupID, r2)
+        Dim dal As New ReportsDAL()
+
+        Assert.Equal("Daily " & tag, Assert.Single(dal.RetrieveReports(userID)).ReportName)
+        Dim all = dal.RetrieveReports(0)
+        Assert.Contains(all, Function(x) x.ReportID = r1)
+        Assert.Contains(all, Function(x) x.ReportID = r2)
+        Dim auto = Assert.Single(dal.RetrieveAutomatedReports(groupID))
+        Assert.Equal(Tuple.Create(r2, "Weekly " & tag, "PDF"), Tuple.Create(auto.ReportID, auto.ReportName, auto.ExportFormat))
+        Assert.Empty(dal.RetrieveAutomatedReports(groupID + 1))
+    End Sub
+
+    <Fact>
+    Public Sub J1_25_InterfaceAudit_TheEmployeesTimeEdits()
+        Dim e = AddEmployee(NewTag())
+        Dim t = ClockIn(e.EmployeeID, 1, Minute(1))
+        Assert.True(New EmployeeTimeDAL().AddEmployeeTimeLog(New EmployeeTimeLog With {.ShiftID = t.ShiftID, .FieldChange = "Tips",
+            .PreviousValue = "0", .NewValue = "20", .Reason = "Cash tips"}, User))
+        Dim dal As New ReportsDAL()
+        Dim row = Assert.Single(dal.RetrieveInterfaceAuditReport(Today.ToString("yyyy-MM-dd"), e.EmployeeNumber).Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal({"Tips", "0", "20", "g1tester", e.LastName}, {row("FieldChanged"), row("PreviousValue"), row("NewValue"), row("Username"), row("LastName")})
+        Assert.Empty(dal.RetrieveInterfaceAuditReport(Today.AddDays(1).ToString("yyyy-MM-dd"), e.EmployeeNumber).Tables(0).Rows)
+        Assert.Empty(dal.RetrieveInterfaceAuditReport(Today.ToString("yyyy-MM-dd"), e.EmployeeNumber & "X").Tables(0).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub J1_26_CashierReportData_GeneratedForClosedCashierShifts()
+        Dim cashier As New EmployeeType With {.EmployeeTypeDesc = "Cashier " & NewTag(), .Cashier = True}
+        Assert.True(New EmployeeTypesDAL().AddUpdateOrDeleteEmployeeType(cashier, User, Enums.ActionsEnum.Add))
+        Dim e = AddEmployee(NewTag(), typeID:=cashier.EmployeeTypeID)
+        Dim valet = AddEmployee(NewTag())
+        Dim closed = ClockIn(e.EmployeeID, 1, Minute(2))
+        AddAction(e.EmployeeID, 1, at:=Minute(1.5))
+        closed.EndDateTime = Minute(1)
+        Assert.True(New EmployeeTimeDAL().AddUpdateOrDeleteEmployeeTime(closed, User, 2))
+        Dim open = ClockIn(e.EmployeeID, 1, Minute(0.5))
+        Dim notCashier = ClockIn(valet.EmployeeID, 1, Minute(2))
+        notCashier.EndDateTime = Minute(1)
+        Assert.True(New EmployeeTimeDAL().AddUpdateOrDeleteEmployeeTime(notCashier, User, 2))
+
+        Assert.True(New ReportsDAL().CashierReportDataGeneration())
+        Assert.Equal(e.EmployeeNumber & "|1", Sql("SELECT EmployeeNumber || '|' || TotalTransactions FROM rpt.CashierReportData WHERE ShiftID = @p0", closed.ShiftID))
+        Assert.Equal(0L, Sql("SELECT count(*) FROM rpt.CashierReportData WHERE ShiftID IN (@p0, @p1)", open.ShiftID, notCashier.ShiftID))
+    End Sub
+
+    <Fact>
+    Public Sub J1_27_NBCEndOfDay_ExportPeriodAndTickets_AndTheSendControl()
+        Dim dal As New ReportsDAL()
+        Dim location = "Lot " & NewTag()
+        Dim id = CLng(Sql("INSERT INTO val.ParkingTransactions (TicketNumber, LocationDesc, ArrivalDateTime, ExitDateTime, Amount) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", location))
+        Dim startAt = "", endAt = ""
+        Dim ds = dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 1, location)
+        Dim exitAt = CDate(Sql("SELECT ExitDateTime FROM val.ParkingTransactions WHERE ParkingTransID = @p0", id))
+        Assert.True(CDate(startAt) <= exitAt AndAlso exitAt < CDate(endAt))
+        Dim row = Assert.Single(ds.Tables(1).Rows.Cast(Of DataRow)())
+        Assert.Equal(Tuple.Create(id, 12.5D), Tuple.Create(CLng(row("ParkingTransID")), CDec(row("Amount"))))
+        Dim summary = Assert.Single(dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 2, location).Tables(1).Rows.Cast(Of DataRow)())
+        Assert.Equal(1, CInt(summary("Transactions")))
+
+        ' A file that failed is listed for resending until it is recorded as sent.
+        Dim name = "Summary" & NewTag()
+        Assert.True(dal.NBCAddOrUpdateEODFiles(New NBCFilesSendControl With {.FileNameSummary = name, .FileNameDetail = "Detail",
+            .StartDatetime = "2001-01-01 00:00:00", .EndDatetime = "2001-01-02 00:00:00", .Status = "Error", .ErrorMessage = "Timeout"}))
+        Dim failed = dal.NBCRetrieveFileToBeResend().Single(Function(x) x.FileNameSummary = name)
+        Assert.Equal(Tuple.Create("Error", "Timeout"), Tuple.Create(failed.Status, failed.ErrorMessage))
+        failed.Status = "Sent"
+        failed.ErrorMessage = ""
+        Assert.True(dal.NBCAddOrUpdateEODFiles(failed))
+        Assert.DoesNotContain(dal.NBCRetrieveFileToBeResend(), Function(x) x.FileNameSummary = name)
+    End Sub
+
+    <Fact>
+    Public Sub J1_28_ImportedReservationData_SavedAndRetrievedByKind()
+        Dim tag = NewTag()
+        Dim dt As New DataTable()
+        For Each c In {"Number", "First", "Last", "Date", "Plate", "State", "Company", "Kind"}
+            dt.Columns.Add(c, GetType(String))
+        Next
+        dt.Rows.Add("A" & tag, "Ann", "Lee", "2026-12-20 10:00:00", "ABC123", "NV", "Acme", "A")
+        dt.Rows.Add("R" & tag, "Bob", "Ray", "2026-12-21 11:00:00", "XYZ789", "CA", "Zenith", "R")
+        Dim dal As New ReportsDAL()
+        Assert.Equal(2, CInt(dal.SaveDataImported(dt).Tables(0).Rows(0)("RowsImported")))
+
+        Dim arrival = Assert.Single(dal.RetrieveDataImportedReservations())
+        Assert.Equal(Tuple.Create("A" & tag, "Lee", New DateTime(2026, 12, 20, 10, 0, 0), "ABC123", "Acme"),
+                     Tuple.Create(arrival.ReservationNumber, arrival.CustomerLastName, arrival.ReservationDate, arrival.License, arrival.CompanyName))
+        Assert.Equal("R" & tag, Assert.Single(dal.RetrieveDataImportedReservations(ArrivalOrRequest:="R")).ReservationNumber)
+    End Sub
+
+    <Fact>
+    Public Sub J1_29_MonthlyTransactionsPerDatabase_AsAnHtmlTable()
+        Dim year = 2100 + NewID() Mod 800, month = 1 + NewID() Mod 12
+        For i = 1 To 3
+            Sql("INSERT INTO val.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
+        Next
+        Dim html = New ReportsDAL().RetrieveTransactionsPerDatabase(month.ToString(), year.ToString())
+        Assert.StartsWith("<table><tr><td>DataBaseName</td><td>Month</td><td>Year</td><td>Transactions</td></tr><tr><td>", html)
+        Assert.EndsWith($"</td><td>{month}</td><td>{year}</td><td>3</td></tr></table>", html)
+        Assert.Equal("No records found.", New ReportsDAL().ConvertDataTableToHTML(New DataTable()))
+    End Sub
+
+    <Fact>
+    Public Sub OtherRetrieves_FailureGivesNothing_OrNoRecords()
+        Using dead As New SqlConnection(DeadConnection)
+            Assert.Null(New ExpiredTicketHandler.ExpiredTicketDAL().RetrieveExpiredTickets(dead))
+            Assert.Null(New ReportsDAL().RetrieveAutomatedReports(1, dead))
+            Assert.Null(New ReportsDAL().NBCRetrieveFileToBeResend(dead))
+            Assert.Null(New ReportsDAL().RetrieveDataImportedReservations(dead))
+            Assert.False(New ReportsDAL().CashierReportDataGeneration(dead))
+            Assert.Equal("No records found.", New ReportsDAL().RetrieveTransactionsPerDatabase("1", "2026", dead))
+        End Using
+        Assert.Null(New ReportsDAL().RetrieveInterfaceAuditReport("not a date", ""))
     End Sub
 
 #End Region
