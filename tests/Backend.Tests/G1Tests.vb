@@ -368,7 +368,7 @@ Public Class G1Tests
     Public Sub J1_14_ExpiringTickets_ListedUntilTheirSmsIsMarkedSent()
         Dim dal As New ExpiredTicketHandler.ExpiredTicketDAL()
         Dim tag = NewTag()
-        Dim seed = Function(minutes As Integer, phone As String) CLng(Sql("INSERT INTO val.ParkingTransactions (TicketNumber, PhoneNumber, ArrivalDateTime, ExpirationDateTime) VALUES (@p0, @p1, localtimestamp, localtimestamp + make_interval(mins => @p2)) RETURNING ParkingTransID", tag, phone, minutes))
+        Dim seed = Function(minutes As Integer, phone As String) CLng(Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, Phone, ArrivalDateTime, ExpirationDateTime) VALUES (@p0, @p1, localtimestamp, localtimestamp + make_interval(mins => @p2)) RETURNING ParkingTransID", tag, phone, minutes))
         Dim soon = seed(10, "555-0101"), later = seed(120, "555-0102"), noPhone = seed(10, "")
         Dim ids = Function() If(dal.RetrieveExpiredTickets(), New List(Of ExpiredTicket)).Where(Function(x) x.TicketNumber = tag).Select(Function(x) x.ParkingTransID).ToList()
         Assert.Equal({soon}, ids())
@@ -576,10 +576,11 @@ Public Class G1Tests
     Public Sub J1_27_NBCEndOfDay_ExportPeriodAndTickets_AndTheSendControl()
         Dim dal As New ReportsDAL()
         Dim location = "Lot " & NewTag()
-        Dim id = CLng(Sql("INSERT INTO val.ParkingTransactions (TicketNumber, LocationDesc, ArrivalDateTime, ExitDateTime, Amount) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", location))
+        Dim locationID = CInt(Sql("INSERT INTO syst.Locations (LocationDesc) VALUES (@p0) RETURNING LocationID", location))
+        Dim id = CLng(Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, DeliveryLocationID, ArrivalDateTime, DeliveryDateTime, TotalFee) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", locationID))
         Dim startAt = "", endAt = ""
         Dim ds = dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 1, location)
-        Dim exitAt = CDate(Sql("SELECT ExitDateTime FROM val.ParkingTransactions WHERE ParkingTransID = @p0", id))
+        Dim exitAt = CDate(Sql("SELECT DeliveryDateTime FROM prk.ParkingTransactions WHERE ParkingTransID = @p0", id))
         Assert.True(CDate(startAt) <= exitAt AndAlso exitAt < CDate(endAt))
         Dim row = Assert.Single(ds.Tables(1).Rows.Cast(Of DataRow)())
         Assert.Equal(Tuple.Create(id, 12.5D), Tuple.Create(CLng(row("ParkingTransID")), CDec(row("Amount"))))
@@ -620,7 +621,7 @@ Public Class G1Tests
     Public Sub J1_29_MonthlyTransactionsPerDatabase_AsAnHtmlTable()
         Dim year = 2100 + NewID() Mod 800, month = 1 + NewID() Mod 12
         For i = 1 To 3
-            Sql("INSERT INTO val.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
+            Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
         Next
         Dim html = New ReportsDAL().RetrieveTransactionsPerDatabase(month.ToString(), year.ToString())
         Assert.StartsWith("<table><tr><td>DataBaseName</td><td>Month</td><td>Year</td><td>Transactions</td></tr><tr><td>", html)
