@@ -241,6 +241,11 @@ Public Class G1Tests
         Assert.True(dal.RetrieveEmployee(e.EmployeeID).Delete)
         Assert.True(dal.AddUpdateOrDeleteEmployee(e, Enums.ABCAction.DeletePhysically))
         Assert.Null(dal.RetrieveEmployee(e.EmployeeID))
+
+        ' An unset start date is left off, as the end date is.
+        Dim noStart As New Employee With {.EmployeeNumber = "S" & tag}
+        Assert.True(dal.AddUpdateOrDeleteEmployee(noStart, Enums.ABCAction.Create))
+        Assert.Equal(DateTime.MinValue, dal.RetrieveEmployee(noStart.EmployeeID).StartDate)
     End Sub
 
     <Fact>
@@ -521,19 +526,28 @@ Public Class G1Tests
         Assert.DoesNotContain(dal.RetrieveBlackOuts(), Function(x) x.FeedbackMsg = msg & " backward")
     End Sub
 
-    <Fact>
-    Public Sub J1_23_J1_24_ReportsOfAUser_AndAutomatedReportsOfAGroup()
-        Dim tag = NewTag(), userID = NewID(), groupID = NewID()
-        Dim r1 = CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", "Daily " & tag))
-        Dim r2 = CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", "Weekly " & tag))
-        Sql("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
-        Sql("INSERT INTO rpt.AutomatedReports (GroupID, ReportID, ExportFormat) VALUES (@p0, @p1, 'PDF')", groupID, r2)
-        Dim dal As New ReportsDAL()
+    Private Shared Function AddReport(name As String) As Integer
+        Return CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", name))
+    End Function
 
+    <Fact>
+    Public Sub J1_23_ReportsOfAUser_AllWhenNoUserIsGiven()
+        Dim tag = NewTag(), userID = NewID()
+        Dim r1 = AddReport("Daily " & tag), r2 = AddReport("Weekly " & tag)
+        Sql("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
+        Dim dal As New ReportsDAL()
         Assert.Equal("Daily " & tag, Assert.Single(dal.RetrieveReports(userID)).ReportName)
         Dim all = dal.RetrieveReports(0)
         Assert.Contains(all, Function(x) x.ReportID = r1)
         Assert.Contains(all, Function(x) x.ReportID = r2)
+    End Sub
+
+    <Fact>
+    Public Sub J1_24_AutomatedReportsOfAGroup()
+        Dim tag = NewTag(), groupID = NewID()
+        Dim r2 = AddReport("Weekly " & tag)
+        Sql("INSERT INTO rpt.AutomatedReports (GroupID, ReportID, ExportFormat) VALUES (@p0, @p1, 'PDF')", groupID, r2)
+        Dim dal As New ReportsDAL()
         Dim auto = Assert.Single(dal.RetrieveAutomatedReports(groupID))
         Assert.Equal(Tuple.Create(r2, "Weekly " & tag, "PDF"), Tuple.Create(auto.ReportID, auto.ReportName, auto.ExportFormat))
         Assert.Empty(dal.RetrieveAutomatedReports(groupID + 1))
@@ -619,7 +633,7 @@ Public Class G1Tests
 
     <Fact>
     Public Sub J1_29_MonthlyTransactionsPerDatabase_AsAnHtmlTable()
-        Dim year = 2100 + NewID() Mod 800, month = 1 + NewID() Mod 12
+        Dim year = 3000 + NewID() Mod 6000, month = 1 + NewID() Mod 12
         For i = 1 To 3
             Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
         Next

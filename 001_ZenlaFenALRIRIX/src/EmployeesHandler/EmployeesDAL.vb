@@ -376,7 +376,7 @@ Namespace EmployeesHandler
                             Employee.ShiftID
                     End If
 
-                    If Not String.IsNullOrEmpty(Employee.StartDate) Then
+                    If Not String.IsNullOrEmpty(Employee.StartDate) AndAlso Employee.StartDate.ToString("MMddyyyy") <> "01010001" Then
                         cmd.Parameters.Add(New SqlParameter("@StartDate", SqlDbType.SmallDateTime)).Value =
                             Employee.StartDate
                     End If
