@@ -217,8 +217,8 @@ Public Class Session
         If Not Ident.IsMatch(schema) OrElse Not Ident.IsMatch(proc) Then Throw New ArgumentException($"Bad procedure name '{schema}.{proc}'.")
         Dim declared As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), found = False
         Using q As New NpgsqlCommand("SELECT a.name FROM pg_proc p JOIN pg_namespace n ON n.oid = p.pronamespace " &
-                "LEFT JOIN LATERAL unnest(p.proargnames, p.proargmodes::text[]) a(name, mode) ON true " &
-                "WHERE n.nspname = lower($1) AND p.proname = lower($2) AND coalesce(a.mode, 'i') IN ('i', 'b', 'v')", c)
+                "LEFT JOIN LATERAL unnest(p.proargnames, p.proargmodes::text[]) a(name, mode) ON coalesce(a.mode, 'i') IN ('i', 'b', 'v') " &
+                "WHERE n.nspname = lower($1) AND p.proname = lower($2)", c)
             q.Parameters.AddWithValue(schema) : q.Parameters.AddWithValue(proc)
             Using rd = q.ExecuteReader()
                 While rd.Read()
