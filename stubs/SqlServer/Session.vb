@@ -217,8 +217,8 @@ Public Class Session
         If Not Ident.IsMatch(schema) OrElse Not Ident.IsMatch(proc) Then Throw New ArgumentException($"Bad procedure name '{schema}.{proc}'.")
         Dim declared As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase), found = False
         Using q As New NpgsqlCommand("SELECT a.name FROM pg_proc p JOIN pg_namespace n ON n.oid = p.pronamespace " &
-                "LEFT JOIN LATERAL unnest(p.proargnames, p.proargmodes::text[]) a(name, mode) ON true " &
-                "WHERE n.nspname = lower($1) AND p.proname = lower($2) AND coalesce(a.mode, 'i') IN ('i', 'b', 'v')", c)
+                "LEFT JOIN LATERAL unnest(p.proargnames, p.proargmodes::text[]) a(name, mode) ON coalesce(a.mode, 'i') IN ('i', 'b', 'v') " &
+                "WHERE n.nspname = lower($1) AND p.proname = lower($2)", c)
             q.Parameters.AddWithValue(schema) : q.Parameters.AddWithValue(proc)
             Using rd = q.ExecuteReader()
                 While rd.Read()
@@ -238,6 +238,8 @@ Public Class Session
             End If
             If Not Ident.IsMatch(nm) Then Throw New ArgumentException($"Bad parameter name '{p.Name}'.")
             cmd.Parameters.Add(New NpgsqlParameter With {.NpgsqlDbType = NpgsqlDbType.Unknown, .Value = AsText(p.Value)})
+            ' quoted (folded to lower case, as PostgreSQL folds unquoted names), so that a name that is a
+            ' PostgreSQL keyword (@End, @InOut) still reaches its parameter
             args.Add($"""{nm.ToLowerInvariant()}"" => ${cmd.Parameters.Count}")
         Next
         cmd.CommandText = $"SELECT * FROM {schema}.{proc}({String.Join(", ", args)})"
