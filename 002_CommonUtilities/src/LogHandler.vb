@@ -12,8 +12,15 @@ Public Class LogHandler
         _logger = LogManager.GetLogger(GetType(LogHandler).Assembly, LoggerName)
     End Sub
 
-    Public Sub Info(ByVal Message As Object, Optional ByVal ex As Exception = Nothing)
-        _logger.Info(Message, ex)
+    ''' <summary>Logs information; what follows the message is taken as Error takes it.</summary>
+    Public Sub Info(ByVal Message As Object, ByVal ParamArray Args() As Object)
+        If Args.Length = 1 AndAlso TypeOf Args(0) Is Exception Then
+            _logger.Info(Message, DirectCast(Args(0), Exception))
+        ElseIf Args.Length > 0 Then
+            _logger.InfoFormat(CStr(Message), Args)
+        Else
+            _logger.Info(Message)
+        End If
     End Sub
 
     Public Sub Warn(ByVal Message As Object, Optional ByVal ex As Exception = Nothing)

@@ -204,7 +204,9 @@ Public Class UtilsHandler
                         SmtpMail.Send(message)
                     Else
                         _log.Info("Email sent  UseDefaultCredentials = True ")
-                        SmtpMail.UseDefaultCredentials = True
+                        ' The default network credentials, as UseDefaultCredentials = True sets them
+                        ' (that setter is not implemented on Mono).
+                        SmtpMail.Credentials = CredentialCache.DefaultNetworkCredentials
                         SmtpMail.Host = Server
                         SmtpMail.Port = port
                         SmtpMail.EnableSsl = False
@@ -372,7 +374,7 @@ Public Class UtilsHandler
 
             Dim jsonSerializer = New JavaScriptSerializer()
 
-            request.Method = "GET"
+            request.Method = "POST"
             request.Credentials = CredentialCache.DefaultCredentials
 
             ' The body sent is the URL itself in UTF-8, and ContentLength is its byte count, not
@@ -422,7 +424,7 @@ Public Class UtilsHandler
                 returnValue = "'" + sp.Value.ToString().Replace("'", "''") + "'"
 
             Case SqlDbType.Bit
-                returnValue = If(sp.Value.ToBooleanOrDefault(False), "1", "0")
+                returnValue = If(DBHelper.ToBool(sp.Value, False), "1", "0")
 
             Case Else
                 returnValue = sp.Value.ToString().Replace("'", "''")
@@ -451,7 +453,7 @@ Public Class UtilsHandler
                         ' prefix. Output starts as null, and InputOutput starts from its current
                         ' value.
                         sql.Append("declare " + sp.ParameterName + vbTab + sp.SqlDbType.ToString() + vbTab + "= ")
-                        sql.AppendLine(If(sp.Direction = ParameterDirection.Output, "null", sp.Value) + ";")
+                        sql.AppendLine(If(sp.Direction = ParameterDirection.Output, "null", sp.Value) & ";")
                     End If
                 Next
 
@@ -469,7 +471,7 @@ Public Class UtilsHandler
                         If sp.Direction = ParameterDirection.Input Then
                             ' Input values are appended as plain text, not formatted through
                             ' ParameterValueForSQL.
-                            sql.AppendLine(sp.ParameterName + " = " + sp.Value)
+                            sql.AppendLine(sp.ParameterName & " = " & sp.Value)
                         Else
                             sql.AppendLine(sp.ParameterName + " = " + sp.ParameterName + " output")
                         End If
