@@ -41,6 +41,8 @@ Public Class UtilitiesAndPublishingTests
                             Dim ctx = _listener.GetContext()
                             Try
                                 handler(ctx)
+                            Catch ex As Exception
+                                ' The test sees the failure in what comes back.
                             Finally
                                 ctx.Response.Close()
                             End Try
@@ -271,7 +273,7 @@ Public Class UtilitiesAndPublishingTests
                 If ctx.Request.Url.AbsolutePath = "/img/car.png" Then
                     ctx.Response.ContentType = "image/png"
                     ctx.Response.OutputStream.Write(image, 0, image.Length)
-                ElseIf ctx.Request.Url.AbsolutePath = "/img/moved.png" Then
+                ElseIf ctx.Request.Url.AbsolutePath = "/img/empty.png" Then
                     TestServer.Reply(ctx, 204, "")
                 Else
                     TestServer.Reply(ctx, 404, "")
@@ -279,7 +281,7 @@ Public Class UtilitiesAndPublishingTests
             End Sub)
             Assert.True(UtilsHandler.ImageExists2(server.BaseUrl & "img/car.png"))
             Assert.False(UtilsHandler.ImageExists2(server.BaseUrl & "img/none.png"))
-            Assert.False(UtilsHandler.ImageExists2(server.BaseUrl & "img/moved.png"))
+            Assert.False(UtilsHandler.ImageExists2(server.BaseUrl & "img/empty.png"))
             Assert.False(UtilsHandler.ImageExists2(""))
         End Using
     End Sub
@@ -400,7 +402,7 @@ Public Class UtilitiesAndPublishingTests
     ' ---- J4.40 Diagnostics -----------------------------------------------------------------------
 
     <Fact>
-    Public Sub J4_40_CommandAsSql_WritesARunnableCallWithEveryParameter()
+    Public Sub J4_40_CommandAsSql_WritesTheCallWithEveryParameter_AndMemoryIsReported()
         Using cmd As New SqlCommand("prk.AddUpdateOrDeleteArea") With {.CommandType = CommandType.StoredProcedure}
             cmd.Parameters.Add("@AreaID", SqlDbType.Int).Value = 42
             cmd.Parameters.Add("@AreaName", SqlDbType.NVarChar).Value = "Level 2"
