@@ -12,10 +12,7 @@ Public Class LogHandler
         _logger = LogManager.GetLogger(GetType(LogHandler).Assembly, LoggerName)
     End Sub
 
-    ''' <summary>
-    ''' Logs information: with one Exception after the message, the exception too; with other
-    ''' values, the message's {n} placeholders filled from them.
-    ''' </summary>
+    ''' <summary>Logs information; what follows the message is taken as Error takes it.</summary>
     Public Sub Info(ByVal Message As Object, ByVal ParamArray Args() As Object)
         If Args.Length = 1 AndAlso TypeOf Args(0) Is Exception Then
             _logger.Info(Message, DirectCast(Args(0), Exception))
