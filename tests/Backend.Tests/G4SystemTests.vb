@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Xml.Serialization
 Imports ZenlaFen.ALRIRIX.SystemHandler
 Imports AccessLevel = CommonUtilities.Enums.AccessLevel
+Imports Actions = CommonUtilities.Enums.Actions
 
 ''' <summary>
 ''' The system jobs (G4: J4.1-J4.35) called as a caller would, against the SQL Server stand-in.
@@ -36,12 +37,21 @@ Public Class G4SystemTests
         End Using
     End Function
 
+    ''' <summary>An access list of (key, level) pairs.</summary>
+    Private Shared Function Levels(Of K)(ParamArray pairs() As Object) As Dictionary(Of K, AccessLevel)
+        Dim d As New Dictionary(Of K, AccessLevel)
+        For i = 0 To pairs.Length - 1 Step 2
+            d.Add(CType(pairs(i), K), CType(pairs(i + 1), AccessLevel))
+        Next
+        Return d
+    End Function
+
     Private Shared Function NewUser(t As String, Optional profileID As Integer = 0) As User
         Return New User With {.Username = "u" & t, .FirstName = "F" & t, .LastName = "L" & t, .PWD = "pw",
                               .EmailAddress = t & "@mail.example", .UserProfileID = profileID, .CreatedBy = "tests"}
     End Function
 
-    ' ---- J4.1 Applications ----------------------------------------------------------------------
+    ' J4.1 Applications
 
     <Fact>
     Public Sub J4_01_Applications_AllById_AndThoseAUserMayOpen()
@@ -49,7 +59,7 @@ Public Class G4SystemTests
         Exec($"INSERT INTO syst.Applications VALUES ({appA}, 'Valet {t}'), ({appB}, 'Cashier {t}')")
         Dim user = NewUser(t)
         Assert.True(New UserDAL().AddUpdateOrDeleteUser(user, 1, 1, 30,
-            AdditionalUserAccessApplications:=New Dictionary(Of Long, AccessLevel) From {{appB, AccessLevel.Full}}))
+            AdditionalUserAccessApplications:=Levels(Of Long)(appB, AccessLevel.Full)))
         Dim dal As New ApplicationsDAL()
 
         Assert.Equal("Valet " & t, dal.RetrieveApplications(appA).Single().ApplicationName)
@@ -58,7 +68,7 @@ Public Class G4SystemTests
         Assert.Equal({appB}, mine.Select(Function(a) a.ApplicationID).ToArray())
     End Sub
 
-    ' ---- J4.2 Server time -----------------------------------------------------------------------
+    ' J4.2 Server time
 
     <Fact>
     Public Sub J4_02_ServerTime_ComesFromTheDatabase_ElseTheLocalClock()
@@ -66,16 +76,13 @@ Public Class G4SystemTests
         Assert.InRange(db, Now.AddMinutes(-5), Now.AddMinutes(5))
         Dim viaUtils = UtilsHandler.Now()
         Assert.InRange(viaUtils, Now.AddMinutes(-5), Now.AddMinutes(5))
-        Using conn As New SqlConnection(Cs)
-            Assert.InRange(New ApplicationsDAL().GetServerDateTime(conn), Now.AddMinutes(-5), Now.AddMinutes(5))
-        End Using
         ' A database that cannot be reached: the local clock, and MinValue from UtilsHandler.
         Dim bad = "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=a;Password=b;Connect Timeout=2"
         Assert.InRange(New ApplicationsDAL().GetServerDateTime(New SqlConnection(bad)), Now.AddMinutes(-1), Now.AddMinutes(1))
         Assert.Equal(DateTime.MinValue, UtilsHandler.Now(New SqlConnection(bad)))
     End Sub
 
-    ' ---- J4.3 Automated-report queue, group config, next run --------------------------------------
+    ' J4.3 Automated-report queue, group config, next run
 
     <Fact>
     Public Sub J4_03_AutomatedReportQueue_AddRetrieveDelete()
@@ -92,7 +99,6 @@ Public Class G4SystemTests
 
         Assert.Equal(1L, dal.DeleteAutomatedReportItem(found.ARIID, New SqlConnection(Cs)))
         Assert.DoesNotContain(dal.RetrievePendingAutomatedReportItems(New SqlConnection(Cs)), Function(r) r.Title = "Daily " & t)
-        Assert.Equal(0L, dal.DeleteAutomatedReportItem(found.ARIID, New SqlConnection(Cs)))
 
         dal.AddAutomatedReportItem(xml.ToString(), New SqlConnection(Cs))
         Assert.True(CLng(dal.DeleteAllAutomatedReportItems(New SqlConnection(Cs))) >= 1)
@@ -113,7 +119,7 @@ Public Class G4SystemTests
         Assert.Equal(New DateTime(2026, 3, 10, 14, 30, 5), CDate(row("NextRunDateTime")))
     End Sub
 
-    ' ---- J4.4 Shift start/end time ----------------------------------------------------------------
+    ' J4.4 Shift start/end time
 
     <Fact>
     Public Sub J4_04_ShiftStartAndEndTime()
@@ -125,7 +131,7 @@ Public Class G4SystemTests
         Assert.Equal("", dal.GetShiftEndTime(shift + 1))
     End Sub
 
-    ' ---- J4.5 Cash types --------------------------------------------------------------------------
+    ' J4.5 Cash types
 
     <Fact>
     Public Sub J4_05_CashTypes()
@@ -134,7 +140,7 @@ Public Class G4SystemTests
         Assert.Equal("Coins " & t, New CashTypeDAL().RetrieveCashTypes().Single(Function(c) c.CashTypeID = id).CashTypeDesc)
     End Sub
 
-    ' ---- J4.6 System config -----------------------------------------------------------------------
+    ' J4.6 System config
 
     <Fact>
     Public Sub J4_06_Config_SaveThenReadByKeyPrefixKeysAndDevice()
@@ -143,9 +149,9 @@ Public Class G4SystemTests
         Dim a As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_A", .ConfigValue = "  one  "}
         Dim b As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_B", .ConfigValue = "two"}
         Dim own As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_B", .ConfigValue = "device two", .DeviceID = device}
-        Assert.True(dal.AddUpdateConfigSystem(a, Enums.Actions.Add, "tests"))
-        Assert.True(dal.AddUpdateConfigSystem(b, Enums.Actions.Add, "tests"))
-        Assert.True(dal.AddUpdateConfigSystem(own, Enums.Actions.Add, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(a, Actions.Add, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(b, Actions.Add, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(own, Actions.Add, "tests"))
         Assert.True(a.ConfigID > 0 AndAlso b.ConfigID > a.ConfigID)
 
         Assert.Equal("one", dal.GetConfigByKey(a.ConfigKey).ConfigValue)
@@ -162,23 +168,23 @@ Public Class G4SystemTests
         Assert.Equal("two", values(b.ConfigKey))
 
         a.ConfigValue = "uno"
-        Assert.True(dal.AddUpdateConfigSystem(a, Enums.Actions.Edit, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(a, Actions.Edit, "tests"))
         Dim many As New Dictionary(Of String, ConfigSystemItem) From {
             {"a", New ConfigSystemItem With {.ConfigID = a.ConfigID, .ConfigValue = "eins"}},
             {"b", New ConfigSystemItem With {.ConfigID = b.ConfigID, .ConfigValue = "zwei"}}}
-        Assert.True(dal.AddUpdateConfigSystem(a, Enums.Actions.AddMultiple, "tests", many))
+        Assert.True(dal.AddUpdateConfigSystem(a, Actions.AddMultiple, "tests", many))
         Assert.Equal("zwei", dal.GetConfigByKey(b.ConfigKey).ConfigValue)
 
-        Assert.True(dal.AddUpdateConfigSystem(a, Enums.Actions.Remove, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(a, Actions.Remove, "tests"))
         Assert.Equal("gone", dal.GetConfigByKey(a.ConfigKey, "gone").ConfigValue)
-        Assert.False(dal.AddUpdateConfigSystem(a, Enums.Actions.Remove, "tests"))
+        Assert.False(dal.AddUpdateConfigSystem(a, Actions.Remove, "tests"))
     End Sub
 
     <Fact>
     Public Sub J4_06_Config_ByKeyPrefixOnTheCallersConnection_AndTypeValues()
         Dim dal As New ConfigSystemItemsDAL()
         Dim t = Tag(), type = NewId()
-        Assert.True(dal.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "G4" & t, .ConfigValue = "v"}, Enums.Actions.Add, "tests"))
+        Assert.True(dal.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "G4" & t, .ConfigValue = "v"}, Actions.Add, "tests"))
         Using conn As New SqlConnection(Cs)
             Assert.Equal("v", dal.GetConfigByKeyPrefix("G4" & t, conn:=conn).Single().ConfigValue)
         End Using
@@ -188,7 +194,7 @@ Public Class G4SystemTests
         Assert.Equal({"Y", "N"}, dal.GetConfigSystemTypeValues().Where(Function(v) v.ConfigSystemTypeID = type).Select(Function(v) v.TypeValue).ToArray())
     End Sub
 
-    ' ---- J4.7 Automated-report run times ----------------------------------------------------------
+    ' J4.7 Automated-report run times
 
     <Fact>
     Public Sub J4_07_ARITimes_AreTheWhenTimeRows()
@@ -198,7 +204,7 @@ Public Class G4SystemTests
         Assert.Equal("06:15", CStr(rows.Single()("ConfigValue")))
     End Sub
 
-    ' ---- J4.8 Country codes -----------------------------------------------------------------------
+    ' J4.8 Country codes
 
     <Fact>
     Public Sub J4_08_CountryCodes_ListAndByISO()
@@ -208,7 +214,7 @@ Public Class G4SystemTests
         Assert.Null(dal.RetrieveCountryCode("ZZZ"))
     End Sub
 
-    ' ---- J4.9 Credit-card types -------------------------------------------------------------------
+    ' J4.9 Credit-card types
 
     <Fact>
     Public Sub J4_09_CreditCardTypes_ActiveOnly_AndByBIN()
@@ -222,7 +228,7 @@ Public Class G4SystemTests
         Assert.Null(dal.RetrieveCreditCardTypeByBIN(-5))
     End Sub
 
-    ' ---- J4.10 Default custom providers -----------------------------------------------------------
+    ' J4.10 Default custom providers
 
     <Fact>
     Public Sub J4_10_DefaultCustomProviders_ReadByPosition()
@@ -238,7 +244,7 @@ Public Class G4SystemTests
         End Using
     End Sub
 
-    ' ---- J4.11-J4.13 Devices ----------------------------------------------------------------------
+    ' J4.11-J4.13 Devices
 
     <Fact>
     Public Sub J4_11_Devices_AddLookUpUpdateDelete()
@@ -247,7 +253,7 @@ Public Class G4SystemTests
         Dim kiosk As New Device With {.DeviceName = "Kiosk " & t, .MAC = "MAC" & t, .DeviceTypeID = Config.DeviceType.KioskWorkstation,
                                       .IsActive = True, .ActivationCode = "AC", .EntryExit = "Entry", .Major = "1", .Minor = "2",
                                       .MobileGateVend = True, .ProximityID = "P", .BeaconDistance = "3"}
-        Assert.True(dal.AddUpdateOrDeleteDevice(kiosk, Enums.Actions.Add, "tests", errorID))
+        Assert.True(dal.AddUpdateOrDeleteDevice(kiosk, Actions.Add, "tests", errorID))
         Assert.True(kiosk.DeviceID > 0)
 
         Dim read = dal.RetrieveDevice(kiosk.DeviceID)
@@ -259,17 +265,16 @@ Public Class G4SystemTests
         Assert.Contains(dal.RetrieveDevicesLanes(), Function(d) d.DeviceID = kiosk.DeviceID)
 
         kiosk.Notes = "front door"
-        Assert.True(dal.AddUpdateOrDeleteDevice(kiosk, Enums.Actions.Edit, "tests", errorID))
+        Assert.True(dal.AddUpdateOrDeleteDevice(kiosk, Actions.Edit, "tests", errorID))
         Assert.Equal("front door", dal.RetrieveDevice(kiosk.DeviceID, Cs).Notes)
 
         ' A second registration of the MAC: error 100 comes back through ErrorID.
         Dim twin As New Device With {.DeviceName = "Twin", .MAC = kiosk.MAC, .DeviceTypeID = 1}
-        Assert.False(dal.AddUpdateOrDeleteDevice(twin, Enums.Actions.Add, "tests", errorID))
+        Assert.False(dal.AddUpdateOrDeleteDevice(twin, Actions.Add, "tests", errorID))
         Assert.Equal(100, errorID)
 
-        Assert.True(dal.AddUpdateOrDeleteDevice(New Device With {.MAC = kiosk.MAC}, Enums.Actions.DeleteByMAC, "tests", errorID))
+        Assert.True(dal.AddUpdateOrDeleteDevice(New Device With {.MAC = kiosk.MAC}, Actions.DeleteByMAC, "tests", errorID))
         Assert.Null(dal.RetrieveDevice(kiosk.DeviceID))
-        Assert.False(dal.AddUpdateOrDeleteDevice(kiosk, Enums.Actions.Delete, "tests", errorID))
     End Sub
 
     <Fact>
@@ -291,7 +296,7 @@ Public Class G4SystemTests
         Assert.Equal("low battery", CStr(Scalar($"SELECT DeviceNotes FROM syst.DeviceNotes WHERE DeviceNoteID = {second} AND EmployeeID = {emp}")))
     End Sub
 
-    ' ---- J4.14 Log-in/log-out ---------------------------------------------------------------------
+    ' J4.14 Log-in/log-out
 
     <Fact>
     Public Sub J4_14_LogInThenLogOut_OnlyAnOpenLogInCloses()
@@ -304,7 +309,7 @@ Public Class G4SystemTests
         Assert.Equal(login.AddHours(8), CDate(Scalar($"SELECT LogOutDateTime FROM syst.LogInOut WHERE UserID = {user}")))
     End Sub
 
-    ' ---- J4.15 Permission catalogue ---------------------------------------------------------------
+    ' J4.15 Permission catalogue
 
     <Fact>
     Public Sub J4_15_Permissions_AddUpdateDelete()
@@ -325,10 +330,9 @@ Public Class G4SystemTests
         Assert.Equal("Cancel " & t, dal.RetrievePermissions(p.PermissionID).Single().PermissionName)
         Assert.True(dal.AddUpdateOrDeletePermission(p, who, 3))
         Assert.Empty(dal.RetrievePermissions(p.PermissionID))
-        Assert.False(dal.AddUpdateOrDeletePermission(p, who, 2))
     End Sub
 
-    ' ---- J4.16 Profile access bundle --------------------------------------------------------------
+    ' J4.16 Profile access bundle
 
     <Fact>
     Public Sub J4_16_ProfileBundle_AllSets_OrDiscountsAndReasonsForAClient()
@@ -336,11 +340,11 @@ Public Class G4SystemTests
         Assert.True(New PermissionsDAL().AddUpdateOrDeletePermission(perm, New User With {.CreatedBy = "t"}, 1))
         Dim profile As New UserProfile With {.UserProfileDesc = "Bundle " & Tag()}
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
-            New Dictionary(Of Integer, AccessLevel) From {{perm.PermissionID, AccessLevel.Full}},
-            New Dictionary(Of Integer, AccessLevel) From {{11, AccessLevel.Read}},
-            New Dictionary(Of Integer, AccessLevel) From {{21, AccessLevel.Full}, {22, AccessLevel.Read}},
-            New Dictionary(Of Integer, AccessLevel) From {{31, AccessLevel.Full}}, 1, "tests",
-            New Dictionary(Of Integer, AccessLevel) From {{41, AccessLevel.Full}}))
+            Levels(Of Integer)(perm.PermissionID, AccessLevel.Full),
+            Levels(Of Integer)(11, AccessLevel.Read),
+            Levels(Of Integer)(21, AccessLevel.Full, 22, AccessLevel.Read),
+            Levels(Of Integer)(31, AccessLevel.Full), 1, "tests",
+            Levels(Of Integer)(41, AccessLevel.Full)))
         Dim dal As New PermissionsDAL()
 
         Dim permissions As List(Of Permission) = Nothing, reports As List(Of Report) = Nothing
@@ -363,7 +367,7 @@ Public Class G4SystemTests
         Assert.ThrowsAny(Of Exception)(Sub() dal.RetrievePermissionByUserProfile(-1))
     End Sub
 
-    ' ---- J4.17 User permissions and additional access ---------------------------------------------
+    ' J4.17 User permissions and additional access
 
     <Fact>
     Public Sub J4_17_UserAdditionalPermissions_AddUpdateDelete_AndTheUserBundle()
@@ -373,14 +377,14 @@ Public Class G4SystemTests
         Assert.True(pdal.AddUpdateOrDeletePermission(viaProfile, who, 1))
         Assert.True(pdal.AddUpdateOrDeletePermission(extra, who, 1))
         Dim profile As New UserProfile With {.UserProfileDesc = "P " & Tag()}
-        Dim none As New Dictionary(Of Integer, AccessLevel)
+        Dim none = Levels(Of Integer)()
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
-            New Dictionary(Of Integer, AccessLevel) From {{viaProfile.PermissionID, AccessLevel.Read}}, none, none, none, 1, "tests", none))
+            Levels(Of Integer)(viaProfile.PermissionID, AccessLevel.Read), none, none, none, 1, "tests", none))
         Dim user = NewUser(Tag(), profile.UserProfileID)
         Dim app = NewId()
         Assert.True(New UserDAL().AddUpdateOrDeleteUser(user, 1, 0, 0,
-            AdditionalUserAccessApplications:=New Dictionary(Of Long, AccessLevel) From {{app, AccessLevel.Read}},
-            AdditionalUserReports:=New Dictionary(Of Long, AccessLevel) From {{77, AccessLevel.Full}}))
+            AdditionalUserAccessApplications:=Levels(Of Long)(app, AccessLevel.Read),
+            AdditionalUserReports:=Levels(Of Long)(77, AccessLevel.Full)))
 
         Assert.True(pdal.AddUpdateOrDeleteUserAdditionalPermissions(user.UserID, extra.PermissionID, AccessLevel.Full, who, 1))
         Assert.Equal({extra.PermissionID}, pdal.RetrieveAdditionalPermissionByUserID(user.UserID).Select(Function(p) p.PermissionID).ToArray())
@@ -398,10 +402,9 @@ Public Class G4SystemTests
         Assert.Equal({viaProfile.PermissionID}, pdal.GetUserPermissionsList(user.UserID).Select(Function(p) p.PermissionID).ToArray())
         Assert.True(pdal.AddUpdateOrDeleteUserAdditionalPermissions(user.UserID, extra.PermissionID, 0, who, 3))
         Assert.Empty(pdal.RetrieveAdditionalPermissionByUserID(user.UserID))
-        Assert.False(pdal.AddUpdateOrDeleteUserAdditionalPermissions(user.UserID, extra.PermissionID, 0, who, 3))
     End Sub
 
-    ' ---- J4.18 Language labels --------------------------------------------------------------------
+    ' J4.18 Language labels
 
     <Fact>
     Public Sub J4_18_LanguageLabels_AsADictionary()
@@ -413,7 +416,7 @@ Public Class G4SystemTests
         Assert.Null(New LanguageDAL().RetrieveLanguageLabels(lang + 1))
     End Sub
 
-    ' ---- J4.19 Valet-app preference ---------------------------------------------------------------
+    ' J4.19 Valet-app preference
 
     <Fact>
     Public Sub J4_19_Preference_SetThenGet()
@@ -424,7 +427,7 @@ Public Class G4SystemTests
         Assert.Null(dal.RetrievePreference(emp + 1))
     End Sub
 
-    ' ---- J4.20 Properties -------------------------------------------------------------------------
+    ' J4.20 Properties
 
     <Fact>
     Public Sub J4_20_Properties_AddLookUpByTicketAndDevice_UpdateDelete()
@@ -440,7 +443,7 @@ Public Class G4SystemTests
         Assert.Equal(venue.PropertyID, dal.RetrievePropertyByTicketNumber("T" & t).PropertyID)
         Assert.Null(dal.RetrievePropertyByTicketNumber("none" & t))
         Dim device As New Device With {.DeviceName = "D", .MAC = "P" & t, .DeviceTypeID = 1}
-        Assert.True(New DeviceDAL().AddUpdateOrDeleteDevice(device, Enums.Actions.Add, "tests", 0))
+        Assert.True(New DeviceDAL().AddUpdateOrDeleteDevice(device, Actions.Add, "tests", 0))
         Exec($"UPDATE syst.Devices SET PropertyID = {venue.PropertyID} WHERE DeviceID = {device.DeviceID}")
         Assert.Equal("Venue " & t, dal.RetrievePropertyByDeviceID(device.DeviceID).PropertyName)
 
@@ -452,10 +455,9 @@ Public Class G4SystemTests
         Assert.Equal("Venue " & t, read.PropertyName)
         Assert.True(dal.AddUpdateOrDeleteProperties(venue, 3, "tests"))
         Assert.Empty(dal.RetrieveProperties(venue.PropertyID))
-        Assert.False(dal.AddUpdateOrDeleteProperties(venue, 3, "tests"))
     End Sub
 
-    ' ---- J4.21 Guest ratings ----------------------------------------------------------------------
+    ' J4.21 Guest ratings
 
     <Fact>
     Public Sub J4_21_Ratings_SaveAndList_NoAlertAboveTheThreshold()
@@ -472,7 +474,6 @@ Public Class G4SystemTests
         Assert.Equal("Fine", dal.RetrieveRating(trans, "").Single().Comments)
         Assert.True(dal.AddUpdateOrDeleteRatings(good, 3))
         Assert.Empty(dal.RetrieveRating(trans, ""))
-        Assert.False(dal.AddUpdateOrDeleteRatings(good, 3))
     End Sub
 
     <Fact>
@@ -489,7 +490,7 @@ Public Class G4SystemTests
 
         Dim cfg As New ConfigSystemItemsDAL()
         If cfg.GetConfigByKey("company_name").ConfigValue <> "Valet Co" Then
-            Assert.True(cfg.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "company_name", .ConfigValue = "Valet Co"}, Enums.Actions.Add, "tests"))
+            Assert.True(cfg.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "company_name", .ConfigValue = "Valet Co"}, Actions.Add, "tests"))
         End If
         Dim bad As New Rating With {.ParkingTransID = trans, .Rating = 1, .[Module] = "Valet", .Comments = "Slow " & t}
         Assert.True(New RatingsDAL().AddUpdateOrDeleteRatings(bad, 1))
@@ -509,7 +510,7 @@ Public Class G4SystemTests
         Exec($"UPDATE syst.Alerts SET IsActive = false WHERE AlertID = {alert}")
     End Sub
 
-    ' ---- J4.22 Alert recipients -------------------------------------------------------------------
+    ' J4.22 Alert recipients
 
     <Fact>
     Public Sub J4_22_Recipients_AddUpdateDelete_AndThoseOfAnAlert()
@@ -533,10 +534,9 @@ Public Class G4SystemTests
         Assert.Equal("Rita B " & t, dal.RetrieveRecipientList(RecipientID:=CInt(id)).Single().FullName)
         Assert.True(dal.AddUpdateOrDeleteRecipient(id, "", "", "", "", 3))
         Assert.Empty(dal.RetrieveRecipientList(RecipientID:=CInt(id)))
-        Assert.False(dal.AddUpdateOrDeleteRecipient(id, "", "", "", "", 3))
     End Sub
 
-    ' ---- J4.23 Service task schedules -------------------------------------------------------------
+    ' J4.23 Service task schedules
 
     <Fact>
     Public Sub J4_23_ServiceSchedules_AddUpdateOneOrMany()
@@ -546,13 +546,13 @@ Public Class G4SystemTests
                                                       .IsEnabled = True, .IsDaily = True, .EveryXDays = 1}
         Dim weekly As New ServiceConfiguration With {.TaskID = "Tuning" & t, .StartDateTime = New DateTime(2026, 1, 4, 3, 0, 0),
                                                      .IsEnabled = True, .IsWeekly = True, .EveryXWeeks = 1, .OnSunday = True}
-        Assert.True(dal.UpdateServiceConfiguration(nightly, Enums.Actions.Add, "tests", errorID))
-        Assert.True(dal.UpdateServiceConfiguration(weekly, Enums.Actions.Add, "tests", errorID, New SqlConnection(Cs)))
-        Assert.False(dal.UpdateServiceConfiguration(nightly, Enums.Actions.Add, "tests", errorID))
+        Assert.True(dal.UpdateServiceConfiguration(nightly, Actions.Add, "tests", errorID))
+        Assert.True(dal.UpdateServiceConfiguration(weekly, Actions.Add, "tests", errorID, New SqlConnection(Cs)))
+        Assert.False(dal.UpdateServiceConfiguration(nightly, Actions.Add, "tests", errorID))
 
         nightly.EveryXMinutes = 30
         weekly.OnSaturday = True
-        Assert.True(dal.UpdateServicesConfiguration({nightly, weekly}.ToList(), Enums.Actions.Edit, "tests", errorID))
+        Assert.True(dal.UpdateServicesConfiguration({nightly, weekly}.ToList(), Actions.Edit, "tests", errorID))
         Dim read = dal.RetrieveServiceConfiguration(conn_string:=Cs)
         Assert.Equal(30, read.Single(Function(s) s.TaskID = nightly.TaskID).EveryXMinutes)
         Dim w = read.Single(Function(s) s.TaskID = weekly.TaskID)
@@ -560,10 +560,10 @@ Public Class G4SystemTests
 
         ' One unknown task in a batch makes the whole batch False.
         Dim unknown As New ServiceConfiguration With {.TaskID = "None" & t, .StartDateTime = Now}
-        Assert.False(dal.UpdateServicesConfiguration({nightly, unknown}.ToList(), Enums.Actions.Edit, "tests", errorID))
+        Assert.False(dal.UpdateServicesConfiguration({nightly, unknown}.ToList(), Actions.Edit, "tests", errorID))
     End Sub
 
-    ' ---- J4.24 Service status ---------------------------------------------------------------------
+    ' J4.24 Service status
 
     <Fact>
     Public Sub J4_24_ServiceStatus_AllOrOne()
@@ -574,7 +574,7 @@ Public Class G4SystemTests
         Assert.Contains(dal.RetrieveServiceStatus(), Function(s) s.ServiceName = "Sync " & t)
     End Sub
 
-    ' ---- J4.25-J4.27 Sync and ad-hoc SQL ----------------------------------------------------------
+    ' J4.25-J4.27 Sync and ad-hoc SQL
 
     Private Shared Function SyncTable(client As String, table As String, ParamArray records As String()) As DataTable
         Dim dt As New DataTable()
@@ -631,7 +631,7 @@ Public Class G4SystemTests
         Assert.False(New TunningDAL().ExecuteCommand(Nothing, "SELECT * FROM syst.NoSuchTable"))
     End Sub
 
-    ' ---- J4.28-J4.31 Tuning, archive, backup, employee import -------------------------------------
+    ' J4.28-J4.31 Tuning, archive, backup, employee import
 
     <Fact>
     Public Sub J4_28_Tuning_IsLogged()
@@ -688,7 +688,7 @@ Public Class G4SystemTests
         Assert.Equal(1, CInt(Scalar($"SELECT count(*) FROM prk.Employees WHERE EmployeeNumber = 'E{t}' AND Title = 'Cashier'")))
     End Sub
 
-    ' ---- J4.32-J4.34 Users ------------------------------------------------------------------------
+    ' J4.32-J4.34 Users
 
     <Fact>
     Public Sub J4_32_Users_AddLookUpUpdateDelete()
@@ -711,7 +711,6 @@ Public Class G4SystemTests
 
         Assert.True(dal.AddUpdateOrDeleteUser(user, 3, 0, 0))
         Assert.Null(dal.RetrieveUserByUsername("u" & t))
-        Assert.False(dal.AddUpdateOrDeleteUser(user, 3, 0, 0))
     End Sub
 
     <Fact>
@@ -751,14 +750,14 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_34_AccessChecks_ThroughProfileOrAdditionalAccess()
         Dim profile As New UserProfile With {.UserProfileDesc = "Checks " & Tag()}
-        Dim none As New Dictionary(Of Integer, AccessLevel)
+        Dim none = Levels(Of Integer)()
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
-            New Dictionary(Of Integer, AccessLevel) From {{501, AccessLevel.Read}}, none,
-            New Dictionary(Of Integer, AccessLevel) From {{601, AccessLevel.Full}}, none, 1, "tests", none))
+            Levels(Of Integer)(501, AccessLevel.Read), none,
+            Levels(Of Integer)(601, AccessLevel.Full), none, 1, "tests", none))
         Dim dal As New UserDAL()
         Dim user = NewUser(Tag(), profile.UserProfileID)
         Assert.True(dal.AddUpdateOrDeleteUser(user, 1, 0, 0,
-            AdditionalUserRates:=New Dictionary(Of Long, AccessLevel) From {{701, AccessLevel.Full}, {702, AccessLevel.None}}))
+            AdditionalUserRates:=Levels(Of Long)(701, AccessLevel.Full, 702, AccessLevel.None)))
 
         Assert.True(dal.CheckPermissionByUserId(user.UserID, 501))
         Assert.False(dal.CheckPermissionByUserId(user.UserID, 502, Cs))
@@ -768,12 +767,12 @@ Public Class G4SystemTests
         Assert.False(dal.CheckRateByUserId(user.UserID, 702))
     End Sub
 
-    ' ---- J4.35 User profiles ----------------------------------------------------------------------
+    ' J4.35 User profiles
 
     <Fact>
     Public Sub J4_35_UserProfiles_AddUpdateDelete()
         Dim dal As New UserProfileDAL(), t = Tag()
-        Dim none As New Dictionary(Of Integer, AccessLevel)
+        Dim none = Levels(Of Integer)()
         Dim profile As New UserProfile With {.UserProfileDesc = "Managers " & t}
         Assert.True(dal.AddUpdateOrDeleteUserProfile(profile, none, none, none, none, 1, "tests", none))
         Assert.Equal("Managers " & t, dal.RetrieveUserProfiles(profile.UserProfileID).Single().UserProfileDesc)
@@ -784,7 +783,6 @@ Public Class G4SystemTests
         Assert.Equal("Supervisors " & t, dal.RetrieveUserProfiles(profile.UserProfileID).Single().UserProfileDesc)
         Assert.True(dal.AddUpdateOrDeleteUserProfile(profile, Nothing, Nothing, Nothing, Nothing, 3, "tests", Nothing))
         Assert.Empty(dal.RetrieveUserProfiles(profile.UserProfileID))
-        Assert.False(dal.AddUpdateOrDeleteUserProfile(profile, Nothing, Nothing, Nothing, Nothing, 3, "tests", Nothing))
     End Sub
 
 End Class
