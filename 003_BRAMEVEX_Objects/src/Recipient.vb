@@ -10,6 +10,5 @@ Public Class Recipient
     Public Property IsSelected As Boolean
     Public Property PhoneNumber As String
     Public Property RecipientId As Long
-    Public Property SendByEmail As Boolean
 
 End Class

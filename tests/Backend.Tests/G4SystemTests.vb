@@ -480,13 +480,19 @@ Public Class G4SystemTests
     Public Sub J4_21_Ratings_ALowRatingMailsTheAlertRecipients()
         Dim t = Tag()
         Dim trans = CLng(Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber) VALUES ('A{t}') RETURNING ParkingTransID"))
-        Exec("UPDATE syst.Alerts SET IsActive = false WHERE AlertKey = 'RATING'")
-        Dim alert = CInt(Scalar($"INSERT INTO syst.Alerts(AlertKey, AlertName, Threshold, TemplateEmail, EmailSubject) VALUES ('RATING', 'Low rating', 2, 'Rated #RATING#: #COMMENTS#' || chr(10) || '#TICKET_INFORMATION#', 'Low rating {t}') RETURNING AlertID"))
-        Dim onMail As Long = -1, offMail As Long = -1
+        ' The alert, its recipients and its template: the valet alert jobs write the first two.
+        Dim template = CInt(Scalar($"INSERT INTO syst.AlertTemplates(TemplateEmail, EmailSubject) VALUES ('Rated #RATING#: #COMMENTS#' || chr(10) || '#TICKET_INFORMATION#', 'Low rating {t}') RETURNING TemplateID"))
+        Exec("UPDATE syst.Alerts SET IsActive = false WHERE ModuleId = 'Ratings'")
+        Dim alerts As New ZenlaFen.ALRIRIX.ValetHandler.AlertsDAL()
+        Assert.True(alerts.AddOrDeleteAlert(New Alert With {.AlertName = "Low " & t, .ModuleId = "Ratings", .[Operator] = "<=", .ValueToCompare = "2",
+                                                             .IsByEmail = True, .IsActive = True, .TemplateID = template}, 1, "tests"))
+        Dim alert = alerts.RetreiveAlerts("Ratings").Single(Function(a) a.AlertName = "Low " & t).AlertID
+        Dim good As Long = -1, badMail As Long = -1
         Dim rdal As New RecipientDAL()
-        Assert.True(rdal.AddUpdateOrDeleteRecipient(onMail, "On", "on." & t & "@mail.example", "1", "", 1))
-        Assert.True(rdal.AddUpdateOrDeleteRecipient(offMail, "Off", "off." & t & "@mail.example", "2", "", 1))
-        Exec($"INSERT INTO syst.AlertRecipients(AlertID, RecipientId, SendByEmail) VALUES ({alert}, {onMail}, true), ({alert}, {offMail}, false)")
+        Assert.True(rdal.AddUpdateOrDeleteRecipient(good, "On", "on." & t & "@mail.example", "1", "", 1))
+        Assert.True(rdal.AddUpdateOrDeleteRecipient(badMail, "Off", "off." & t & "(at)mail.example", "2", "", 1))
+        Assert.True(alerts.AddOrDeleteAlertRecipient(alert, CInt(good), 1, "tests"))
+        Assert.True(alerts.AddOrDeleteAlertRecipient(alert, CInt(badMail), 1, "tests"))
 
         Dim cfg As New ConfigSystemItemsDAL()
         If cfg.GetConfigByKey("company_name").ConfigValue <> "Valet Co" Then
@@ -506,7 +512,7 @@ Public Class G4SystemTests
         Assert.Contains("Ticket # : A" & t, text)
         Assert.Contains("Rated 1: Slow " & t, text)
         Assert.Contains("on." & t & "@mail.example", text)
-        Assert.DoesNotContain("off." & t & "@mail.example", text)
+        Assert.DoesNotContain("off." & t, text)
         Exec($"UPDATE syst.Alerts SET IsActive = false WHERE AlertID = {alert}")
     End Sub
 
@@ -524,7 +530,7 @@ Public Class G4SystemTests
         Assert.Equal(0, dal.RetrieveRecipientList(RecipientID:=CInt(other)).Single().DeviceID)
 
         Dim alert = NewId()
-        Exec($"INSERT INTO syst.AlertRecipients(AlertID, RecipientId) VALUES ({alert}, {id})")
+        Assert.True(New ZenlaFen.ALRIRIX.ValetHandler.AlertsDAL().AddOrDeleteAlertRecipient(alert, CInt(id), 1, "tests"))
         Assert.Equal({id}, dal.RetrieveRecipientList(alert).Select(Function(r) r.RecipientId).ToArray())
         Dim all = dal.RetrieveRecipientList(alert, ReturnAllAndShowSelected:=True)
         Assert.True(all.Single(Function(r) r.RecipientId = id).IsSelected)

@@ -95,13 +95,18 @@ CREATE TABLE IF NOT EXISTS prk.ParkingTransactions_Archive (ParkingTransID bigin
   MovedByRange boolean DEFAULT false);
 CREATE TABLE IF NOT EXISTS syst.Ratings (RatingID bigserial PRIMARY KEY, ParkingTransID bigint, Rating int, Module text,
   Comments text, PropertyID int, CreatedDateTime timestamp DEFAULT localtimestamp);
--- Alert definitions; the ratings alert is AlertKey 'RATING', sent when a rating is at or below Threshold.
-CREATE TABLE IF NOT EXISTS syst.Alerts (AlertID serial PRIMARY KEY, AlertKey text, AlertName text, Threshold int,
-  TemplateEmail text, EmailSubject text, IsActive boolean DEFAULT true);
-CREATE TABLE IF NOT EXISTS syst.Recipients (RecipientId bigserial PRIMARY KEY, FullName text, EmailAddress text,
-  PhoneNumber text, DeviceID int, PropertyID int);
-CREATE TABLE IF NOT EXISTS syst.AlertRecipients (AlertID int, RecipientId bigint, SendByEmail boolean DEFAULT true,
-  SendBySMS boolean DEFAULT false, PRIMARY KEY (AlertID, RecipientId));
+-- Alerts (shared with the valet alert jobs), their recipients and e-mail templates. The ratings
+-- alert is the active one with ModuleId 'Ratings': it fires when Rating Operator ValueToCompare holds.
+CREATE TABLE IF NOT EXISTS syst.Alerts (AlertID serial PRIMARY KEY);
+ALTER TABLE syst.Alerts ADD COLUMN IF NOT EXISTS AlertName text, ADD COLUMN IF NOT EXISTS ModuleId text,
+  ADD COLUMN IF NOT EXISTS ValueToCompare numeric, ADD COLUMN IF NOT EXISTS Operator text,
+  ADD COLUMN IF NOT EXISTS IsByEmail boolean, ADD COLUMN IF NOT EXISTS IsActive boolean, ADD COLUMN IF NOT EXISTS TemplateID int;
+CREATE TABLE IF NOT EXISTS syst.AlertTemplates (TemplateID serial PRIMARY KEY);
+ALTER TABLE syst.AlertTemplates ADD COLUMN IF NOT EXISTS TemplateEmail text, ADD COLUMN IF NOT EXISTS EmailSubject text;
+CREATE TABLE IF NOT EXISTS syst.Recipients (RecipientId bigserial PRIMARY KEY);
+ALTER TABLE syst.Recipients ADD COLUMN IF NOT EXISTS FullName text, ADD COLUMN IF NOT EXISTS EmailAddress text,
+  ADD COLUMN IF NOT EXISTS PhoneNumber text, ADD COLUMN IF NOT EXISTS DeviceID int, ADD COLUMN IF NOT EXISTS PropertyID int;
+CREATE TABLE IF NOT EXISTS syst.Alerts_Recipients (AlertId int, RecipientId int);
 CREATE TABLE IF NOT EXISTS syst.ServiceScheduleConfiguration (TaskID text PRIMARY KEY, StartDateTime timestamp,
   IsEnabled boolean, IsDaily boolean, EveryXMinutes int, EveryXDays int, IsWeekly boolean, EveryXWeeks int,
   OnSunday boolean, OnMonday boolean, OnTuesday boolean, OnWednesday boolean, OnThursday boolean, OnFriday boolean,
@@ -559,8 +564,8 @@ BEGIN
 END $$;
 
 -- ===== Guest ratings (RatingsDAL) ===================================================================
--- Answers the status row (with SendAlert), then for an alert: the alert row, its e-mail recipients
--- and the e-mail template. The active RATING alert fires when the rating is at or below its Threshold.
+-- Answers the status row (with SendAlert), then for an alert: the alert row, its recipients (by
+-- e-mail when the alert says so) and the e-mail template.
 CREATE OR REPLACE FUNCTION syst.AddUpdateOrDeleteRatings(RatingID bigint DEFAULT NULL, ParkingTransID bigint DEFAULT NULL,
   Rating int DEFAULT NULL, Module text DEFAULT NULL, Comments text DEFAULT NULL, PropertyID int DEFAULT NULL,
   Action int DEFAULT NULL, RowCount int DEFAULT NULL, Identity int DEFAULT NULL, SendAlert boolean DEFAULT NULL)
@@ -579,19 +584,23 @@ BEGIN
     DELETE FROM syst.Ratings r WHERE r.RatingID = id; GET DIAGNOSTICS n = ROW_COUNT;
   END IF;
   IF Action IN (1, 2) AND n > 0 THEN
-    SELECT a.AlertID INTO al FROM syst.Alerts a WHERE a.AlertKey = 'RATING' AND a.IsActive AND $3 <= a.Threshold
-    ORDER BY a.AlertID LIMIT 1;
+    SELECT a.AlertID INTO al FROM syst.Alerts a WHERE lower(a.ModuleId) = 'ratings' AND a.IsActive
+      AND CASE coalesce(trim(a.Operator), '<=') WHEN '<' THEN $3 < a.ValueToCompare WHEN '=' THEN $3 = a.ValueToCompare
+            WHEN '>' THEN $3 > a.ValueToCompare WHEN '>=' THEN $3 >= a.ValueToCompare ELSE $3 <= a.ValueToCompare END
+    ORDER BY a.AlertID DESC LIMIT 1;
   END IF;
   s := CASE WHEN Action IN (1, 2, 3) THEN syst.SaveOk(n, id)
             ELSE syst.SaveError(50000, 'syst.AddUpdateOrDeleteRatings', 'Unknown action ' || Action) END;
   OPEN c0 FOR SELECT s.*, al IS NOT NULL AS SendAlert;
   RETURN NEXT c0;
-  OPEN c1 FOR SELECT a.AlertID, a.AlertName, a.Threshold FROM syst.Alerts a WHERE a.AlertID = al;
+  OPEN c1 FOR SELECT a.AlertID, a.AlertName, a.Operator, a.ValueToCompare FROM syst.Alerts a WHERE a.AlertID = al;
   RETURN NEXT c1;
-  OPEN c2 FOR SELECT r.EmailAddress, ar.SendByEmail FROM syst.AlertRecipients ar
-    JOIN syst.Recipients r ON r.RecipientId = ar.RecipientId WHERE ar.AlertID = al ORDER BY r.RecipientId;
+  OPEN c2 FOR SELECT r.EmailAddress, coalesce(a.IsByEmail, false) AS SendByEmail FROM syst.Alerts_Recipients x
+    JOIN syst.Recipients r ON r.RecipientId = x.RecipientId JOIN syst.Alerts a ON a.AlertID = x.AlertId
+    WHERE x.AlertId = al ORDER BY r.RecipientId;
   RETURN NEXT c2;
-  OPEN c3 FOR SELECT a.TemplateEmail, a.EmailSubject FROM syst.Alerts a WHERE a.AlertID = al;
+  OPEN c3 FOR SELECT t.TemplateEmail, t.EmailSubject FROM syst.Alerts a JOIN syst.AlertTemplates t ON t.TemplateID = a.TemplateID
+    WHERE a.AlertID = al;
   RETURN NEXT c3;
 END $$;
 -- The ratings of a parking transaction or of a ticket number.
@@ -608,12 +617,13 @@ RETURNS TABLE(RatingID bigint, ParkingTransID bigint, Rating int, Module text, C
 -- IsSelected telling which belong to it.
 CREATE OR REPLACE FUNCTION syst.RetrieveRecipients(AlertId int DEFAULT NULL, DeviceID int DEFAULT NULL,
   RecipientId int DEFAULT NULL, ReturnAllAndShowSelected boolean DEFAULT NULL, PropertyID int DEFAULT NULL)
-RETURNS TABLE(RecipientId bigint, FullName text, EmailAddress text, PhoneNumber text, DeviceID int, IsSelected boolean,
-  SendByEmail boolean, SendBySMS boolean) LANGUAGE sql AS $$
-  SELECT r.RecipientId, r.FullName, r.EmailAddress, r.PhoneNumber, r.DeviceID, ar.AlertID IS NOT NULL,
-         coalesce(ar.SendByEmail, false), coalesce(ar.SendBySMS, false)
-  FROM syst.Recipients r LEFT JOIN syst.AlertRecipients ar ON ar.RecipientId = r.RecipientId AND ar.AlertID = RetrieveRecipients.AlertId
-  WHERE (RetrieveRecipients.AlertId IS NULL OR ar.AlertID IS NOT NULL OR coalesce(RetrieveRecipients.ReturnAllAndShowSelected, false))
+RETURNS TABLE(RecipientId bigint, FullName text, EmailAddress text, PhoneNumber text, DeviceID int, IsSelected boolean)
+LANGUAGE sql AS $$
+  SELECT r.RecipientId, r.FullName, r.EmailAddress, r.PhoneNumber, r.DeviceID,
+    EXISTS (SELECT 1 FROM syst.Alerts_Recipients x WHERE x.RecipientId = r.RecipientId AND x.AlertId = RetrieveRecipients.AlertId)
+  FROM syst.Recipients r
+  WHERE (RetrieveRecipients.AlertId IS NULL OR coalesce(RetrieveRecipients.ReturnAllAndShowSelected, false)
+      OR EXISTS (SELECT 1 FROM syst.Alerts_Recipients x WHERE x.RecipientId = r.RecipientId AND x.AlertId = RetrieveRecipients.AlertId))
     AND (RetrieveRecipients.DeviceID IS NULL OR r.DeviceID = RetrieveRecipients.DeviceID)
     AND (RetrieveRecipients.RecipientId IS NULL OR r.RecipientId = RetrieveRecipients.RecipientId)
     AND (RetrieveRecipients.PropertyID IS NULL OR coalesce(r.PropertyID, 1) = RetrieveRecipients.PropertyID)
@@ -636,7 +646,7 @@ BEGIN
     UPDATE syst.Recipients r SET FullName = $2, EmailAddress = $3, PhoneNumber = $4, DeviceID = $5 WHERE r.RecipientId = id;
     GET DIAGNOSTICS n = ROW_COUNT;
   ELSIF Action = 3 THEN
-    DELETE FROM syst.AlertRecipients ar WHERE ar.RecipientId = id;
+    DELETE FROM syst.Alerts_Recipients x WHERE x.RecipientId = id;
     DELETE FROM syst.Recipients r WHERE r.RecipientId = id; GET DIAGNOSTICS n = ROW_COUNT;
   END IF;
   RETURN QUERY SELECT CASE WHEN n > 0 THEN 1 ELSE 0 END, id;
