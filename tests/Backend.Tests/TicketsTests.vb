@@ -528,13 +528,14 @@ Public Class TicketsTests
 
     ''' <summary>Creates an (empty) image file where the DAL will look for it.</summary>
     Private Shared Sub MakeImage(ByVal path As String)
-        File.WriteAllBytes(path, {1, 2, 3})
-        ' Where "\" is no separator, the path above is one file name; make the folder form too.
+        ' Where "\" is no separator, the path is one file name (or, under MONO_IOMAP, the folder
+        ' form below): make the folder form first, then the path as given.
         If IO.Path.DirectorySeparatorChar <> "\"c Then
             Dim unix = path.Replace("\", "/")
             Directory.CreateDirectory(IO.Path.GetDirectoryName(unix))
             File.WriteAllBytes(unix, {1, 2, 3})
         End If
+        File.WriteAllBytes(path, {1, 2, 3})
     End Sub
 
     Private Shared Function ImageConfig(ByVal root As String) As List(Of ConfigSystemItem)

@@ -634,7 +634,10 @@ CREATE OR REPLACE FUNCTION val.RetrieveImagesForValetApp(ParkingTransID bigint =
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE c refcursor;
 BEGIN
-  OPEN c FOR SELECT i.ImageID, i.ImageName, i.ParkingTransID, i.IsMain FROM val.ValetAppImages i
+  -- ImagePath: the image in its ticket's arrival-day folder (yyyyMMdd/name), as the app stores it.
+  OPEN c FOR SELECT i.ImageID, i.ImageName, i.ParkingTransID, i.IsMain,
+      coalesce(to_char(p.ArrivalDateTime, 'YYYYMMDD') || '/', '') || i.ImageName AS "ImagePath"
+    FROM val.ValetAppImages i LEFT JOIN prk.ParkingTransactions p ON p.ParkingTransID = i.ParkingTransID
     WHERE ($1 IS NULL OR i.ParkingTransID = $1) AND ($2 IS NULL OR i.ImageID = $2) ORDER BY i.ImageID;
   RETURN NEXT c;
 END $$;
