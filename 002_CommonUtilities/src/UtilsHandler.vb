@@ -342,6 +342,7 @@ Public Class UtilsHandler
             returnObject = currentJsonSerializer.Deserialize(Of T)(responseContent)
 
             '6. Cleanup the mess
+            currentHttpWebResponse.Close()
             currentHttpWebResponse = Nothing
             currentHttpWebRequest = Nothing
 

@@ -310,8 +310,11 @@ Public Class UtilitiesAndPublishingTests
             Assert.Equal("POST", back.Note)
             Assert.Equal("POST /valets/7 application/json; charset=utf-8 Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("api:s3cret")), seen)
 
-            ' The default method is PUT.
-            Assert.Equal("PUT", UtilsHandler.CallRestJsonService(Of Valet)(server.BaseUrl & "valets/7", New Valet With {.Name = "bo"}).Note)
+            ' The default method is PUT; each response is released, so further calls to the same
+            ' host are not held up by the open ones.
+            For i = 1 To 3
+                Assert.Equal("PUT", UtilsHandler.CallRestJsonService(Of Valet)(server.BaseUrl & "valets/7", New Valet With {.Name = "bo"}).Note)
+            Next
         End Using
     End Sub
 
