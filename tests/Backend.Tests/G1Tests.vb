@@ -12,31 +12,7 @@ Imports ZenlaFen.ALRIRIX.ValetPleaseHandler
 ''' </summary>
 Public Class G1Tests
 
-    Private Shared ReadOnly Rnd As New Random()
     Private Shared ReadOnly User As New AuthenticatedUserInformation With {.UserID = 1, .Username = "g1tester"}
-    ''' <summary>A connection string to a port where nothing listens.</summary>
-    Private Const DeadConnection As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=backend;Password=backend;Encrypt=False;Connect Timeout=3"
-
-    ''' <summary>Runs SQL text (parameters @p0, @p1, ...) and gives the first value, for seeding and checks.</summary>
-    Private Shared Function Sql(text As String, ParamArray args() As Object) As Object
-        Using conn As New SqlConnection(ConnectionHelper.DefaultConnectionString), cmd As New SqlCommand(text, conn)
-            For i = 0 To args.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, args(i))
-            Next
-            conn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Shared Function NewTag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Private Shared Function NewID() As Integer
-        SyncLock Rnd
-            Return Rnd.Next(1000000, Integer.MaxValue)
-        End SyncLock
-    End Function
 
     ''' <summary>The current time cut to the minute (SmallDateTime keeps no seconds).</summary>
     Private Shared Function Minute(Optional hoursBack As Double = 0) As DateTime
@@ -62,7 +38,7 @@ Public Class G1Tests
     Private Shared Sub AddAction(employeeID As Integer, actionType As Integer, Optional parkingTransID As Integer = 0,
                                  Optional at As DateTime = Nothing)
         Dim a As New EmployeeActions With {.EmployeeID = employeeID, .ActionType = actionType,
-            .ParkingTransID = If(parkingTransID = 0, NewID(), parkingTransID), .ActionDateTime = at}
+            .ParkingTransID = If(parkingTransID = 0, NewId(), parkingTransID), .ActionDateTime = at}
         Assert.True(New EmployeeActionsDAL().AddUpdateOrDeleteEmployeeActions(a, User, 1))
     End Sub
 
@@ -71,7 +47,7 @@ Public Class G1Tests
     <Fact>
     Public Sub J1_1_EmployeeActions_AddUpdateDelete_SeenInTheList()
         Dim dal As New EmployeeActionsDAL()
-        Dim empID = NewID(), at = Minute(1)
+        Dim empID = NewId(), at = Minute(1)
         Dim a As New EmployeeActions With {.EmployeeID = empID, .ParkingTransID = 4321, .ActionType = 1, .ActionDateTime = at}
         Assert.True(dal.AddUpdateOrDeleteEmployeeActions(a, User, 1))
         Assert.True(a.EmployeeActionID > 0)
@@ -108,7 +84,7 @@ Public Class G1Tests
     <Fact>
     Public Sub J1_3_TimeRecords_AddUpdateDelete_ListFilterAndByEmployee()
         Dim dal As New EmployeeTimeDAL()
-        Dim empID = NewID(), start = Minute(3)
+        Dim empID = NewId(), start = Minute(3)
         Dim t As New EmployeeTime With {.EmployeeID = empID, .LocationID = 7, .ShiftNumber = 2, .StartDateTime = start,
             .TotalParks = 4, .TotalPulls = 3, .AreaID = 5, .Tips = 12.5}
         Assert.True(dal.AddUpdateOrDeleteEmployeeTime(t, User, 1))
@@ -136,7 +112,7 @@ Public Class G1Tests
     <Fact>
     Public Sub J1_4_TimeEditLog_EntryReadBackWithItsTimeRecord_UnsetDateLoggedAsEmpty()
         Dim dal As New EmployeeTimeDAL()
-        Dim t = ClockIn(NewID(), 1, Minute(2))
+        Dim t = ClockIn(NewId(), 1, Minute(2))
         Assert.True(dal.AddEmployeeTimeLog(New EmployeeTimeLog With {.ShiftID = t.ShiftID, .FieldChange = "EndDateTime",
             .PreviousValue = "1/1/0001 12:00:00 AM", .NewValue = "12/15/2026 5:00 PM", .Reason = "Forgot to clock out"}, User))
 
@@ -183,7 +159,7 @@ Public Class G1Tests
     Public Sub J1_7_FindAndListEmployees_EveryFormFindsTheNewOne()
         Dim dal As New EmployeesDAL()
         Dim tag = NewTag()
-        Dim typeID = NewID()
+        Dim typeID = NewId()
         Dim e = AddEmployee(tag, typeID:=typeID)
 
         Assert.Contains(dal.RetrieveEmployees(), Function(x) x.EmployeeID = e.EmployeeID)
@@ -250,7 +226,7 @@ Public Class G1Tests
 
     <Fact>
     Public Sub J1_10_EmployeeIDFromSessionKey()
-        Dim userID = NewID(), key = "K" & NewTag()
+        Dim userID = NewId(), key = "K" & NewTag()
         Dim e = AddEmployee(NewTag(), userID:=userID)
         Assert.True(New SessionHandler.SessionKeysDAL().InsertSessionKey(userID.ToString(), key, ApplicationID:=3))
         Assert.Equal(e.EmployeeID, New EmployeesDAL().RetrieveEmployeeIDBySessionKey(key, 3))
@@ -279,9 +255,9 @@ Public Class G1Tests
         Dim parkedBefore = If(dal.GetParkedVehiclesByHour().FirstOrDefault(Function(x) x.Hour = hour)?.TotalVehicles, 0)
         Dim retrievedBefore = If(dal.GetRetrievedVehiclesByHour().FirstOrDefault(Function(x) x.Hour = hour)?.TotalVehicles, 0)
         Dim e = AddEmployee(NewTag())
-        Dim location = NewID()
+        Dim location = NewId()
         ClockIn(e.EmployeeID, location, Minute(1))
-        Dim ticket = NewID()
+        Dim ticket = NewId()
         AddAction(e.EmployeeID, 1, ticket)
         AddAction(e.EmployeeID, 1)
         AddAction(e.EmployeeID, 2, ticket)
@@ -314,7 +290,7 @@ Public Class G1Tests
 
     <Fact>
     Public Sub EmployeeRetrieves_FilterOfMinusOneLeavesTheParameterOff()
-        Dim empA = NewID(), empB = NewID()
+        Dim empA = NewId(), empB = NewId()
         AddAction(empA, 1)
         AddAction(empB, 1)
         Dim all = New EmployeeActionsDAL().RetrieveEmployeeActions()
@@ -349,8 +325,8 @@ Public Class G1Tests
             eh.SaveError("Plain " & tag)
             eh.SaveError(Now, Enums.ErrorType.GeneralError, "Full " & tag, "Billing", 0, 777L)
         End Using
-        Assert.Equal("G1Tests|42|1|", Sql("SELECT ErrorSource || '|' || UserID || '|' || ErrorType || '|' || COALESCE(TransID::text, '') FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Plain " & tag))
-        Assert.Equal("Billing||777", Sql("SELECT ErrorSource || '|' || COALESCE(UserID::text, '') || '|' || TransID FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Full " & tag))
+        Assert.Equal("G1Tests|42|1|", Scalar("SELECT ErrorSource || '|' || UserID || '|' || ErrorType || '|' || COALESCE(TransID::text, '') FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Plain " & tag))
+        Assert.Equal("Billing||777", Scalar("SELECT ErrorSource || '|' || COALESCE(UserID::text, '') || '|' || TransID FROM syst.ErrorLog WHERE ErrorDesc = @p0", "Full " & tag))
         Assert.False(File.Exists(logFile))
 
         ' The database can't be reached: each error becomes a line of the local file.
@@ -373,7 +349,7 @@ Public Class G1Tests
     Public Sub J1_14_ExpiringTickets_ListedUntilTheirSmsIsMarkedSent()
         Dim dal As New ExpiredTicketHandler.ExpiredTicketDAL()
         Dim tag = NewTag()
-        Dim seed = Function(minutes As Integer, phone As String) CLng(Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, Phone, ArrivalDateTime, ExpirationDateTime) VALUES (@p0, @p1, localtimestamp, localtimestamp + make_interval(mins => @p2)) RETURNING ParkingTransID", tag, phone, minutes))
+        Dim seed = Function(minutes As Integer, phone As String) CLng(Scalar("INSERT INTO prk.ParkingTransactions (TicketNumber, Phone, ArrivalDateTime, ExpirationDateTime) VALUES (@p0, @p1, localtimestamp, localtimestamp + make_interval(mins => @p2)) RETURNING ParkingTransID", tag, phone, minutes))
         Dim soon = seed(10, "555-0101"), later = seed(120, "555-0102"), noPhone = seed(10, "")
         Dim ids = Function() If(dal.RetrieveExpiredTickets(), New List(Of ExpiredTicket)).Where(Function(x) x.TicketNumber = tag).Select(Function(x) x.ParkingTransID).ToList()
         Assert.Equal({soon}, ids())
@@ -453,7 +429,7 @@ Public Class G1Tests
         Assert.True(v.VehicleID > 0)
         v.Notes = "Local note"
         Assert.True(dal.AddUpdateVehicleFromMaster(v, 2, "g1tester"))
-        Assert.Equal(v.MasterVehicleID & "|Local note", Sql("SELECT MasterVehicleID || '|' || Notes FROM val.LocalVehicles WHERE VehicleID = @p0", v.VehicleID))
+        Assert.Equal(v.MasterVehicleID & "|Local note", Scalar("SELECT MasterVehicleID || '|' || Notes FROM val.LocalVehicles WHERE VehicleID = @p0", v.VehicleID))
         Dim other = NewVehicle(NewTag())
         Assert.False(dal.AddUpdateVehicleFromMaster(other, 2, "g1tester"))
     End Sub
@@ -461,7 +437,7 @@ Public Class G1Tests
     <Fact>
     Public Sub J1_18_SessionKeys_InsertReplaceAndDelete()
         Dim dal As New SessionKeysDAL()
-        Dim userID = NewID().ToString()
+        Dim userID = NewId().ToString()
         Assert.True(dal.InsertSessionKey(userID, "Key1", "AA:BB", 2))
         Dim key = Assert.Single(dal.RetrieveSessionKey(userID, 2))
         Assert.Equal(Tuple.Create("Key1", "AA:BB"), Tuple.Create(key.SessionKey, key.MAC))
@@ -477,7 +453,7 @@ Public Class G1Tests
     <Fact>
     Public Sub J1_19_AuthorizationToken_SetAndResolvedToTheSessionKey()
         Dim dal As New SessionKeysDAL()
-        Dim userID = NewID(), token = "T" & NewTag()
+        Dim userID = NewId(), token = "T" & NewTag()
         Assert.True(dal.InsertSessionKey(userID.ToString(), "Key" & token, ApplicationID:=5))
         Assert.True(dal.UpdateAuthorizationToken(userID.ToString(), token, "CC:DD", 5))
         Dim key = dal.RetrieveSessionKeyByAuthorizationToken(token)
@@ -490,14 +466,14 @@ Public Class G1Tests
     Public Sub J1_20_Companies_ListedWithoutTheLotUntilAssigned()
         Dim dal As New ReservationsHandler.CompaniesDAL()
         Dim lot = NewTag()
-        Dim c1 = CLng(Sql("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Acme " & lot))
-        Dim c2 = CLng(Sql("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Zenith " & lot))
+        Dim c1 = CLng(Scalar("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Acme " & lot))
+        Dim c2 = CLng(Scalar("INSERT INTO res.Companies (CompanyName) VALUES (@p0) RETURNING CompanyID", "Zenith " & lot))
         Dim ids = Function() dal.RetrieveCompaniesWithoutBy(lot).Tables("[res].[companies]").Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("CompanyID"))).ToList()
         Assert.Contains(c1, ids())
         Assert.True(dal.UpdateCompanyWithLotID(c1, lot))
         Assert.DoesNotContain(c1, ids())
         Assert.Contains(c2, ids())
-        Assert.Equal(lot, Sql("SELECT LotID FROM res.Companies WHERE CompanyID = @p0", c1))
+        Assert.Equal(lot, Scalar("SELECT LotID FROM res.Companies WHERE CompanyID = @p0", c1))
     End Sub
 
     <Fact>
@@ -527,14 +503,14 @@ Public Class G1Tests
     End Sub
 
     Private Shared Function AddReport(name As String) As Integer
-        Return CInt(Sql("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", name))
+        Return CInt(Scalar("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", name))
     End Function
 
     <Fact>
     Public Sub J1_23_ReportsOfAUser_AllWhenNoUserIsGiven()
-        Dim tag = NewTag(), userID = NewID()
+        Dim tag = NewTag(), userID = NewId()
         Dim r1 = AddReport("Daily " & tag), r2 = AddReport("Weekly " & tag)
-        Sql("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
+        Scalar("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
         Dim dal As New ReportsDAL()
         Assert.Equal("Daily " & tag, Assert.Single(dal.RetrieveReports(userID)).ReportName)
         Dim all = dal.RetrieveReports(0)
@@ -544,9 +520,9 @@ Public Class G1Tests
 
     <Fact>
     Public Sub J1_24_AutomatedReportsOfAGroup()
-        Dim tag = NewTag(), groupID = NewID()
+        Dim tag = NewTag(), groupID = NewId()
         Dim r2 = AddReport("Weekly " & tag)
-        Sql("INSERT INTO rpt.AutomatedReports (GroupID, ReportID, ExportFormat) VALUES (@p0, @p1, 'PDF')", groupID, r2)
+        Scalar("INSERT INTO rpt.AutomatedReports (GroupID, ReportID, ExportFormat) VALUES (@p0, @p1, 'PDF')", groupID, r2)
         Dim dal As New ReportsDAL()
         Dim auto = Assert.Single(dal.RetrieveAutomatedReports(groupID))
         Assert.Equal(Tuple.Create(r2, "Weekly " & tag, "PDF"), Tuple.Create(auto.ReportID, auto.ReportName, auto.ExportFormat))
@@ -582,19 +558,19 @@ Public Class G1Tests
         Assert.True(New EmployeeTimeDAL().AddUpdateOrDeleteEmployeeTime(notCashier, User, 2))
 
         Assert.True(New ReportsDAL().CashierReportDataGeneration())
-        Assert.Equal(e.EmployeeNumber & "|1", Sql("SELECT EmployeeNumber || '|' || TotalTransactions FROM rpt.CashierReportData WHERE ShiftID = @p0", closed.ShiftID))
-        Assert.Equal(0L, Sql("SELECT count(*) FROM rpt.CashierReportData WHERE ShiftID IN (@p0, @p1)", open.ShiftID, notCashier.ShiftID))
+        Assert.Equal(e.EmployeeNumber & "|1", Scalar("SELECT EmployeeNumber || '|' || TotalTransactions FROM rpt.CashierReportData WHERE ShiftID = @p0", closed.ShiftID))
+        Assert.Equal(0L, Scalar("SELECT count(*) FROM rpt.CashierReportData WHERE ShiftID IN (@p0, @p1)", open.ShiftID, notCashier.ShiftID))
     End Sub
 
     <Fact>
     Public Sub J1_27_NBCEndOfDay_ExportPeriodAndTickets_AndTheSendControl()
         Dim dal As New ReportsDAL()
         Dim location = "Lot " & NewTag()
-        Dim locationID = CInt(Sql("INSERT INTO syst.Locations (LocationDesc) VALUES (@p0) RETURNING LocationID", location))
-        Dim id = CLng(Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, DeliveryLocationID, ArrivalDateTime, DeliveryDateTime, TotalFee) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", locationID))
+        Dim locationID = CInt(Scalar("INSERT INTO syst.Locations (LocationDesc) VALUES (@p0) RETURNING LocationID", location))
+        Dim id = CLng(Scalar("INSERT INTO prk.ParkingTransactions (TicketNumber, DeliveryLocationID, ArrivalDateTime, DeliveryDateTime, TotalFee) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", locationID))
         Dim startAt = "", endAt = ""
         Dim ds = dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 1, location)
-        Dim exitAt = CDate(Sql("SELECT DeliveryDateTime FROM prk.ParkingTransactions WHERE ParkingTransID = @p0", id))
+        Dim exitAt = CDate(Scalar("SELECT DeliveryDateTime FROM prk.ParkingTransactions WHERE ParkingTransID = @p0", id))
         Assert.True(CDate(startAt) <= exitAt AndAlso exitAt < CDate(endAt))
         Dim row = Assert.Single(ds.Tables(1).Rows.Cast(Of DataRow)())
         Assert.Equal(Tuple.Create(id, 12.5D), Tuple.Create(CLng(row("ParkingTransID")), CDec(row("Amount"))))
@@ -633,9 +609,9 @@ Public Class G1Tests
 
     <Fact>
     Public Sub J1_29_MonthlyTransactionsPerDatabase_AsAnHtmlTable()
-        Dim year = 3000 + NewID() Mod 6000, month = 1 + NewID() Mod 12
+        Dim year = 3000 + NewId() Mod 6000, month = 1 + NewId() Mod 12
         For i = 1 To 3
-            Sql("INSERT INTO prk.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
+            Scalar("INSERT INTO prk.ParkingTransactions (TicketNumber, ArrivalDateTime) VALUES ('M', make_timestamp(@p0, @p1, 10, 12, 0, 0))", year, month)
         Next
         Dim html = New ReportsDAL().RetrieveTransactionsPerDatabase(month.ToString(), year.ToString())
         Assert.StartsWith("<table><tr><td>DataBaseName</td><td>Month</td><td>Year</td><td>Transactions</td></tr><tr><td>", html)

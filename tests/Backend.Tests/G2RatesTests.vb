@@ -9,19 +9,6 @@ Imports ZenlaFen.ALRIRIX.RatesHandler
 Public Class G2RatesTests
 
     Private Const User As String = "g2-tests"
-    Private Const DeadServer As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=x;Password=x;Encrypt=False;Connect Timeout=2"
-
-    Private Shared Function Unique() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    ''' <summary>Seeds a row that no DAL call writes (taxes); returns the first column.</summary>
-    Private Shared Function Seed(ByVal sql As String) As Object
-        Using cn As New SqlConnection(ConnectionHelper.DefaultConnectionString), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Private Shared Function NewRate(ByVal desc As String) As Rate
         Return New Rate With {.RateDesc = desc, .IsEnabled = True, .IsManuallySelectable = True, .NumberOfReceipts = 1,
@@ -61,10 +48,10 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_15_FullRate_SavedWithTaxesSchedulesAndDisplayText_ComesBackWhole_AndListsByEventType()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New RatesDAL()
-        Dim taxA = CInt(Seed($"INSERT INTO prk.Taxes (TaxDesc, TaxRate, IsPercentage) VALUES ('City {u}', 8.5, true) RETURNING TaxID"))
-        Dim taxB = CInt(Seed($"INSERT INTO prk.Taxes (TaxDesc, TaxRate, IsPercentage) VALUES ('Flat {u}', 1.25, false) RETURNING TaxID"))
+        Dim taxA = CInt(Scalar($"INSERT INTO prk.Taxes (TaxDesc, TaxRate, IsPercentage) VALUES ('City {u}', 8.5, true) RETURNING TaxID"))
+        Dim taxB = CInt(Scalar($"INSERT INTO prk.Taxes (TaxDesc, TaxRate, IsPercentage) VALUES ('Flat {u}', 1.25, false) RETURNING TaxID"))
         Dim day As New RateSchedule With {.RateScheduleTypeID = 1, .FlatAmount = 12D, .RateScheduleDesc = "Day " & u}
         Assert.True(dal.AddUpdateOrDeleteRateSchedules(day, 1, User))
         Dim tf As New RateScheduleTimeframe With {.RateScheduleID = day.RateScheduleID, .RateScheduleTimeframeTypeID = 1,
@@ -97,7 +84,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_15_Rate_UpdateAndDelete_AreSeenOnTheNextRead_AndADuplicateDescriptionGivesErrorID1030()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New RatesDAL()
         Dim rate = AddRate(NewRate("Upd " & u))
         Dim errorId As Integer
@@ -122,7 +109,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_16_RateSchedulesAndTimeframes_AddListUpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New RatesDAL()
         Dim sched As New RateSchedule With {.RateScheduleTypeID = 2, .FlatAmount = 0D, .MaxAmount = 30D,
             .EarlyBirdEntryStart = "06:00", .EarlyBirdEntryEnd = "09:00", .RateScheduleDesc = "Sched " & u}
@@ -155,7 +142,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_17_SwitchRates_AreTheTargetsOfTheActiveRulesFromTheRate()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim fromRate = AddRate(NewRate("From " & u))
         Dim toRate = AddRate(NewRate("To " & u))
         Dim offRate = AddRate(NewRate("Off " & u))
@@ -175,7 +162,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_18_RateDisplayText_ListsTheRatesLines_AndGetsOneByID()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim rate = NewRate("Aria " & u)
         rate.AriaDisplayRate = New AriaDisplayRate With {.Line1Label = "Daily " & u, .Line1Value = "$20", .Line6Label = "Lost", .Line6Value = "$50"}
         AddRate(rate)
@@ -190,7 +177,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_19_HotelGroups_AddFindByCodeOrID_UpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim rateA = AddRate(NewRate("HG A " & u))
         Dim rateB = AddRate(NewRate("HG B " & u))
         Dim dal As New RatesDAL()
@@ -215,7 +202,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_20_RateSwitchRules_AddGetFilterUpdateDelete_AndADuplicateNameGivesErrorID1030()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim fromRate = AddRate(NewRate("RS From " & u))
         Dim toRate = AddRate(NewRate("RS To " & u))
         Dim dal As New RateSwitchRuleDAL()
@@ -253,7 +240,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_21_DiscountCompanies_AddListGetUpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim co As New DiscountCompany With {.CompanyName = "Acme " & u, .City = "Reno", .Email = u & "@example.com", .IsPayAtActivation = True}
         Assert.True(dal.AddUpdateOrDeleteDiscountCompany(co, Enums.Actions.Add, User))
@@ -274,7 +261,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_22_DiscountGroups_AddListGetUpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim grp As New DiscountGroup With {.DiscountGroupDesc = "Group " & u}
         Assert.True(dal.AddUpdateOrDeleteDiscountGroup(grp, Enums.Actions.Add, User))
@@ -290,7 +277,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_23_DiscountReasons_AddListGetUpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim reason As New DiscountReason With {.DiscountReasonDesc = "Reason " & u}
         Assert.True(dal.AddUpdateOrDeleteDiscountReason(reason, Enums.Actions.Add, User))
@@ -305,7 +292,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_24_Discounts_ListFilters_ByScanCode_ByID_UpdateDelete()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim d = AddDiscount(u)
         Dim hidden As New Discount With {.DiscountDesc = "Hidden " & u, .DiscountFlatFee = 0D, .DiscountPercentage = Decimal.MinValue,
@@ -333,7 +320,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_25_SoldValidationBatch_AndItsPrintedCodes()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim d = AddDiscount(u)
         Dim co As New DiscountCompany With {.CompanyName = "Buyer " & u}
@@ -374,7 +361,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_26_ValidationNumbering_RangeCheck_DiscountBehindANumber_AndUse()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim d = AddDiscount(u)
         Dim first = dal.GetNextValidationNumber()
@@ -398,7 +385,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_27_TicketDiscounts_SaveCreatesMissingDiscounts_ListsThem_AndAnEmptySaveClears()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim known = AddDiscount(u)
         Dim reason As New DiscountReason With {.DiscountReasonDesc = "Why " & u}
@@ -436,7 +423,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_28_HotelPostings_AddListAmountTaxesUpdateDelete_AndASecondPostingOfTheTicketGivesErrorID100()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New PostingDAL()
         Dim ticket = u.Substring(0, 10)
         Dim posted = New DateTime(2026, 4, 5, 14, 5, 9)
@@ -457,7 +444,7 @@ Public Class G2RatesTests
 
         Dim taxes As New List(Of TicketTaxesInformation) From {New TicketTaxesInformation With {.TaxID = 1, .Amount = 1.5D, .ApplyOrder = 1}}
         Assert.True(dal.UpdatePostingTaxes(p.PostingID, taxes))
-        Assert.Equal(1.5D, CDec(Seed($"SELECT Amount FROM htl.PostingTaxes WHERE PostingID = {p.PostingID} AND TaxID = 1")))
+        Assert.Equal(1.5D, CDec(Scalar($"SELECT Amount FROM htl.PostingTaxes WHERE PostingID = {p.PostingID} AND TaxID = 1")))
         Assert.False(dal.UpdatePostingTaxes(-5, taxes))
 
         Dim again As New Posting With {.TicketNumber = ticket, .Posted = 1, .PostedBy = "clerk", .PostedMethod = "A"}
@@ -473,7 +460,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub J2_29_HotelRegistrations_FrontAndBellDesk_ListSearchGarageStatus_AndADuplicateGivesErrorID100()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New PostingDAL()
         Dim hotel = New Random().Next(1000, 1000000)
         Dim reg As New HotelRegistration With {.GuestName = "Ann " & u, .RoomNumber = "R" & u.Substring(0, 6),
@@ -519,7 +506,7 @@ Public Class G2RatesTests
 
     <Fact>
     Public Sub PostingAndRegistration_WrittenInACallersTransaction_AreGoneAfterItsRollback()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim dal As New PostingDAL()
         Dim errorId As Integer
         Dim p As New Posting With {.TicketNumber = "TX" & u.Substring(0, 8), .Posted = 0, .PostedBy = "clerk", .PostingAmount = 3D, .PostedMethod = "A"}
@@ -544,24 +531,24 @@ Public Class G2RatesTests
     <Fact>
     Public Sub AFailingCall_GivesNothingOrFalseWhereTheMethodSwallows_AndThrowsWhereItRethrows()
         Dim discounts As New DiscountsDAL()
-        Assert.Null(discounts.RetrieveDiscountCompanies(DeadServer))
-        Assert.Null(discounts.RetrieveDiscounts(ConnectionString:=DeadServer))
-        Assert.Null(discounts.RetrieveTicketDiscounts(1L, DeadServer))
-        Assert.Null(discounts.RetrieveDiscountSold(1, conn_str:=DeadServer))
-        Assert.Null(New RateSwitchRuleDAL().RetrieveRateSwitchRule(ConnectionString:=DeadServer))
-        Assert.Null(New PostingDAL().RetrievePostingsByTicketNumber("T", DeadServer))
+        Assert.Null(discounts.RetrieveDiscountCompanies(DeadConnection))
+        Assert.Null(discounts.RetrieveDiscounts(ConnectionString:=DeadConnection))
+        Assert.Null(discounts.RetrieveTicketDiscounts(1L, DeadConnection))
+        Assert.Null(discounts.RetrieveDiscountSold(1, conn_str:=DeadConnection))
+        Assert.Null(New RateSwitchRuleDAL().RetrieveRateSwitchRule(ConnectionString:=DeadConnection))
+        Assert.Null(New PostingDAL().RetrievePostingsByTicketNumber("T", DeadConnection))
         ' The next number hides the failure: it counts from 0.
-        Assert.Equal(1, discounts.GetNextValidationNumber(DeadServer))
+        Assert.Equal(1, discounts.GetNextValidationNumber(DeadConnection))
 
-        Assert.ThrowsAny(Of Exception)(Function() New RatesDAL().RetrieveRates(ConnectionString:=DeadServer))
-        Assert.ThrowsAny(Of Exception)(Function() New RatesDAL().RetrieveRates(1, DeadServer))
-        Assert.ThrowsAny(Of Exception)(Function() discounts.IsValidationUsed("1", DeadServer))
-        Assert.ThrowsAny(Of Exception)(Function() New PostingDAL().GetHotelPostingAmount("T", Now, DeadServer))
+        Assert.ThrowsAny(Of Exception)(Function() New RatesDAL().RetrieveRates(ConnectionString:=DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Function() New RatesDAL().RetrieveRates(1, DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Function() discounts.IsValidationUsed("1", DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Function() New PostingDAL().GetHotelPostingAmount("T", Now, DeadConnection))
     End Sub
 
     <Fact>
     Public Sub ACallersOpenConnection_IsUsedAndLeftOpen()
-        Dim u = Unique()
+        Dim u = NewTag()
         Dim rate = AddRate(NewRate("Conn " & u))
         Using cn As New SqlConnection(ConnectionHelper.DefaultConnectionString)
             cn.Open()

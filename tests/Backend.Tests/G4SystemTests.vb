@@ -10,32 +10,7 @@ Imports Actions = CommonUtilities.Enums.Actions
 ''' </summary>
 Public Class G4SystemTests
 
-    Private Shared ReadOnly Rnd As New Random()
     Private Shared ReadOnly Cs As String = ConnectionHelper.DefaultConnectionString
-
-    Private Shared Function NewId() As Integer
-        SyncLock Rnd
-            Return Rnd.Next(1000000, 2000000000)
-        End SyncLock
-    End Function
-
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Private Shared Sub Exec(sql As String)
-        Using conn As New SqlConnection(Cs), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Shared Function Scalar(sql As String) As Object
-        Using conn As New SqlConnection(Cs), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     ''' <summary>An access list of (key, level) pairs.</summary>
     Private Shared Function Levels(Of K)(ParamArray pairs() As Object) As Dictionary(Of K, AccessLevel)
@@ -55,8 +30,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_01_Applications_AllById_AndThoseAUserMayOpen()
-        Dim appA = NewId(), appB = NewId(), t = Tag()
-        Exec($"INSERT INTO syst.Applications VALUES ({appA}, 'Valet {t}'), ({appB}, 'Cashier {t}')")
+        Dim appA = NewId(), appB = NewId(), t = NewTag()
+        Scalar($"INSERT INTO syst.Applications VALUES ({appA}, 'Valet {t}'), ({appB}, 'Cashier {t}')")
         Dim user = NewUser(t)
         Assert.True(New UserDAL().AddUpdateOrDeleteUser(user, 1, 1, 30,
             AdditionalUserAccessApplications:=Levels(Of Long)(appB, AccessLevel.Full)))
@@ -77,9 +52,8 @@ Public Class G4SystemTests
         Dim viaUtils = UtilsHandler.Now()
         Assert.InRange(viaUtils, Now.AddMinutes(-5), Now.AddMinutes(5))
         ' A database that cannot be reached: the local clock, and MinValue from UtilsHandler.
-        Dim bad = "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=a;Password=b;Connect Timeout=2"
-        Assert.InRange(New ApplicationsDAL().GetServerDateTime(New SqlConnection(bad)), Now.AddMinutes(-1), Now.AddMinutes(1))
-        Assert.Equal(DateTime.MinValue, UtilsHandler.Now(New SqlConnection(bad)))
+        Assert.InRange(New ApplicationsDAL().GetServerDateTime(New SqlConnection(DeadConnection)), Now.AddMinutes(-1), Now.AddMinutes(1))
+        Assert.Equal(DateTime.MinValue, UtilsHandler.Now(New SqlConnection(DeadConnection)))
     End Sub
 
     ' J4.3 Automated-report queue, group config, next run
@@ -87,7 +61,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_03_AutomatedReportQueue_AddRetrieveDelete()
         Dim dal As New ApplicationsDAL()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim xml As New StringWriter()
         Dim item As New AutomatedReportItem With {.Title = "Daily " & t}
         Dim ser As New XmlSerializer(GetType(AutomatedReportItem))
@@ -108,7 +82,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_03_ReportGroupConfigValue_AndNextRunIsTheDayAfter()
         Dim group = NewId()
-        Exec($"INSERT INTO rpt.Automated_Reports(GroupID, ConfigKey, ConfigValue) VALUES ({group}, 'When_Time', '07:30'), ({group}, 'Format', 'PDF')")
+        Scalar($"INSERT INTO rpt.Automated_Reports(GroupID, ConfigKey, ConfigValue) VALUES ({group}, 'When_Time', '07:30'), ({group}, 'Format', 'PDF')")
         Dim dal As New ApplicationsDAL()
         Assert.Equal("PDF", dal.ReturnConfigValue(group.ToString(), "Format"))
         Assert.Equal("", dal.ReturnConfigValue(group.ToString(), "Missing"))
@@ -124,7 +98,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_04_ShiftStartAndEndTime()
         Dim shift = NewId()
-        Exec($"INSERT INTO prk.Employee_Shifts(ShiftNumber, StartTime, EndTime, Description) VALUES ({shift}, '06:00:00', '14:30:00', 'Day')")
+        Scalar($"INSERT INTO prk.Employee_Shifts(ShiftNumber, StartTime, EndTime, Description) VALUES ({shift}, '06:00:00', '14:30:00', 'Day')")
         Dim dal As New ApplicationsDAL()
         Assert.Equal("06:00:00", dal.GetShiftStartTime(shift))
         Assert.Equal("14:30:00", dal.GetShiftEndTime(shift))
@@ -135,8 +109,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_05_CashTypes()
-        Dim id = NewId(), t = Tag()
-        Exec($"INSERT INTO prk.CashTypes VALUES ({id}, 'Coins {t}')")
+        Dim id = NewId(), t = NewTag()
+        Scalar($"INSERT INTO prk.CashTypes VALUES ({id}, 'Coins {t}')")
         Assert.Equal("Coins " & t, New CashTypeDAL().RetrieveCashTypes().Single(Function(c) c.CashTypeID = id).CashTypeDesc)
     End Sub
 
@@ -145,7 +119,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_06_Config_SaveThenReadByKeyPrefixKeysAndDevice()
         Dim dal As New ConfigSystemItemsDAL()
-        Dim t = Tag(), device = NewId()
+        Dim t = NewTag(), device = NewId()
         Dim a As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_A", .ConfigValue = "  one  "}
         Dim b As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_B", .ConfigValue = "two"}
         Dim own As New ConfigSystemItem With {.ConfigKey = "G4" & t & "_B", .ConfigValue = "device two", .DeviceID = device}
@@ -183,14 +157,14 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_06_Config_ByKeyPrefixOnTheCallersConnection_AndTypeValues()
         Dim dal As New ConfigSystemItemsDAL()
-        Dim t = Tag(), type = NewId()
+        Dim t = NewTag(), type = NewId()
         Assert.True(dal.AddUpdateConfigSystem(New ConfigSystemItem With {.ConfigKey = "G4" & t, .ConfigValue = "v"}, Actions.Add, "tests"))
         Using conn As New SqlConnection(Cs)
             Assert.Equal("v", dal.GetConfigByKeyPrefix("G4" & t, conn:=conn).Single().ConfigValue)
         End Using
         Assert.Equal("v", dal.GetConfigByKeyPrefix("G4" & t, ConnectionString:=Cs).Single().ConfigValue)
 
-        Exec($"INSERT INTO syst.ConfigSystemTypeValues(ConfigSystemTypeID, TypeValue, TypeValueDesc) VALUES ({type}, 'Y', 'Yes'), ({type}, 'N', 'No')")
+        Scalar($"INSERT INTO syst.ConfigSystemTypeValues(ConfigSystemTypeID, TypeValue, TypeValueDesc) VALUES ({type}, 'Y', 'Yes'), ({type}, 'N', 'No')")
         Assert.Equal({"Y", "N"}, dal.GetConfigSystemTypeValues().Where(Function(v) v.ConfigSystemTypeID = type).Select(Function(v) v.TypeValue).ToArray())
     End Sub
 
@@ -199,7 +173,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_07_ARITimes_AreTheWhenTimeRows()
         Dim group = NewId()
-        Exec($"INSERT INTO rpt.Automated_Reports VALUES ({group}, 'When_Time', '06:15', '2026-05-01 06:15'), ({group}, 'Format', 'PDF', NULL)")
+        Scalar($"INSERT INTO rpt.Automated_Reports VALUES ({group}, 'When_Time', '06:15', '2026-05-01 06:15'), ({group}, 'Format', 'PDF', NULL)")
         Dim rows = New ConfigSystemItemsDAL().GetARITimes(New SqlConnection(Cs)).Select($"GroupID = {group}")
         Assert.Equal("06:15", CStr(rows.Single()("ConfigValue")))
     End Sub
@@ -218,8 +192,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_09_CreditCardTypes_ActiveOnly_AndByBIN()
-        Dim t = Tag(), start = NewId() \ 10 * 10
-        Exec($"INSERT INTO prk.CreditCardTypes(CreditCardTypeDesc, BINStart, BINEnd, IsActive) VALUES ('Visa {t}', {start}, {start + 4}, true), ('Old {t}', {start + 5}, {start + 9}, false)")
+        Dim t = NewTag(), start = NewId() \ 10 * 10
+        Scalar($"INSERT INTO prk.CreditCardTypes(CreditCardTypeDesc, BINStart, BINEnd, IsActive) VALUES ('Visa {t}', {start}, {start + 4}, true), ('Old {t}', {start + 5}, {start + 9}, false)")
         Dim dal As New CreditCardTypeDAL()
         Assert.Contains(dal.RetrieveCreditCardTypes(False), Function(c) c.CreditCardTypeDesc = "Old " & t)
         Assert.DoesNotContain(dal.RetrieveCreditCardTypes(True), Function(c) c.CreditCardTypeDesc = "Old " & t)
@@ -232,8 +206,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_10_DefaultCustomProviders_ReadByPosition()
-        Dim t = Tag()
-        Exec($"INSERT INTO syst.CustomProviders(CustomName, IsDefault) VALUES ('Main {t}', true), ('Other {t}', false)")
+        Dim t = NewTag()
+        Scalar($"INSERT INTO syst.CustomProviders(CustomName, IsDefault) VALUES ('Main {t}', true), ('Other {t}', false)")
         Dim list = New CustomProvidersDAL().RetrieveDefaultCustomProviders()
         Assert.True(list.Single(Function(p) p.CustomName = "Main " & t).IsDefault)
         Assert.False(list.Single(Function(p) p.CustomName = "Other " & t).IsDefault)
@@ -249,7 +223,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_11_Devices_AddLookUpUpdateDelete()
         Dim dal As New DeviceDAL()
-        Dim t = Tag(), errorID = 0
+        Dim t = NewTag(), errorID = 0
         Dim kiosk As New Device With {.DeviceName = "Kiosk " & t, .MAC = "MAC" & t, .DeviceTypeID = Config.DeviceType.KioskWorkstation,
                                       .IsActive = True, .ActivationCode = "AC", .EntryExit = "Entry", .Major = "1", .Minor = "2",
                                       .MobileGateVend = True, .ProximityID = "P", .BeaconDistance = "3"}
@@ -279,8 +253,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_12_DeviceMACMatchesSessionMAC()
-        Dim t = Tag()
-        Exec($"INSERT INTO syst.SessionKeys(UserID, ApplicationID, SessionKey, MAC) VALUES ({NewId()}, 1, 'S{t}', 'MAC{t}')")
+        Dim t = NewTag()
+        Scalar($"INSERT INTO syst.SessionKeys(UserID, ApplicationID, SessionKey, MAC) VALUES ({NewId()}, 1, 'S{t}', 'MAC{t}')")
         Dim dal As New DeviceDAL()
         Assert.True(dal.DeviceMACMatchesSessionMAC("mac" & t, "S" & t))
         Assert.False(dal.DeviceMACMatchesSessionMAC("OTHER", "S" & t))
@@ -314,7 +288,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_15_Permissions_AddUpdateDelete()
         Dim dal As New PermissionsDAL()
-        Dim app = NewId(), t = Tag(), who As New User With {.CreatedBy = "tests"}
+        Dim app = NewId(), t = NewTag(), who As New User With {.CreatedBy = "tests"}
         Dim p As New Permission With {.ApplicationID = app, .PermissionName = "Void " & t, .PermissionDesc = "Void tickets", .PermissionParentID = -1}
         Assert.True(dal.AddUpdateOrDeletePermission(p, who, 1))
         Assert.True(p.PermissionID > 0)
@@ -338,7 +312,7 @@ Public Class G4SystemTests
     Public Sub J4_16_ProfileBundle_AllSets_OrDiscountsAndReasonsForAClient()
         Dim perm As New Permission With {.ApplicationID = NewId(), .PermissionName = "P", .PermissionParentID = -1}
         Assert.True(New PermissionsDAL().AddUpdateOrDeletePermission(perm, New User With {.CreatedBy = "t"}, 1))
-        Dim profile As New UserProfile With {.UserProfileDesc = "Bundle " & Tag()}
+        Dim profile As New UserProfile With {.UserProfileDesc = "Bundle " & NewTag()}
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
             Levels(Of Integer)(perm.PermissionID, AccessLevel.Full),
             Levels(Of Integer)(11, AccessLevel.Read),
@@ -376,11 +350,11 @@ Public Class G4SystemTests
         Dim extra As New Permission With {.ApplicationID = 1, .PermissionName = "Extra one", .PermissionParentID = -1}
         Assert.True(pdal.AddUpdateOrDeletePermission(viaProfile, who, 1))
         Assert.True(pdal.AddUpdateOrDeletePermission(extra, who, 1))
-        Dim profile As New UserProfile With {.UserProfileDesc = "P " & Tag()}
+        Dim profile As New UserProfile With {.UserProfileDesc = "P " & NewTag()}
         Dim none = Levels(Of Integer)()
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
             Levels(Of Integer)(viaProfile.PermissionID, AccessLevel.Read), none, none, none, 1, "tests", none))
-        Dim user = NewUser(Tag(), profile.UserProfileID)
+        Dim user = NewUser(NewTag(), profile.UserProfileID)
         Dim app = NewId()
         Assert.True(New UserDAL().AddUpdateOrDeleteUser(user, 1, 0, 0,
             AdditionalUserAccessApplications:=Levels(Of Long)(app, AccessLevel.Read),
@@ -409,7 +383,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_18_LanguageLabels_AsADictionary()
         Dim lang = NewId()
-        Exec($"INSERT INTO syst.LanguageLabels VALUES ({lang}, 'lblPark', 'Aparcar'), ({lang}, 'lblPay', 'Pagar')")
+        Scalar($"INSERT INTO syst.LanguageLabels VALUES ({lang}, 'lblPark', 'Aparcar'), ({lang}, 'lblPay', 'Pagar')")
         Dim labels = New LanguageDAL().RetrieveLanguageLabels(lang)
         Assert.Equal(2, labels.Count)
         Assert.Equal("Pagar", labels("lblPay"))
@@ -432,19 +406,19 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_20_Properties_AddLookUpByTicketAndDevice_UpdateDelete()
         Dim dal As New PropertiesDAL()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim venue As New Properties With {.PropertyName = "Venue " & t, .URL = "http://venue/" & t}
         Assert.True(dal.AddUpdateOrDeleteProperties(venue, 1, "tests"))
         Assert.True(venue.PropertyID > 0)
         Assert.Equal("Venue " & t, dal.RetrieveProperties(venue.PropertyID).Single().PropertyName)
         Assert.Contains(dal.RetrievePropertiesFromCentral(), Function(p) p.PropertyID = venue.PropertyID)
 
-        Exec($"INSERT INTO prk.ParkingTransactions(TicketNumber, PropertyID) VALUES ('T{t}', {venue.PropertyID})")
+        Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber, PropertyID) VALUES ('T{t}', {venue.PropertyID})")
         Assert.Equal(venue.PropertyID, dal.RetrievePropertyByTicketNumber("T" & t).PropertyID)
         Assert.Null(dal.RetrievePropertyByTicketNumber("none" & t))
         Dim device As New Device With {.DeviceName = "D", .MAC = "P" & t, .DeviceTypeID = 1}
         Assert.True(New DeviceDAL().AddUpdateOrDeleteDevice(device, Actions.Add, "tests", 0))
-        Exec($"UPDATE syst.Devices SET PropertyID = {venue.PropertyID} WHERE DeviceID = {device.DeviceID}")
+        Scalar($"UPDATE syst.Devices SET PropertyID = {venue.PropertyID} WHERE DeviceID = {device.DeviceID}")
         Assert.Equal("Venue " & t, dal.RetrievePropertyByDeviceID(device.DeviceID).PropertyName)
 
         venue.URL = "http://moved/" & t
@@ -461,7 +435,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_21_Ratings_SaveAndList_NoAlertAboveTheThreshold()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim trans = CLng(Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber) VALUES ('R{t}') RETURNING ParkingTransID"))
         Dim dal As New RatingsDAL()
         Dim good As New Rating With {.ParkingTransID = trans, .Rating = 5, .[Module] = "Valet", .Comments = "Great " & t}
@@ -478,11 +452,11 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_21_Ratings_ALowRatingMailsTheAlertRecipients()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim trans = CLng(Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber) VALUES ('A{t}') RETURNING ParkingTransID"))
         ' The alert, its recipients and its template: the valet alert jobs write the first two.
         Dim template = CInt(Scalar($"INSERT INTO syst.AlertTemplates(TemplateEmail, EmailSubject) VALUES ('Rated #RATING#: #COMMENTS#' || chr(10) || '#TICKET_INFORMATION#', 'Low rating {t}') RETURNING TemplateID"))
-        Exec("UPDATE syst.Alerts SET IsActive = false WHERE ModuleId = 'Ratings'")
+        Scalar("UPDATE syst.Alerts SET IsActive = false WHERE ModuleId = 'Ratings'")
         Dim alerts As New ZenlaFen.ALRIRIX.ValetHandler.AlertsDAL()
         Assert.True(alerts.AddOrDeleteAlert(New Alert With {.AlertName = "Low " & t, .ModuleId = "Ratings", .[Operator] = "<=", .ValueToCompare = "2",
                                                              .IsByEmail = True, .IsActive = True, .TemplateID = template}, 1, "tests"))
@@ -513,7 +487,7 @@ Public Class G4SystemTests
         Assert.Contains("Rated 1: Slow " & t, text)
         Assert.Contains("on." & t & "@mail.example", text)
         Assert.DoesNotContain("off." & t, text)
-        Exec($"UPDATE syst.Alerts SET IsActive = false WHERE AlertID = {alert}")
+        Scalar($"UPDATE syst.Alerts SET IsActive = false WHERE AlertID = {alert}")
     End Sub
 
     ' J4.22 Alert recipients
@@ -521,7 +495,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_22_Recipients_AddUpdateDelete_AndThoseOfAnAlert()
         Dim dal As New RecipientDAL()
-        Dim t = Tag(), device = NewId()
+        Dim t = NewTag(), device = NewId()
         Dim id As Long = -1, other As Long = -1
         Assert.True(dal.AddUpdateOrDeleteRecipient(id, "Rita " & t, "rita@mail.example", "555", device.ToString(), 1))
         Assert.True(id > 0)
@@ -547,7 +521,7 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_23_ServiceSchedules_AddUpdateOneOrMany()
         Dim dal As New ServiceConfigurationDAL()
-        Dim t = Tag(), errorID = 0
+        Dim t = NewTag(), errorID = 0
         Dim nightly As New ServiceConfiguration With {.TaskID = "Backup" & t, .StartDateTime = New DateTime(2026, 1, 1, 2, 0, 0),
                                                       .IsEnabled = True, .IsDaily = True, .EveryXDays = 1}
         Dim weekly As New ServiceConfiguration With {.TaskID = "Tuning" & t, .StartDateTime = New DateTime(2026, 1, 4, 3, 0, 0),
@@ -573,7 +547,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_24_ServiceStatus_AllOrOne()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim id = CInt(Scalar($"INSERT INTO syst.ServiceStatus(ServiceName, Status, LastRunDateTime) VALUES ('Sync {t}', 'Running', '2026-04-01 10:00') RETURNING ServiceStatusID"))
         Dim dal As New ServiceStatusDAL()
         Assert.Equal("Running", dal.RetrieveServiceStatus(id).Single().Status)
@@ -595,7 +569,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_25_Sync_LoadRetrieveAndConfirm()
-        Dim dal As New SyncDAL(), t = Tag()
+        Dim dal As New SyncDAL(), t = NewTag()
         Dim loaded = dal.LoadSync(SyncTable("C" & t, "Orders" & t, "1=a", "2=b"))
         Assert.Equal(2, loaded.Tables(0).Rows.Count)
 
@@ -615,7 +589,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_26_RemoveDuplicateRecords_OfOneClient()
-        Dim dal As New SyncDAL(), t = Tag()
+        Dim dal As New SyncDAL(), t = NewTag()
         dal.LoadSync(SyncTable("C" & t, "Dup" & t, "1=a", "1=a", "2=b"))
         dal.LoadSync(SyncTable("D" & t, "Dup" & t, "1=a", "1=a"))
         Assert.True(dal.RemoveDuplicateRecords("C" & t))
@@ -648,8 +622,8 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_29_Archive_ByCondition_MoveData_ByRange_AndRevert()
-        Dim t = Tag(), dal As New TunningDAL()
-        Exec($"INSERT INTO prk.ParkingTransactions(TicketNumber, IsContractParker) VALUES ('{t}1', false), ('{t}2', true), ('{t}3', false), ('{t}9', false)")
+        Dim t = NewTag(), dal As New TunningDAL()
+        Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber, IsContractParker) VALUES ('{t}1', false), ('{t}2', true), ('{t}3', false), ('{t}9', false)")
         Dim live = Function() CInt(Scalar($"SELECT count(*) FROM prk.ParkingTransactions WHERE TicketNumber LIKE '{t}%'"))
 
         Assert.True(dal.ExecuteArchive($"p.TicketNumber = '{t}9'"))
@@ -678,7 +652,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_31_ImportEmployees_FromAFourColumnTable()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim dt As New DataTable()
         For Each c In {"Number", "First", "Last", "Title"}
             dt.Columns.Add(c, GetType(String))
@@ -698,7 +672,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_32_Users_AddLookUpUpdateDelete()
-        Dim dal As New UserDAL(), t = Tag()
+        Dim dal As New UserDAL(), t = NewTag()
         Dim user = NewUser(t)
         Assert.True(dal.AddUpdateOrDeleteUser(user, 1, 1, 30))
         Assert.True(user.UserID > 0)
@@ -721,19 +695,19 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_32_Users_RefusedSavesMapTheDatabaseMessage()
-        Dim dal As New UserDAL(), t = Tag(), emp = NewId()
+        Dim dal As New UserDAL(), t = NewTag(), emp = NewId()
         Dim first = NewUser(t)
         first.EmployeeID = emp
         Assert.True(dal.AddUpdateOrDeleteUser(first, 1, 0, 0))
         Dim errorNumber = 0, errorMessage = ""
 
-        Dim sameMail = NewUser(Tag())
+        Dim sameMail = NewUser(NewTag())
         sameMail.EmailAddress = first.EmailAddress
         Assert.False(dal.AddUpdateOrDeleteUser(sameMail, 1, 0, 0, Nothing, Nothing, errorNumber, errorMessage))
         Assert.Equal("Duplicate Email", errorMessage)
         Assert.Equal(2601, errorNumber)
 
-        Dim sameEmployee = NewUser(Tag())
+        Dim sameEmployee = NewUser(NewTag())
         sameEmployee.EmployeeID = emp
         Assert.False(dal.AddUpdateOrDeleteUser(sameEmployee, 1, 0, 0, Nothing, Nothing, errorNumber, errorMessage))
         Assert.Equal("Employee Already assigned", errorMessage)
@@ -745,7 +719,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_33_FailedLogins_AreCountedOnTheUser()
-        Dim dal As New UserDAL(), t = Tag()
+        Dim dal As New UserDAL(), t = NewTag()
         Dim user = NewUser(t)
         Assert.True(dal.AddUpdateOrDeleteUser(user, 1, 0, 0))
         Assert.True(dal.AddUserFailedAttempt(user.UserID, user.Username, "Wrong password"))
@@ -755,13 +729,13 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_34_AccessChecks_ThroughProfileOrAdditionalAccess()
-        Dim profile As New UserProfile With {.UserProfileDesc = "Checks " & Tag()}
+        Dim profile As New UserProfile With {.UserProfileDesc = "Checks " & NewTag()}
         Dim none = Levels(Of Integer)()
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
             Levels(Of Integer)(501, AccessLevel.Read), none,
             Levels(Of Integer)(601, AccessLevel.Full), none, 1, "tests", none))
         Dim dal As New UserDAL()
-        Dim user = NewUser(Tag(), profile.UserProfileID)
+        Dim user = NewUser(NewTag(), profile.UserProfileID)
         Assert.True(dal.AddUpdateOrDeleteUser(user, 1, 0, 0,
             AdditionalUserRates:=Levels(Of Long)(701, AccessLevel.Full, 702, AccessLevel.None)))
 
@@ -777,7 +751,7 @@ Public Class G4SystemTests
 
     <Fact>
     Public Sub J4_35_UserProfiles_AddUpdateDelete()
-        Dim dal As New UserProfileDAL(), t = Tag()
+        Dim dal As New UserProfileDAL(), t = NewTag()
         Dim none = Levels(Of Integer)()
         Dim profile As New UserProfile With {.UserProfileDesc = "Managers " & t}
         Assert.True(dal.AddUpdateOrDeleteUserProfile(profile, none, none, none, none, 1, "tests", none))

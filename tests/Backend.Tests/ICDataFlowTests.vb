@@ -16,18 +16,6 @@ Public Class ICDataFlowTests
         End Get
     End Property
 
-    Private Shared Function Uid() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    ''' <summary>Runs SQL text for rows no DAL call writes; returns the first cell.</summary>
-    Private Shared Function Seed(ByVal sql As String) As Object
-        Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     Private Shared Function NewProperty(ByVal name As String, Optional ByVal connectionType As Integer = 1) As [Property]
         Dim p As New [Property] With {.PropertyName = name, .PropertyDesc = "desc " & name,
                                       .ConnectionTypeID = connectionType, .ConnectionGenericString = ConnStr}
@@ -36,7 +24,7 @@ Public Class ICDataFlowTests
     End Function
 
     Private Shared Function NewLocation(ByVal propertyID As Integer, ByVal name As String, Optional ByVal seconds As Integer = 300) As Integer
-        Return CInt(Seed(String.Format("INSERT INTO icd.locations(propertyid, locationname, recurrenceretrievalseconds) VALUES ({0}, '{1}', {2}) RETURNING locationid", propertyID, name, seconds)))
+        Return CInt(Scalar(String.Format("INSERT INTO icd.locations(propertyid, locationname, recurrenceretrievalseconds) VALUES ({0}, '{1}', {2}) RETURNING locationid", propertyID, name, seconds)))
     End Function
 
     Private Shared Function NewStream(ByVal propertyID As Integer, ByVal locationID As Integer, ByVal name As String, Optional ByVal userID As Integer = 0) As DataStream
@@ -48,19 +36,19 @@ Public Class ICDataFlowTests
 
     ''' <summary>Gives a stream its source procedure and parameters (no DAL call writes them).</summary>
     Private Shared Sub SetSource(ByVal streamID As Integer, ByVal method As String, ParamArray nameTypeValue() As String)
-        Seed(String.Format("UPDATE icd.datastreams SET datastreammethodname = '{0}' WHERE datastreamid = {1}", method, streamID))
+        Scalar(String.Format("UPDATE icd.datastreams SET datastreammethodname = '{0}' WHERE datastreamid = {1}", method, streamID))
         For i As Integer = 0 To nameTypeValue.Length - 1 Step 3
-            Seed(String.Format("INSERT INTO icd.datastreams_parameters(datastreamid, parametername, parametertype, parametervalue) VALUES ({0}, '{1}', '{2}', '{3}')",
+            Scalar(String.Format("INSERT INTO icd.datastreams_parameters(datastreamid, parametername, parametertype, parametervalue) VALUES ({0}, '{1}', '{2}', '{3}')",
                                streamID, nameTypeValue(i), nameTypeValue(i + 1), nameTypeValue(i + 2)))
         Next
     End Sub
 
     Private Shared Function NewUser(ByVal userName As String, Optional ByVal status As String = "Active") As Integer
-        Return CInt(Seed(String.Format("INSERT INTO syst.users(firstname, lastname, username, status) VALUES ('First{0}', 'Last{0}', '{0}', '{1}') RETURNING userid", userName, status)))
+        Return CInt(Scalar(String.Format("INSERT INTO syst.users(firstname, lastname, username, status) VALUES ('First{0}', 'Last{0}', '{0}', '{1}') RETURNING userid", userName, status)))
     End Function
 
     Private Shared Function NewUserID() As Integer
-        Return NewUser("u" & Uid())
+        Return NewUser("u" & NewTag())
     End Function
 
     Private Shared Sub AddReading(ByVal streamID As Integer, ByVal value As Decimal, Optional ByVal locationID As Integer = 0)
@@ -100,10 +88,10 @@ Public Class ICDataFlowTests
     Public Sub J2_2_Views_WithGadgetPlacements()
         Dim dal As New ViewDAL()
         Dim userID As Integer = NewUserID()
-        Dim p As [Property] = NewProperty("vp" & Uid())
-        Dim v As New View With {.ViewName = "view" & Uid(), .PropertyID = p.PropertyID, .UserID = userID}
+        Dim p As [Property] = NewProperty("vp" & NewTag())
+        Dim v As New View With {.ViewName = "view" & NewTag(), .PropertyID = p.PropertyID, .UserID = userID}
         Assert.True(dal.AddUpdateOrDeleteView(v, Who, 1))
-        Dim g As New Gadget With {.GadgetName = "g" & Uid(), .UserID = userID, .PropertyID = p.PropertyID}
+        Dim g As New Gadget With {.GadgetName = "g" & NewTag(), .UserID = userID, .PropertyID = p.PropertyID}
         Assert.True(New GadgetDAL().AddUpdateOrDeleteGadget(g, Who, 1))
         Assert.True(dal.AddUpdateOrDeleteViewGadgets(v, g, Who, 1))
         Assert.True(g.ViewGadgetID > 0)
@@ -117,7 +105,7 @@ Public Class ICDataFlowTests
 
         Assert.True(dal.AddUpdateOrDeleteViewGadgets(v, g, Who, 3))
         Assert.Empty(dal.RetrieveViewGadgets(ViewID:=v.ViewID))
-        v.ViewName = "renamed" & Uid()
+        v.ViewName = "renamed" & NewTag()
         Assert.True(dal.AddUpdateOrDeleteView(v, Who, 2))
         Assert.Equal(v.ViewName, dal.RetrieveViews(ViewID:=v.ViewID)(0).ViewName)
     End Sub
@@ -125,8 +113,8 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_3_Thresholds_AndTheirAlertRecipients()
         Dim dal As New ThresholdDAL()
-        Dim p As [Property] = NewProperty("tp" & Uid())
-        Dim s As DataStream = NewStream(p.PropertyID, 0, "ts" & Uid())
+        Dim p As [Property] = NewProperty("tp" & NewTag())
+        Dim s As DataStream = NewStream(p.PropertyID, 0, "ts" & NewTag())
         Dim t As New Threshold With {.DatastreamID = s.DataStreamID, .Name = "high", .Operation = ">", .Value = 10.5D, .Value2 = 20D, .PercentageValue = 80, .ColorHex = "#FF0000"}
         Assert.True(dal.AddUpdateOrDeleteThreshold(t, Who, 1))
         Dim read As Threshold = Assert.Single(dal.RetreiveThresholds(DatastreamID:=s.DataStreamID))
@@ -157,7 +145,7 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_4_Properties_AddReadUpdateDelete_AndUserFilter()
         Dim dal As New PropertyDAL()
-        Dim p As [Property] = NewProperty("prop" & Uid())
+        Dim p As [Property] = NewProperty("prop" & NewTag())
         Assert.True(p.PropertyID > 0)
         Dim read As [Property] = Assert.Single(dal.RetreiveProperties(p.PropertyID))
         Assert.Equal(p.PropertyName, read.PropertyName)
@@ -181,7 +169,7 @@ Public Class ICDataFlowTests
 
     <Fact>
     Public Sub J2_5_SynchronizeProperties_ReadsDueStreamsFromThePropertyServerIntoHistory()
-        Dim u As String = Uid()
+        Dim u As String = NewTag()
         Dim sqlProp As [Property] = NewProperty("sync" & u)
         Dim loc As Integer = NewLocation(sqlProp.PropertyID, "L" & u, 86400)
         ' The source stream holds readings; the synced stream's procedure sums them on the property's server.
@@ -213,9 +201,9 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_6_Users_WithTheirPermissions()
         Dim dal As New ICDataFlowHandler.UserDAL()
-        Dim name As String = "icdf" & Uid()
+        Dim name As String = "icdf" & NewTag()
         Dim userID As Integer = NewUser(name)
-        Dim p As [Property] = NewProperty("up" & Uid())
+        Dim p As [Property] = NewProperty("up" & NewTag())
         Dim perm As New ICDFPermission With {.UserID = userID, .PropertyID = p.PropertyID, .LocationID = 0, .AccessLevel = 1}
         Assert.True(dal.AddUpdateOrDeletePermission(perm, Who, 1))
         Assert.True(perm.PermissionID > 0)
@@ -258,9 +246,9 @@ Public Class ICDataFlowTests
 
     <Fact>
     Public Sub J2_8_Snapshots_ReadingsOfAStreamInAPeriodDayAndTimeWindow()
-        Dim p As [Property] = NewProperty("sp" & Uid())
+        Dim p As [Property] = NewProperty("sp" & NewTag())
         Dim loc As Integer = NewLocation(p.PropertyID, "S")
-        Dim s As DataStream = NewStream(p.PropertyID, loc, "snap" & Uid())
+        Dim s As DataStream = NewStream(p.PropertyID, loc, "snap" & NewTag())
         AddReading(s.DataStreamID, 7D)
         AddReading(s.DataStreamID, 9D)
         Dim now As DateTime = DateTime.Now
@@ -277,7 +265,7 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_9_Locations_ListAndSetPollingInterval()
         Dim dal As New LocationDAL()
-        Dim p As [Property] = NewProperty("lp" & Uid())
+        Dim p As [Property] = NewProperty("lp" & NewTag())
         Dim loc As Integer = NewLocation(p.PropertyID, "gate")
         Dim read As ICDFLocation = Assert.Single(dal.RetreiveLocations(PropertyID:=p.PropertyID))
         Assert.Equal(loc, read.LocationID)
@@ -294,9 +282,9 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_10_Cases_WithNotesAndAcknowledgements()
         Dim dal As New CaseDAL()
-        Dim p As [Property] = NewProperty("cp" & Uid())
-        Dim s As DataStream = NewStream(p.PropertyID, 0, "cs" & Uid())
-        Dim alertID As Long = CLng(Seed(String.Format("INSERT INTO icd.alerts(datastreamid, value) VALUES ({0}, 99) RETURNING alertid", s.DataStreamID)))
+        Dim p As [Property] = NewProperty("cp" & NewTag())
+        Dim s As DataStream = NewStream(p.PropertyID, 0, "cs" & NewTag())
+        Dim alertID As Long = CLng(Scalar(String.Format("INSERT INTO icd.alerts(datastreamid, value) VALUES ({0}, 99) RETURNING alertid", s.DataStreamID)))
         Dim c As New [Case] With {.AlertID = CInt(alertID)}
         Assert.True(dal.AddUpdateOrDeleteCase(c, Who, 1))
         Dim userID As Integer = NewUserID()
@@ -324,9 +312,9 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_11_Gadgets_AndTheirDataStreamBindings()
         Dim dal As New GadgetDAL()
-        Dim p As [Property] = NewProperty("gp" & Uid())
-        Dim s As DataStream = NewStream(p.PropertyID, 0, "gs" & Uid())
-        Dim g As New Gadget With {.GadgetName = "gauge" & Uid(), .PropertyID = p.PropertyID}
+        Dim p As [Property] = NewProperty("gp" & NewTag())
+        Dim s As DataStream = NewStream(p.PropertyID, 0, "gs" & NewTag())
+        Dim g As New Gadget With {.GadgetName = "gauge" & NewTag(), .PropertyID = p.PropertyID}
         Assert.True(dal.AddUpdateOrDeleteGadget(g, Who, 1))
         g.DataStreamID = s.DataStreamID
         g.Position = 2
@@ -340,7 +328,7 @@ Public Class ICDataFlowTests
         Assert.Equal(s.DataStreamID, read.DataStreamID)
         Assert.Equal("0.0", read.Format)
 
-        g.GadgetName = "dial" & Uid()
+        g.GadgetName = "dial" & NewTag()
         Assert.True(dal.AddUpdateOrDeleteGadget(g, Who, 2))
         Assert.True(dal.AddUpdateOrDeleteGadgetDatastreams(g, Who, 3))
         read = Assert.Single(dal.RetreiveGadgets(g.GadgetID))
@@ -354,9 +342,9 @@ Public Class ICDataFlowTests
     Public Sub J2_12_DataStreams_WithParameters()
         Dim dal As New DataStreamsDAL()
         Dim userID As Integer = NewUserID()
-        Dim p As [Property] = NewProperty("dp" & Uid())
-        Dim s As DataStream = NewStream(p.PropertyID, 0, "ds" & Uid(), userID)
-        Dim other As DataStream = NewStream(p.PropertyID, 0, "ds" & Uid())
+        Dim p As [Property] = NewProperty("dp" & NewTag())
+        Dim s As DataStream = NewStream(p.PropertyID, 0, "ds" & NewTag(), userID)
+        Dim other As DataStream = NewStream(p.PropertyID, 0, "ds" & NewTag())
         SetSource(s.DataStreamID, "icd.SumDataStreamReadings", "@DataStreamName", "STRING", "x", "@Decimals", "INTEGER", "2")
 
         Dim list As List(Of DataStream) = dal.RetrieveDataStreams(PropertyID:=p.PropertyID)
@@ -384,7 +372,7 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_13_Acquisition_StreamsDue_AndALiveValueFromThePropertyServer()
         Dim dal As New DataStreamsDAL()
-        Dim u As String = Uid()
+        Dim u As String = NewTag()
         Dim p As [Property] = NewProperty("ap" & u)
         Dim loc As Integer = NewLocation(p.PropertyID, "A" & u)
         Dim source As DataStream = NewStream(p.PropertyID, loc, "src" & u)
@@ -419,9 +407,9 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub J2_14_History_RecordAndList()
         Dim dal As New DataStreamsHistoryDAL()
-        Dim p As [Property] = NewProperty("hp" & Uid())
+        Dim p As [Property] = NewProperty("hp" & NewTag())
         Dim loc As Integer = NewLocation(p.PropertyID, "H")
-        Dim s As DataStream = NewStream(p.PropertyID, loc, "hs" & Uid())
+        Dim s As DataStream = NewStream(p.PropertyID, loc, "hs" & NewTag())
         Dim h As New DataStreamHistory With {.DataStreamID = s.DataStreamID, .LocationID = loc, .Value = 12.5D, .ForceUpdate = True}
         Assert.True(dal.AddDataStreamHistory(h, Who, "@A='1',"))
         AddReading(s.DataStreamID, 13.25D)
@@ -494,15 +482,15 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub Retrieves_LeaveUnsetFiltersOff_AndUsersGiveNothingWhenNoneMatch()
         Dim dal As New ICDataFlowHandler.UserDAL()
-        Assert.Null(dal.RetrieveUsers(FilterUserName:="nobody" & Uid()))
+        Assert.Null(dal.RetrieveUsers(FilterUserName:="nobody" & NewTag()))
         ' Active users by default; disabled ones only when asked for.
-        Dim name As String = "off" & Uid()
+        Dim name As String = "off" & NewTag()
         NewUser(name, "Disabled")
         Assert.Null(dal.RetrieveUsers(FilterUserName:=name))
         Assert.Equal(name, Assert.Single(dal.RetrieveUsers(FilterUserName:=name, ActiveUsers:=False, DisableUsers:=True)).Username)
 
         ' MinValue filters are left off: every stream of the property comes back.
-        Dim p As [Property] = NewProperty("f" & Uid())
+        Dim p As [Property] = NewProperty("f" & NewTag())
         NewStream(p.PropertyID, 0, "a")
         NewStream(p.PropertyID, 0, "b")
         Assert.Equal(2, New DataStreamsDAL().RetrieveDataStreams(Integer.MinValue, Integer.MinValue, p.PropertyID).Count)
@@ -512,7 +500,7 @@ Public Class ICDataFlowTests
     <Fact>
     Public Sub LiveValue_IsTheOnlyRowsFirstCell_ZeroForNoneOrSeveralRows_AndAFailureThrows()
         Dim dal As New DataStreamsDAL()
-        Dim p As [Property] = NewProperty("lv" & Uid())
+        Dim p As [Property] = NewProperty("lv" & NewTag())
         Dim loc1 As Integer = NewLocation(p.PropertyID, "one")
         NewLocation(p.PropertyID, "two")
         Dim used As String = ""

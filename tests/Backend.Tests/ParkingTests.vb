@@ -7,23 +7,12 @@ Imports ZenlaFen.ALRIRIX.ParkingHandler
 Public Class ParkingTests
 
     Private Const T As String = "tester"
-    Private Const BadCs As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=x;Password=x;Encrypt=False;Connect Timeout=2"
-    Private Shared ReadOnly Rnd As New Random()
     Private Shared ReadOnly Cs As String = ConfigHandler.GetConfigValue("ConnectionString", "")
     Private ReadOnly U As String = Guid.NewGuid().ToString("N").Substring(0, 8)
 
-    Private Shared Function NewId() As Integer
-        SyncLock Rnd
-            Return Rnd.Next(100000, 2000000000)
-        End SyncLock
-    End Function
-
     ''' <summary>Seeds or reads rows that no DAL call of these jobs writes, through SQL text.</summary>
     Private Shared Function Sql(ByVal text As String, ParamArray args() As Object) As Object
-        Using conn As New SqlConnection(Cs), cmd As New SqlCommand(String.Format(Globalization.CultureInfo.InvariantCulture, text, args), conn)
-            conn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
+        Return Scalar(String.Format(Globalization.CultureInfo.InvariantCulture, text, args))
     End Function
 
     ''' <summary>A caller's own connection, closed; the DAL opens and closes it for the call.</summary>
@@ -755,13 +744,13 @@ Public Class ParkingTests
     <Fact>
     Public Sub Retrieves_AFailureGivesNothingWhereSwallowed_AndThrowsElsewhere()
         Assert.Null(New AlaskaMileageDAL().RetrieveAlaskaMileageRecords("not a date", "2031-01-01"))
-        Assert.Null(New CashTransactionDAL().RetrieveCashTransactionByTicketNumber("T", BadCs))
-        Assert.Null(New CashMachineActivityDAL().RetrieveCashMachineActivity(0, BadCs))
-        Assert.Null(New GuestTypesDAL().RetrieveGuestTypes(BadCs))
+        Assert.Null(New CashTransactionDAL().RetrieveCashTransactionByTicketNumber("T", DeadConnection))
+        Assert.Null(New CashMachineActivityDAL().RetrieveCashMachineActivity(0, DeadConnection))
+        Assert.Null(New GuestTypesDAL().RetrieveGuestTypes(DeadConnection))
         Assert.Null(New CreditCardResponseDAL().RetrieveCreditCardResponseByResponseID(-1))
-        Assert.ThrowsAny(Of Exception)(Sub() Call New AreaThresholdsDAL().RetrieveAreaThresholds(-1, "", False, BadCs))
-        Assert.ThrowsAny(Of Exception)(Sub() Call New AreasDAL().RetrieveAreas(-1, BadCs))
-        Assert.ThrowsAny(Of Exception)(Sub() Call New AccessGroupDAL().IsDeviceInContractParkerAccessGroups(1, 1, BadCs))
+        Assert.ThrowsAny(Of Exception)(Sub() Call New AreaThresholdsDAL().RetrieveAreaThresholds(-1, "", False, DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Sub() Call New AreasDAL().RetrieveAreas(-1, DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Sub() Call New AccessGroupDAL().IsDeviceInContractParkerAccessGroups(1, 1, DeadConnection))
     End Sub
 
     ' A filter of -1 leaves the parameter off, so every row matches.

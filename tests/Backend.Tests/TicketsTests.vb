@@ -9,12 +9,11 @@ Public Class TicketsTests
 
     Private ReadOnly dal As New ValetHandler.TicketsDAL()
     Private Shared ReadOnly Rnd As New Random()
-    Private Const BadConnection As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=x;Password=x;Connect Timeout=2;Encrypt=False"
 
 #Region "Helpers"
 
     Private Shared Function Uid(Optional ByVal length As Integer = 8) As String
-        Return Guid.NewGuid().ToString("N").Substring(0, length).ToUpperInvariant()
+        Return NewTag(length).ToUpperInvariant()
     End Function
 
     ''' <summary>Random capital letters (ticket prefixes, space rows).</summary>
@@ -22,24 +21,6 @@ Public Class TicketsTests
         SyncLock Rnd
             Return New String(Enumerable.Range(0, length).Select(Function(i) ChrW(AscW("A"c) + Rnd.Next(26))).ToArray())
         End SyncLock
-    End Function
-
-    Private Shared Function RandomID() As Integer
-        SyncLock Rnd
-            Return Rnd.Next(1000000, 2000000000)
-        End SyncLock
-    End Function
-
-    ''' <summary>Runs SQL text through SqlClient (seeding rows no DAL call of these jobs writes).</summary>
-    Private Shared Function Sql(ByVal text As String) As DataTable
-        Using cn As New SqlConnection(ConnectionHelper.DefaultConnectionString), cmd As New SqlCommand(text, cn)
-            Dim dt As New DataTable()
-            cn.Open()
-            Using da As New SqlDataAdapter(cmd)
-                da.Fill(dt)
-            End Using
-            Return dt
-        End Using
     End Function
 
     ''' <summary>Saves a new ticket (arrived 2026-01-02 10:05) through SaveNewTicket.</summary>
@@ -53,7 +34,7 @@ Public Class TicketsTests
 
     ''' <summary>A guest type seeded in prk.GuestTypes; returns its GuestTypeID.</summary>
     Private Shared Function SeedGuestType(ByVal prefix As String, ByVal start As Integer, ByVal systemGuestTypeID As Integer) As Integer
-        Return CInt(Sql(String.Format("INSERT INTO prk.GuestTypes (GuestTypeDesc, SystemGuestTypeID, TicketPrefix, TicketStart, TicketEnd, TicketNext) " &
+        Return CInt(Table(String.Format("INSERT INTO prk.GuestTypes (GuestTypeDesc, SystemGuestTypeID, TicketPrefix, TicketStart, TicketEnd, TicketNext) " &
                                       "VALUES ('G5 {0}', {2}, '{0}', '{1}', '{3}', '{4}') RETURNING GuestTypeID", prefix, start, systemGuestTypeID, start + 99, start + 7)).Rows(0)(0))
     End Function
 
@@ -107,7 +88,7 @@ Public Class TicketsTests
         Assert.False(dal.IsReParkedTicket(future.ParkingTransID, future.TicketNumber, ""))
 
         Dim generated = "G5" & Uid()
-        Sql(String.Format("INSERT INTO prk.GenerateTicketRequests (TicketNumber) VALUES ('{0}')", generated))
+        Table(String.Format("INSERT INTO prk.GenerateTicketRequests (TicketNumber) VALUES ('{0}')", generated))
         Assert.True(dal.IsGeneratedTicket(generated))
         Assert.False(dal.IsGeneratedTicket(future.TicketNumber))
 
@@ -124,7 +105,7 @@ Public Class TicketsTests
     <Fact>
     Public Sub J5_2_TicketNumberRules_PrefixRangeNextNumberAndGuestType()
         Dim prefix = Letters(4)
-        Dim start = (RandomID() Mod 90000) * 100 + 1000000
+        Dim start = (NewId() Mod 90000) * 100 + 1000000
         Dim id = SeedGuestType(prefix, start, 3)
 
         Assert.True(dal.IsTicketNumberValid(prefix & (start + 5), id))
@@ -153,7 +134,7 @@ Public Class TicketsTests
     <Fact>
     Public Sub J5_3_FindOneTicket_ByEachKey_WithItsCustomFieldsAndDamages()
         Dim t As New TicketInformation With {.TicketNumber = "F5" & Uid(), .ParkedSpace = "A1", .License = "P" & Uid(6),
-            .LicenseStateAbbrev = "NV", .Phone = "555" & RandomID(), .VIPNumber = "VIP" & Uid(6), .ReservationNumber = "R" & Uid(),
+            .LicenseStateAbbrev = "NV", .Phone = "555" & NewId(), .VIPNumber = "VIP" & Uid(6), .ReservationNumber = "R" & Uid(),
             .GuestLastName = "Lane"}
         Dim id = dal.InsertOrUpdateTicketFromValetApp(t, "g5")
         Assert.True(id > 0)
@@ -185,7 +166,7 @@ Public Class TicketsTests
                                    x.FPP_Number = "FPP" & Uid()
                                End Sub)
         Dim external = "EX" & Uid()
-        Sql(String.Format("UPDATE prk.ParkingTransactions SET ExternalTicketNumber = '{0}' WHERE ParkingTransID = {1}", external, other.ParkingTransID))
+        Table(String.Format("UPDATE prk.ParkingTransactions SET ExternalTicketNumber = '{0}' WHERE ParkingTransID = {1}", external, other.ParkingTransID))
         Assert.Equal(other.ParkingTransID, dal.RetrieveTicketByMetaToken(other.MetaToken).ParkingTransID)
         Assert.Equal(other.ParkingTransID, dal.RetrieveTicketByFPPNumber(other.FPP_Number).ParkingTransID)
         Assert.Equal(other.ParkingTransID, dal.RetrieveTicketByExternalTicketNumber(external).ParkingTransID)
@@ -194,9 +175,9 @@ Public Class TicketsTests
 
     <Fact>
     Public Sub FindOneTicket_AFailureGivesNothing_WhileTheStatusChecksRethrow()
-        Assert.Null(dal.RetrieveTicketByExternalTicketNumber("EX1", BadConnection))
-        Assert.Null(dal.RetrieveTicketByVIPNumber("VIP1", BadConnection))
-        Assert.ThrowsAny(Of Exception)(Function() dal.IsRetrievedTicket("T1", BadConnection))
+        Assert.Null(dal.RetrieveTicketByExternalTicketNumber("EX1", DeadConnection))
+        Assert.Null(dal.RetrieveTicketByVIPNumber("VIP1", DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Function() dal.IsRetrievedTicket("T1", DeadConnection))
     End Sub
 
 #End Region
@@ -205,8 +186,8 @@ Public Class TicketsTests
 
     <Fact>
     Public Sub J5_4_RequestQueue_ListAssignAndNext()
-        Dim employee = RandomID()
-        Dim area = RandomID()
+        Dim employee = NewId()
+        Dim area = NewId()
         Dim t = SaveTicket(Sub(x)
                                x.RequestDateTime = Now.AddMinutes(-3)
                                x.AreaID = area
@@ -313,7 +294,7 @@ Public Class TicketsTests
         Assert.Equal(wc.TicketNumber, CStr(Assert.Single(dt.Rows.Cast(Of DataRow)())("TicketNumber")))
 
         Dim stacked = "K5" & Uid()
-        Sql(String.Format("INSERT INTO val.Stacking (TicketNumber, OldParkedSpace, NewParkedSpace, KeysOutEmployeeNumber, KeysOutDateTime, KeysInEmployeeNumber, KeysInDateTime) VALUES " &
+        Table(String.Format("INSERT INTO val.Stacking (TicketNumber, OldParkedSpace, NewParkedSpace, KeysOutEmployeeNumber, KeysOutDateTime, KeysInEmployeeNumber, KeysInDateTime) VALUES " &
                           "('{0}', 'A1', 'B2', '11', '2026-01-02 10:00', '12', '2026-01-02 10:30'), ('{0}', 'B2', 'C3', '13', '2026-01-02 11:00', NULL, NULL)", stacked))
         Assert.True(dal.RetrieveStackingDT(stacked, "", "", "", "", "KEYSOUT", 1, 10, "", "", count, dt))
         Assert.Equal("C3", CStr(Assert.Single(dt.Rows.Cast(Of DataRow)())("NewParkedSpace")))
@@ -339,10 +320,10 @@ Public Class TicketsTests
         Assert.Equal(hotel.ParkingTransID, Assert.Single(dal.RetrieveHotelTicketTransIDs("IN", "Y", False, 0, registration)).ParkingTransID)
         Assert.Empty(dal.RetrieveHotelTicketTransIDs("OUT", "Y", False, 0, registration))
 
-        Dim location = RandomID()
+        Dim location = NewId()
         Dim print = SaveTicket(Sub(x) x.ArrivalLocationID = location)
         Assert.Empty(dal.RetrievePrintTicketTransIDs(location))
-        Sql(String.Format("UPDATE prk.ParkingTransactions SET ToPrint = true WHERE ParkingTransID = {0}", print.ParkingTransID))
+        Table(String.Format("UPDATE prk.ParkingTransactions SET ToPrint = true WHERE ParkingTransID = {0}", print.ParkingTransID))
         Assert.Equal(print.ParkingTransID, Assert.Single(dal.RetrievePrintTicketTransIDs(location)).ParkingTransID)
 
         Dim older = SaveTicket(Sub(x) x.DeliveryDateTime = New DateTime(2026, 1, 2, 18, 0, 0))
@@ -365,14 +346,14 @@ Public Class TicketsTests
     <Fact>
     Public Sub J5_8_NewTicket_FromGuestTypeOrTicketNumber()
         Dim prefix = Letters(4)
-        Dim start = (RandomID() Mod 90000) * 100 + 1000000
+        Dim start = (NewId() Mod 90000) * 100 + 1000000
         Dim gt As New GuestType With {.GuestTypeDesc = "G5 new " & prefix, .SystemGuestTypeID = 3, .TicketPrefix = prefix,
             .TicketStart = CStr(start), .TicketEnd = CStr(start + 99), .TicketNext = CStr(start + 3)}
         Dim errorID As Integer
         Assert.True(New ParkingHandler.GuestTypesDAL().AddUpdateOrDeleteGuestType(gt, 1, "g5", errorID))
         Dim area As New Area With {.AreaDesc = "G5 area " & Uid(), .AreaCode = Uid(4), .TotalSpaces = 10}
         Assert.True(New ParkingHandler.AreasDAL().AddUpdateOrDeleteArea(area, 1, "g5"))
-        Sql("INSERT INTO syst.ConfigSystem (ConfigKey, ConfigValue) SELECT 'arrival_defaultReturnTime', '18:00' " &
+        Table("INSERT INTO syst.ConfigSystem (ConfigKey, ConfigValue) SELECT 'arrival_defaultReturnTime', '18:00' " &
             "WHERE NOT EXISTS (SELECT 1 FROM syst.ConfigSystem WHERE ConfigKey = 'arrival_defaultReturnTime')")
 
         Dim byType = dal.InitializeNewTicketByGuestType(gt.GuestTypeID, area.AreaID, "NV")
@@ -411,7 +392,7 @@ Public Class TicketsTests
         Assert.Equal("cf1", back.ParkingCustom.CustomField1)
         Dim damage = Assert.Single(back.Damages)
         Assert.Equal({2, 10, 20}, {damage.DamageTypeID, damage.Top, damage.Left})
-        Assert.Equal(11, CInt(Assert.Single(Sql("SELECT ServiceID FROM prk.TicketServices WHERE ParkingTransID = " & id).Rows.Cast(Of DataRow)())(0)))
+        Assert.Equal(11, CInt(Assert.Single(Table("SELECT ServiceID FROM prk.TicketServices WHERE ParkingTransID = " & id).Rows.Cast(Of DataRow)())(0)))
 
         back.ParkedSpace = "S2"
         back.Notes = "moved"
@@ -427,7 +408,7 @@ Public Class TicketsTests
     Public Sub SaveTicket_ANumberInUseGives0_AMissingTransactionIsNotUpdated()
         Dim t = SaveTicket()
         Assert.Equal(0L, dal.SaveNewTicket(New TicketInformation With {.TicketNumber = t.TicketNumber}))
-        Assert.False(dal.UpdateTicket(New TicketInformation With {.ParkingTransID = -RandomID(), .TicketNumber = t.TicketNumber}))
+        Assert.False(dal.UpdateTicket(New TicketInformation With {.ParkingTransID = -NewId(), .TicketNumber = t.TicketNumber}))
     End Sub
 
     <Fact>
@@ -442,7 +423,7 @@ Public Class TicketsTests
         Dim stored = dal.RetrieveTicketByTicketNumber(number)
         Assert.Equal("A7", stored.ParkedSpace)
         Assert.Equal("app", stored.ParkingCustom.CustomField0)
-        Assert.Equal(1, Sql("SELECT 1 FROM prk.TicketServices WHERE ServiceID = 31 AND ParkingTransID = " & id).Rows.Count)
+        Assert.Equal(1, Table("SELECT 1 FROM prk.TicketServices WHERE ServiceID = 31 AND ParkingTransID = " & id).Rows.Count)
 
         Dim again As New TicketInformation With {.TicketNumber = number, .ParkedSpace = "B8"}
         Assert.Equal(id, dal.InsertOrUpdateTicketFromValetApp(again, "g5"))
@@ -475,7 +456,7 @@ Public Class TicketsTests
         Assert.Equal(parked, back.ParkedDateTime)
         Assert.Equal(5, back.ParkedByEmployeeID)
         Assert.False(dal.UpdateTicketDateTimeByPTID(t.ParkingTransID, "Lunch", parked, "5", ""))
-        Assert.False(dal.UpdateTicketDateTimeByPTID(-RandomID(), "Parked", parked, "5", ""))
+        Assert.False(dal.UpdateTicketDateTimeByPTID(-NewId(), "Parked", parked, "5", ""))
 
         Dim errorID As Integer
         Assert.True(dal.DeleteTicket(t.ParkingTransID, "g5", errorID))
@@ -489,7 +470,7 @@ Public Class TicketsTests
 
     <Fact>
     Public Sub J5_11_CleanUp_PreviewThenCommit_AndRateChangePreview()
-        Dim guestType = RandomID()
+        Dim guestType = NewId()
         Dim oldOne = SaveTicket(Sub(x)
                                     x.GuestTypeID = guestType
                                     x.ArrivalDateTime = New DateTime(2001, 5, 1, 9, 0, 0)
@@ -518,7 +499,7 @@ Public Class TicketsTests
         Assert.Null(dt)
 
         Dim count As Integer = -1
-        Assert.True(dal.RetrieveCurrentlyParkedRateClean(RandomID(), count))
+        Assert.True(dal.RetrieveCurrentlyParkedRateClean(NewId(), count))
         Assert.True(count >= 1)
     End Sub
 
@@ -570,7 +551,7 @@ Public Class TicketsTests
         Dim missingRoot = dal.RetrieveTicketImagesByTransID(t.ParkingTransID, Nothing, ImageConfig(root & "-none"))
         Assert.Null(missingRoot.EntryDriverSideImageURL)
         Assert.Equal(0, missingRoot.ParkingTransID)
-        Assert.ThrowsAny(Of Exception)(Function() dal.RetrieveTicketImagesByTransID(-RandomID(), Nothing, ImageConfig(root)))
+        Assert.ThrowsAny(Of Exception)(Function() dal.RetrieveTicketImagesByTransID(-NewId(), Nothing, ImageConfig(root)))
 
         Dim employee = "E" & Uid(5)
         MakeImage(folder & "\" & employee & "_1405C.jpg")          ' entry driver front

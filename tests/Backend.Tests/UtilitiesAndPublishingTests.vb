@@ -12,10 +12,6 @@ Imports ZenlaFen.ALRIRIX.TransactionPublishingService
 ''' </summary>
 Public Class UtilitiesAndPublishingTests
 
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
     Private Shared Function NewParkingTransId() As Long
         Return BitConverter.ToInt64(Guid.NewGuid().ToByteArray(), 0) And &HFFFFFFFFFFFFL
     End Function
@@ -143,7 +139,7 @@ Public Class UtilitiesAndPublishingTests
         Dim setup As New AppDomainSetup With {
             .ApplicationBase = AppDomain.CurrentDomain.BaseDirectory,
             .ConfigurationFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
-        Dim domain = AppDomain.CreateDomain("publishing-" & Tag(), Nothing, setup)
+        Dim domain = AppDomain.CreateDomain("publishing-" & NewTag(), Nothing, setup)
         Try
             work(CType(domain.CreateInstanceAndUnwrap(GetType(Publisher).Assembly.FullName, GetType(Publisher).FullName), Publisher))
         Finally
@@ -180,7 +176,7 @@ Public Class UtilitiesAndPublishingTests
                 Assert.NotEqual(first.TransactionId, other.TransactionId)
 
                 ' A request with no parking transaction is keyed by its ticket number.
-                Dim byTicket = NewRequest(0, "T" & Tag())
+                Dim byTicket = NewRequest(0, "T" & NewTag())
                 byTicket.Transaction.ParkingTransIdSpecified = False
                 Dim ticketAnswer = client.Publish(byTicket)
                 Assert.True(ticketAnswer.IsSuccess)
@@ -251,7 +247,7 @@ Public Class UtilitiesAndPublishingTests
 
     <Fact>
     Public Sub J4_37_ImageExists_FindsAFileTheTestMade_AndNotAMissingOne()
-        Dim dir = Path.Combine(Path.GetTempPath(), "g4b-img-" & Tag())
+        Dim dir = Path.Combine(Path.GetTempPath(), "g4b-img-" & NewTag())
         Directory.CreateDirectory(dir)
         Try
             Dim img = Path.Combine(dir, "car.jpg")
@@ -303,7 +299,7 @@ Public Class UtilitiesAndPublishingTests
                 seen = $"{ctx.Request.HttpMethod} {ctx.Request.Url.AbsolutePath} {ctx.Request.ContentType} {ctx.Request.Headers("Authorization")}"
                 TestServer.Reply(ctx, 200, $"{{""Name"":""{sent.Name.ToUpper()}"",""Tickets"":{sent.Tickets + 1},""Note"":""{ctx.Request.HttpMethod}""}}")
             End Sub)
-            Dim t = Tag()
+            Dim t = NewTag()
             Dim back = UtilsHandler.CallRestJsonService(Of Valet)(server.BaseUrl & "valets/7", New Valet With {.Name = "ann " & t, .Tickets = 4}, "POST", "api", "s3cret")
             Assert.Equal("ANN " & t.ToUpper(), back.Name)
             Assert.Equal(5, back.Tickets)
@@ -362,7 +358,7 @@ Public Class UtilitiesAndPublishingTests
 
     <Fact>
     Public Sub J4_39_SendEmail_DeliversToEveryAddress_WithTheAttachment()
-        Dim t = Tag()
+        Dim t = NewTag()
         Dim attachment = Path.Combine(Path.GetTempPath(), $"report-{t}.txt")
         File.WriteAllText(attachment, "cashier totals " & t)
         Try
@@ -384,7 +380,7 @@ Public Class UtilitiesAndPublishingTests
 
     <Fact>
     Public Sub SendEmail_SwallowsEveryFailure_AndSendsNothingWithoutAServer()
-        Dim t = Tag()
+        Dim t = NewTag()
         ' No server: the message is built and dropped.
         UtilsHandler.SendEmail($"a.{t}@mail.example", "", "NoServer " & t, "valet@mail.example", "x", "", "", "", SmtpPort)
         ' A login turns SSL on, which this server does not offer.

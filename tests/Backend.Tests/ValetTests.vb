@@ -9,29 +9,6 @@ Imports ZenlaFen.ALRIRIX.ValetHandler
 Public Class ValetTests
 
 #Region "Helpers"
-    Private Shared Function U() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    ''' <summary>A fresh positive Int32 (transaction, parker and employee IDs).</summary>
-    Private Shared Function NewId() As Integer
-        Return 100000000 + (Guid.NewGuid().GetHashCode() And &H3FFFFFFF) Mod 1900000000
-    End Function
-
-    ' SQL text through SqlClient, for rows no DAL of this group writes or reads
-    Private Shared Function Sql(ByVal text As String, ParamArray values As Object()) As DataTable
-        Using conn = ConnectionHelper.GetConnection(), cmd As New SqlCommand(text, conn)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Dim dt As New DataTable()
-            Using da As New SqlDataAdapter(cmd)
-                da.Fill(dt)
-            End Using
-            Return dt
-        End Using
-    End Function
-
     Private Shared Function NewParker(ByVal tag As String) As ContractParker
         Return New ContractParker With {.ContractParkerID = -1, .VehicleID = -1, .DriverID = -1, .TicketNumber = "CP" & tag,
             .ValidThroughDate = New DateTime(2027, 1, 31), .Active = True, .GarageStatus = "OUT",
@@ -60,7 +37,7 @@ Public Class ValetTests
 #Region "J6.1-J6.2 Access time zones and their ranges"
     <Fact>
     Public Sub J6_1_AccessTimeZones_AddUpdateDelete_SeenInRetrieve()
-        Dim dal As New AccessTimeZonesDAL(), tag = U()
+        Dim dal As New AccessTimeZonesDAL(), tag = NewTag(8)
         Dim z As New AccessTimeZone With {.AccessTimeZoneName = "Night " & tag, .TimeStart = "22:00", .TimeEnd = "06:00", .TimeEndNextDay = True}
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZones(z, 1))
         Assert.True(z.AccessTimeZoneID > 0)
@@ -81,8 +58,8 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_2_AccessTimeZoneRanges_ListedByZoneInSequence_UpdatedAndDeleted()
         Dim dal As New AccessTimeZonesDAL()
-        Dim z As New AccessTimeZone With {.AccessTimeZoneName = "Week " & U(), .TimeStart = "08:00", .TimeEnd = "18:00"}
-        Dim other As New AccessTimeZone With {.AccessTimeZoneName = "Other " & U(), .TimeStart = "00:00", .TimeEnd = "23:59"}
+        Dim z As New AccessTimeZone With {.AccessTimeZoneName = "Week " & NewTag(8), .TimeStart = "08:00", .TimeEnd = "18:00"}
+        Dim other As New AccessTimeZone With {.AccessTimeZoneName = "Other " & NewTag(8), .TimeStart = "00:00", .TimeEnd = "23:59"}
         Assert.True(dal.AddUpdateOrDeleteAccessTimeZones(z, 1) And dal.AddUpdateOrDeleteAccessTimeZones(other, 1))
         Dim r2 As New AccessTimeZoneRange With {.AccessTimeZoneID = z.AccessTimeZoneID, .StartDayOfWeek = "Sat", .StartTimeOfDay = "09:00", .EndDayOfWeek = "Sun", .EndTimeOfDay = "17:00", .SequenceNumber = 2}
         Dim r1 As New AccessTimeZoneRange With {.AccessTimeZoneID = z.AccessTimeZoneID, .StartDayOfWeek = "Mon", .StartTimeOfDay = "08:00", .EndDayOfWeek = "Fri", .EndTimeOfDay = "18:00", .SequenceNumber = 1}
@@ -104,7 +81,7 @@ Public Class ValetTests
 #Region "J6.3-J6.6 Alerts"
     <Fact>
     Public Sub J6_3_Alerts_AddUpdateDelete_SeenInRetrieve()
-        Dim dal As New AlertsDAL(), moduleId = "M" & U(), name = "Alert " & U()
+        Dim dal As New AlertsDAL(), moduleId = "M" & NewTag(8), name = "Alert " & NewTag(8)
         Dim a As New Alert With {.AlertName = name, .AlertDescription = "d", .ValueToCompare = "5", .Operator = ">", .CurrentValue = 2.5D,
             .IsByEmail = True, .IsActive = True, .MinutesToNextAlert = 15, .ModuleId = moduleId, .ApplicationID = 2, .TemplateID = 3,
             .AlertTypeID = 1, .HoursToCheck = 4, .HoursOrDays = "H"}
@@ -127,10 +104,10 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_4_AlertRecipient_Link_MakesTheAlertsLogVisibleToTheRecipient_UntilUnlinked()
-        Dim dal As New AlertsDAL(), moduleId = "M" & U(), name = "Alert " & U(), text = "Sent " & U()
+        Dim dal As New AlertsDAL(), moduleId = "M" & NewTag(8), name = "Alert " & NewTag(8), text = "Sent " & NewTag(8)
         Assert.True(dal.AddOrDeleteAlert(New Alert With {.AlertName = name, .ModuleId = moduleId, .ValueToCompare = "1", .IsActive = True}, 1, "tester"))
         Dim alertId = AlertByName(moduleId, name).AlertID
-        Dim rid = CInt(Sql("INSERT INTO syst.Recipients (FullName, EmailAddress) VALUES (@p0, @p1) RETURNING RecipientId", "R " & text, "r@valet.example").Rows(0)(0))
+        Dim rid = CInt(Table("INSERT INTO syst.Recipients (FullName, EmailAddress) VALUES (@p0, @p1) RETURNING RecipientId", "R " & text, "r@valet.example").Rows(0)(0))
         Assert.True(dal.AddOrDeleteAlertLogEntry(New AlertLogEntry With {.AlertId = alertId, .RegisteredValue = "1", .SendDateTime = Now, .SendText = text}, 1))
 
         Assert.True(dal.AddOrDeleteAlertRecipient(alertId, rid, 1, "tester"))
@@ -141,7 +118,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_5_AlertLog_AddUpdateDelete_AndTheOnScreenFilter()
-        Dim dal As New AlertsDAL(), text = "Log " & U()
+        Dim dal As New AlertsDAL(), text = "Log " & NewTag(8)
         Dim e As New AlertLogEntry With {.AlertId = 1, .ByEmail = True, .IsActive = True, .RecipientList = "a@valet.example",
             .RegisteredValue = "12.5", .SendDateTime = New DateTime(2026, 5, 6, 7, 8, 0), .SendText = text}
         Assert.True(dal.AddOrDeleteAlertLogEntry(e, 1))
@@ -159,17 +136,17 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_6_AlertMonitor_ListsTheAlertsDue_AndMarksATicketAlertSentOnce()
-        Dim dal As New AlertsDAL(), moduleId = "M" & U()
-        Dim due As New Alert With {.AlertName = "Due " & U(), .ModuleId = moduleId, .ValueToCompare = "1", .IsActive = True,
+        Dim dal As New AlertsDAL(), moduleId = "M" & NewTag(8)
+        Dim due As New Alert With {.AlertName = "Due " & NewTag(8), .ModuleId = moduleId, .ValueToCompare = "1", .IsActive = True,
             .LastSendDatetime = Now.AddHours(-2), .NextSendDatetime = Now.AddHours(-1)}
-        Dim later As New Alert With {.AlertName = "Later " & U(), .ModuleId = moduleId, .ValueToCompare = "1", .IsActive = True,
+        Dim later As New Alert With {.AlertName = "Later " & NewTag(8), .ModuleId = moduleId, .ValueToCompare = "1", .IsActive = True,
             .LastSendDatetime = Now, .NextSendDatetime = Now.AddDays(1)}
         Assert.True(dal.AddOrDeleteAlert(due, 1, "tester", True) And dal.AddOrDeleteAlert(later, 1, "tester", True))
         Dim toSend = dal.RetrieveAlertsToBeSend()
         Assert.Contains(toSend, Function(a) a.AlertName = due.AlertName)
         Assert.DoesNotContain(toSend, Function(a) a.AlertName = later.AlertName)
 
-        Dim alertId = AlertByName(moduleId, due.AlertName).AlertID, ticket = "T" & U(), ptid = NewId()
+        Dim alertId = AlertByName(moduleId, due.AlertName).AlertID, ticket = "T" & NewTag(8), ptid = NewId()
         Assert.True(dal.UpdateAlertsTicketSend(ticket, ptid, alertId, 1))
         Assert.False(dal.UpdateAlertsTicketSend(ticket, ptid, alertId, 1))   ' already marked: "0"
     End Sub
@@ -178,20 +155,20 @@ Public Class ValetTests
 #Region "J6.7-J6.8 Arrival list, audio"
     <Fact>
     Public Sub J6_7_ArrivalList_ClearedThenLoaded_OnTheCallersConnection()
-        Dim dal As New ArrivalClientDAL(), res = "RS" & U()
+        Dim dal As New ArrivalClientDAL(), res = "RS" & NewTag(8)
         Using conn = ConnectionHelper.GetConnection()
             conn.Open()
             Assert.True(dal.ClearArrivalListData(conn))
             Assert.True(dal.AddArrivalListData(New ArrivalClient With {.Name = "Smith,John", .Roomnumber = "101", .Arrival = "20260510",
                 .Departure = "20260512", .ReservationNumber = res, .Rate = "GRP1", .Vip = "Y"}, conn))
             Assert.True(dal.AddArrivalListData(New ArrivalClient With {.Name = "Doe,", .Roomnumber = "102", .ReservationNumber = res & "b"}, conn))
-            Dim rows = Sql("SELECT GuestLastName, GuestFirstName, RoomNumber, RegistrationNumber, GroupCode, VIP FROM prk.ArrivalList ORDER BY ArrivalListID")
+            Dim rows = Table("SELECT GuestLastName, GuestFirstName, RoomNumber, RegistrationNumber, GroupCode, VIP FROM prk.ArrivalList ORDER BY ArrivalListID")
             Assert.Equal(2, rows.Rows.Count)
             Assert.Equal({"Smith", "John", "101", res, "GRP1", "Y"}, rows.Rows(0).ItemArray.Select(Function(x) CStr(x)).ToArray())
             Assert.Equal("Doe", rows.Rows(1)("GuestLastName"))
             Assert.True(IsDBNull(rows.Rows(1)("GuestFirstName")))   ' nothing after the comma: no @GuestFirstName
             Assert.True(dal.ClearArrivalListData(conn))
-            Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM prk.ArrivalList").Rows(0)(0)))
+            Assert.Equal(0L, CLng(Table("SELECT count(*) FROM prk.ArrivalList").Rows(0)(0)))
         End Using
         ' without a connection of the caller's, ExecuteNonQuery has none: logged and rethrown
         Assert.ThrowsAny(Of Exception)(Function() dal.ClearArrivalListData())
@@ -199,7 +176,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_8_Audio_StoredThenListedByTransaction_AndReadById()
-        Dim dal As New AudioDAL(), ptid = NewId(), clip = "UklGRi" & U()
+        Dim dal As New AudioDAL(), ptid = NewId(), clip = "UklGRi" & NewTag(8)
         Assert.True(dal.InsertAudio(New Audio With {.Audio = clip, .ParkingTransID = ptid}))
         Dim list = dal.RetrieveAudioByPTID(ptid)
         Assert.Equal(clip, list.Single().Audio)
@@ -211,7 +188,7 @@ Public Class ValetTests
 #Region "J6.9-J6.12 Contract parkers and their payments"
     <Fact>
     Public Sub J6_9_ContractParker_SavedWithVehicleDriverAndGroups_InOneTransaction_ThenLoadedAndFound()
-        Dim tag = U(), cp = AddParker(tag)
+        Dim tag = NewTag(8), cp = AddParker(tag)
         Assert.True(cp.ContractParkerID > 0 AndAlso cp.VehicleID > 0 AndAlso cp.DriverID > 0)
         Dim dal As New ContractParkerDAL()
         Dim got = dal.RetrieveContractParker(cp.ContractParkerID)
@@ -236,7 +213,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub ContractParker_DeleteUndeleteInactivate_ByIdOrTicketRange()
-        Dim dal As New ContractParkerDAL(), tag = U(), a = AddParker(tag & "a"), b = AddParker(tag & "b")
+        Dim dal As New ContractParkerDAL(), tag = NewTag(8), a = AddParker(tag & "a"), b = AddParker(tag & "b")
         Assert.True(dal.AddUpdateOrDeleteContractParker(a, Enums.Actions.Delete, "tester", 0))
         Assert.Null(SearchByLicense("L" & tag & "a", ""))
         Assert.NotNull(dal.RetrieveContractParker(a.ContractParkerID))
@@ -250,32 +227,32 @@ Public Class ValetTests
 
     <Fact>
     Public Sub ContractParker_TicketAlreadyHeld_GivesErrorId100_AndRollsBackTheVehicleAndDriver()
-        Dim tag = U(), first = AddParker(tag)
+        Dim tag = NewTag(8), first = AddParker(tag)
         Dim dup = NewParker(tag)
         dup.Vehicle.License = "X" & tag
         Dim errorId As Integer, message As String = ""
         Assert.False(New ContractParkerDAL().AddUpdateOrDeleteContractParker(dup, Enums.Actions.Insert, "tester", errorId, "", "", message))
         Assert.Equal(100, errorId)
         Assert.Equal("Registration ContractParker Falied", message)
-        Assert.Equal(0L, CLng(Sql("SELECT count(*) FROM val.Vehicles WHERE License = @p0", "X" & tag).Rows(0)(0)))
+        Assert.Equal(0L, CLng(Table("SELECT count(*) FROM val.Vehicles WHERE License = @p0", "X" & tag).Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub J6_10_ExistsContractParkers_FlagsAnotherParkerWithTheSameKey_NotTheParkerItself()
-        Dim tag = U(), cp = AddParker(tag), dal As New ContractParkerDAL(), copy As New ContractParkerPaymentsDAL()
+        Dim tag = NewTag(8), cp = AddParker(tag), dal As New ContractParkerDAL(), copy As New ContractParkerPaymentsDAL()
         Assert.False(dal.ExistsContractParkers(cp.ContractParkerID, "", "CP" & tag, 0, "", ""))
         Assert.True(dal.ExistsContractParkers(0, "", "CP" & tag, 0, "", ""))
         Assert.True(dal.ExistsContractParkers(0, "", "", 0, "L" & tag, "NV"))
         Assert.False(dal.ExistsContractParkers(0, "", "", 0, "L" & tag, "CA"))
         Assert.True(dal.ExistsContractParkers(0, "", "", CInt(cp.VehicleID), "", ""))
-        Assert.False(dal.ExistsContractParkers(0, "", "CP" & U(), 0, "", ""))
+        Assert.False(dal.ExistsContractParkers(0, "", "CP" & NewTag(8), 0, "", ""))
         Assert.True(copy.ExistsContractParkers(0, "", "CP" & tag, 0, "", ""))
         Assert.False(copy.ExistsContractParkers(cp.ContractParkerID, "", "CP" & tag, 0, "", ""))
     End Sub
 
     <Fact>
     Public Sub J6_11_ContractParkerGarageStatus_SetThenReset()
-        Dim cp = AddParker(U()), dal As New ContractParkerDAL()
+        Dim cp = AddParker(NewTag(8)), dal As New ContractParkerDAL()
         Assert.True(dal.UpdateContractParkerGarageStatus(cp.ContractParkerID, "IN"))
         Assert.Equal("IN", dal.RetrieveContractParker(cp.ContractParkerID).GarageStatus)
         Assert.True(dal.ResetContractParkerGarageStatus(cp.ContractParkerID))
@@ -285,7 +262,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_12_ContractParkerPayments_AddMovesValidThrough_UpdateDelete()
-        Dim cp = AddParker(U()), dal As New ContractParkerPaymentsDAL(), errorId As Integer
+        Dim cp = AddParker(NewTag(8)), dal As New ContractParkerPaymentsDAL(), errorId As Integer
         Dim p As New ContractParkerPayments With {.ContractParkerID = cp.ContractParkerID, .PaidDateTime = New DateTime(2026, 6, 1, 9, 30, 0),
             .NewValidThroughDate = New DateTime(2027, 6, 30), .SubTotal = 100.5D, .Taxes = 8.04D, .Comments = "June"}
         Assert.True(dal.AddUpdateOrDeleteContractParkerPayments(p, Enums.Actions.Add, "tester", errorId))
@@ -310,13 +287,13 @@ Public Class ValetTests
 #Region "J6.13-J6.15, J6.17, J6.19 Garage entry/exit, gate vends, photos"
     Private Shared Function SeedEmployee(ByVal tag As String) As Integer
         Dim id = NewId()
-        Sql("INSERT INTO prk.Employees (EmployeeID, FirstName, LastName, EmployeeNumber) VALUES (@p0, @p1, 'Valet', @p2)", id, "Ann" & tag, "E" & tag)
+        Table("INSERT INTO prk.Employees (EmployeeID, FirstName, LastName, EmployeeNumber) VALUES (@p0, @p1, 'Valet', @p2)", id, "Ann" & tag, "E" & tag)
         Return id
     End Function
 
     <Fact>
     Public Sub J6_13_StaffGarageEntryExit_Recorded_Listed_AndInsideTracked_InBothCopies()
-        Dim tag = U(), emp = SeedEmployee(tag), ptid = NewId(), dal As New GarageEntryExitDAL(), copy As New GateVendDAL()
+        Dim tag = NewTag(8), emp = SeedEmployee(tag), ptid = NewId(), dal As New GarageEntryExitDAL(), copy As New GateVendDAL()
         Assert.False(dal.IsEmployeeInGarage(emp))
         Assert.True(dal.AddGarageEntryExit(New GarageEntryExit With {.EmployeeID = emp, .Direction = "IN", .AreaID = 2, .ParkingTransID = ptid}))
         Assert.True(dal.IsEmployeeInGarage(emp) And copy.IsEmployeeInGarage(emp))
@@ -338,7 +315,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub Paging_CountComesOnlyWithPageOne_LaterPagesKeepTheCallersCount_AndSortFieldsApply()
-        Dim tag = U(), emp = SeedEmployee(tag), dal As New GarageEntryExitDAL()
+        Dim tag = NewTag(8), emp = SeedEmployee(tag), dal As New GarageEntryExitDAL()
         For Each d In {"IN", "OUT", "IN"}
             Assert.True(dal.AddGarageEntryExit(New GarageEntryExit With {.EmployeeID = emp, .Direction = d}))
         Next
@@ -356,8 +333,8 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_14_GateVends_Recorded_LastOneOfAParkerRead_AndVendTypesListed()
-        Dim dal As New GateVendDAL(), cpid = NewId(), typeDesc = "Type " & U()
-        Dim typeId = CInt(Sql("INSERT INTO prk.GateVendTypes (GateVendTypeDesc) VALUES (@p0) RETURNING GateVendTypeID", typeDesc).Rows(0)(0))
+        Dim dal As New GateVendDAL(), cpid = NewId(), typeDesc = "Type " & NewTag(8)
+        Dim typeId = CInt(Table("INSERT INTO prk.GateVendTypes (GateVendTypeDesc) VALUES (@p0) RETURNING GateVendTypeID", typeDesc).Rows(0)(0))
         Assert.Contains(dal.RetrieveGateVendTypes(), Function(t) t.GateVendTypeID = typeId AndAlso t.GateVendTypeDesc = typeDesc)
         Assert.True(dal.AddGateVend(New GateVend With {.EmployeeID = 5, .DeviceID = 9, .ReasonID = 1, .TypeID = typeId, .ContractParkerID = cpid, .IsGateOpen = True, .CustomerName = "First"}))
         Assert.True(dal.AddGateVend(New GateVend With {.EmployeeID = 5, .ReasonID = 2, .TypeID = typeId, .ContractParkerID = cpid, .CustomerName = "Second", .Credentials = "card"}))
@@ -380,9 +357,9 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_17_ParcsGarageEntryExit_Recorded_AndListedByPropertyDirectionAndDay()
-        Dim dal As New ParcsGarageEntryExitDAL(), prop = "Prop " & U()
-        Assert.True(dal.AddParcsGarageEntryExit(New ParcsGarageEntryExit With {.TicketNumber = "T" & U(), .Direction = "IN", .MovementDatetime = New DateTime(2026, 5, 5, 10, 0, 0), .PropertyDesc = prop}))
-        Assert.True(dal.AddParcsGarageEntryExit(New ParcsGarageEntryExit With {.TicketNumber = "T" & U(), .Direction = "OUT", .MovementDatetime = New DateTime(2026, 5, 6, 10, 0, 0), .PropertyDesc = prop}))
+        Dim dal As New ParcsGarageEntryExitDAL(), prop = "Prop " & NewTag(8)
+        Assert.True(dal.AddParcsGarageEntryExit(New ParcsGarageEntryExit With {.TicketNumber = "T" & NewTag(8), .Direction = "IN", .MovementDatetime = New DateTime(2026, 5, 5, 10, 0, 0), .PropertyDesc = prop}))
+        Assert.True(dal.AddParcsGarageEntryExit(New ParcsGarageEntryExit With {.TicketNumber = "T" & NewTag(8), .Direction = "OUT", .MovementDatetime = New DateTime(2026, 5, 6, 10, 0, 0), .PropertyDesc = prop}))
         Dim rc As Integer, dt As DataTable = Nothing
         Assert.True(dal.RetrieveParcsGarageEntryExit("", prop, "2026-05-05", "2026-05-05", 1, 10, "", "", rc, dt))
         Assert.Equal(1, rc)
@@ -393,7 +370,7 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_19_GarageEntryExitRows_OfOneParkingTransaction()
-        Dim emp = SeedEmployee(U()), ptid = NewId(), gee As New GarageEntryExitDAL()
+        Dim emp = SeedEmployee(NewTag(8)), ptid = NewId(), gee As New GarageEntryExitDAL()
         Assert.True(gee.AddGarageEntryExit(New GarageEntryExit With {.EmployeeID = emp, .Direction = "IN", .ParkingTransID = ptid}))
         Assert.True(gee.AddGarageEntryExit(New GarageEntryExit With {.EmployeeID = emp, .Direction = "OUT", .ParkingTransID = ptid}))
         Assert.True(gee.AddGarageEntryExit(New GarageEntryExit With {.EmployeeID = emp, .Direction = "IN", .ParkingTransID = NewId()}))
@@ -407,8 +384,8 @@ Public Class ValetTests
 #Region "J6.16 Incident reports"
     <Fact>
     Public Sub J6_16_IncidentReport_SavedWithImages_Committed_LoadedAndFound_ThenDeleted()
-        Dim dal As New IncidentReportDAL(), tag = U(), ptid = NewId(), ticket = "T" & tag, errorId As Integer
-        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber, License) VALUES (@p0, @p1, @p2)", ptid, ticket, "PL" & tag)
+        Dim dal As New IncidentReportDAL(), tag = NewTag(8), ptid = NewId(), ticket = "T" & tag, errorId As Integer
+        Table("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber, License) VALUES (@p0, @p1, @p2)", ptid, ticket, "PL" & tag)
         Dim images As New DataTable()
         images.Columns.Add("ImageName", GetType(String))
         images.Columns.Add("ImagePath", GetType(String))
@@ -445,7 +422,7 @@ Public Class ValetTests
 #Region "J6.18, J6.20-J6.22 Receipts, movements, field log, pagers"
     <Fact>
     Public Sub J6_18_ParkingEmailReceipt_StoredThenRead()
-        Dim dal As New ParkingEmailReceiptsDAL(), ptid = NewId(), body = "<p>Receipt " & U() & "</p>"
+        Dim dal As New ParkingEmailReceiptsDAL(), ptid = NewId(), body = "<p>Receipt " & NewTag(8) & "</p>"
         Assert.True(dal.AddParkingEMailReceipt(ptid, body))
         Assert.Equal(body, dal.RetrievParkingEmailReceiptByParkingTransID(ptid))
         Assert.Equal("", dal.RetrievParkingEmailReceiptByParkingTransID(NewId()))
@@ -453,20 +430,20 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_20_CarMovements_AddedThenListedByTicketAndByTransaction()
-        Dim dal As New ParkingMovementDAL(), ptid = NewId(), ticket = "T" & U()
-        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber) VALUES (@p0, @p1)", ptid, ticket)
+        Dim dal As New ParkingMovementDAL(), ptid = NewId(), ticket = "T" & NewTag(8)
+        Table("INSERT INTO prk.ParkingTransactions (ParkingTransID, TicketNumber) VALUES (@p0, @p1)", ptid, ticket)
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "A12", .ParkedBy_EmployeeID = 7, .AreaID = 3, .Reason = "VIP row"}, "tester"))
         Assert.True(dal.AddParkingMovement(New ParkingMovement With {.ParkingTransID = ptid, .ParkedSpace = "B01", .AreaID = 4, .Reason = "Re-park"}, "tester"))
         Assert.Equal({"A12", "B01"}, dal.RetrievParkingMovementsByTicketNumber(ticket).Select(Function(m) m.ParkedSpace).ToArray())
         Assert.Equal(7, dal.RetrievParkingMovementsByParkingTransID(ptid)(0).ParkedBy_EmployeeID)
-        Assert.Empty(dal.RetrievParkingMovementsByTicketNumber("T" & U()))
+        Assert.Empty(dal.RetrievParkingMovementsByTicketNumber("T" & NewTag(8)))
     End Sub
 
     <Fact>
     Public Sub J6_21_ParkingFieldChangeLog_Added()
         Dim ptid = NewId()
         Assert.True(New ParkingMovementDAL().AddParkingLog(New ParkingLog With {.ParkingTransID = ptid, .FieldChanged = "AreaID", .OldValue = 1, .NewValue = 2, .Reason = "moved"}, "tester"))
-        Dim row = Sql("SELECT FieldChanged, OldValue, NewValue, Reason, UserName FROM val.ParkingLog WHERE ParkingTransID = @p0", CLng(ptid)).Rows.Cast(Of DataRow).Single()
+        Dim row = Table("SELECT FieldChanged, OldValue, NewValue, Reason, UserName FROM val.ParkingLog WHERE ParkingTransID = @p0", CLng(ptid)).Rows.Cast(Of DataRow).Single()
         Assert.Equal({"AreaID", "1", "2", "moved", "tester"}, row.ItemArray.Select(Function(x) CStr(x)).ToArray())
     End Sub
 
@@ -492,9 +469,9 @@ Public Class ValetTests
 #Region "J6.23 Player-card usage with its alert e-mail"
     <Fact>
     Public Sub J6_23_PlayerCardUsage_AlertMailedToTheRecipients_OnceTheUsagesReachTheThreshold()
-        Dim tag = U(), card = "PC" & tag, address = "pit-" & tag & "@valet.example", subject = "Card watch " & tag
-        Dim rid = CInt(Sql("INSERT INTO syst.Recipients (FullName, EmailAddress) VALUES (@p0, @p1) RETURNING RecipientId", "Pit " & tag, address.ToUpper()).Rows(0)(0))
-        Dim tid = CInt(Sql("INSERT INTO syst.AlertTemplates (TemplateEmail, EmailSubject) VALUES (@p0, @p1) RETURNING TemplateID", "Usages:" & vbCrLf & "#USAGES_INFO#", subject).Rows(0)(0))
+        Dim tag = NewTag(8), card = "PC" & tag, address = "pit-" & tag & "@valet.example", subject = "Card watch " & tag
+        Dim rid = CInt(Table("INSERT INTO syst.Recipients (FullName, EmailAddress) VALUES (@p0, @p1) RETURNING RecipientId", "Pit " & tag, address.ToUpper()).Rows(0)(0))
+        Dim tid = CInt(Table("INSERT INTO syst.AlertTemplates (TemplateEmail, EmailSubject) VALUES (@p0, @p1) RETURNING TemplateID", "Usages:" & vbCrLf & "#USAGES_INFO#", subject).Rows(0)(0))
         Dim alerts As New AlertsDAL(), name = "Card alert " & tag
         Assert.True(alerts.AddOrDeleteAlert(New Alert With {.AlertName = name, .ModuleId = "PlayerCardUsage", .IsActive = True, .IsByEmail = True,
             .ValueToCompare = "2", .HoursToCheck = 24, .HoursOrDays = "H", .TemplateID = tid}, 1, "tester"))
@@ -527,18 +504,18 @@ Public Class ValetTests
 #Region "J6.24-J6.26 Reservation types and reservations"
     <Fact>
     Public Sub J6_24_ReservationType_FoundByIdPrefixAndServiceVendor()
-        Dim prefix = "P" & U().Substring(0, 6), vendor = NewId(), dal As New ReservationTypeDAL()
-        Dim id = CLng(Sql("INSERT INTO res.ReservationTypes (ReservationTypeDesc, ReservationPrefix, ServiceVendorID) VALUES ('Airport', @p0, @p1) RETURNING ReservationTypeID", prefix, vendor).Rows(0)(0))
+        Dim prefix = "P" & NewTag(8).Substring(0, 6), vendor = NewId(), dal As New ReservationTypeDAL()
+        Dim id = CLng(Table("INSERT INTO res.ReservationTypes (ReservationTypeDesc, ReservationPrefix, ServiceVendorID) VALUES ('Airport', @p0, @p1) RETURNING ReservationTypeID", prefix, vendor).Rows(0)(0))
         Assert.Equal(prefix, dal.RetrieveReservationTypeByTypeID(id).ReservationPrefix)
         Assert.Equal(id, dal.RetrieveReservationTypeByPrefix(" " & prefix & " ").ReservationTypeID)
         Assert.Equal(id, dal.RetrieveReservationTypeByServiceVendorID(vendor).ReservationTypeID)
-        Assert.Null(dal.RetrieveReservationTypeByPrefix("Q" & U()))
+        Assert.Null(dal.RetrieveReservationTypeByPrefix("Q" & NewTag(8)))
         Assert.Null(dal.RetrieveReservationTypeByPrefix(Nothing))   ' Nothing.Trim throws: logged, Nothing
     End Sub
 
     <Fact>
     Public Sub J6_25_Reservations_CentralAndLocalSaves_LookedUpByIdNumberBarcodeMasterAndLot()
-        Dim dal As New ReservationsDAL(), tag = U(), errorId As Integer, localError As String = ""
+        Dim dal As New ReservationsDAL(), tag = NewTag(8), errorId As Integer, localError As String = ""
         Dim r As New Reservation With {.ReservationNumber = "R" & tag, .ReservationDate = New DateTime(2026, 8, 1), .ReturnDate = New DateTime(2026, 8, 5),
             .CustomerFirstName = "Ada", .CustomerLastName = "King" & tag, .License = "K" & tag.Substring(0, 6), .IsPrePaid = True, .PrePaidAmount = 42.5D,
             .LotID = "LOT" & tag, .BarCode = "B" & tag, .CompanyName = "Acme"}
@@ -566,7 +543,7 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_26_ReservationSync_MarksTheReservation()
         Dim dal As New ReservationsDAL(), errorId As Integer
-        Dim r As New Reservation With {.ReservationNumber = "S" & U(), .CustomerLastName = "Sync"}
+        Dim r As New Reservation With {.ReservationNumber = "S" & NewTag(8), .CustomerLastName = "Sync"}
         Assert.True(dal.AddUpdateOrDeleteReservation(r, Enums.Actions.Create, "tester", errorId))
         Assert.False(dal.RetrieveReservations(r.ReservationID).Single().IsSynced)
         Assert.True(dal.UpdateReservationsWithSync(r.ReservationID, errorId))
@@ -578,8 +555,8 @@ Public Class ValetTests
     <Fact>
     Public Sub J6_27_RetrievalAndDeliveryAverages_OverTheLastRecords_OverallAndByLocation()
         ' two transactions later than any other, so that they are the last two
-        Dim b = CDate(Sql("SELECT COALESCE(max(RequestDateTime), localtimestamp) + interval '10 years' FROM prk.ParkingTransactions").Rows(0)(0)), loc = NewId()
-        Sql("INSERT INTO prk.ParkingTransactions (ParkingTransID, RequestLocationID, RequestDateTime, RetrievalDateTime, DeliveryDateTime) VALUES " &
+        Dim b = CDate(Table("SELECT COALESCE(max(RequestDateTime), localtimestamp) + interval '10 years' FROM prk.ParkingTransactions").Rows(0)(0)), loc = NewId()
+        Table("INSERT INTO prk.ParkingTransactions (ParkingTransID, RequestLocationID, RequestDateTime, RetrievalDateTime, DeliveryDateTime) VALUES " &
             "(@p0, @p2, @p3, @p4, @p5), (@p1, @p2, @p6, @p7, @p8)", CLng(NewId()), CLng(NewId()), loc,
             b, b.AddMinutes(6), b.AddMinutes(8), b.AddSeconds(1), b.AddSeconds(1).AddMinutes(10), b.AddSeconds(1).AddMinutes(13))
         Dim overall = New RetrievalsDAL().RetrievalDeliveryAverageTime(2, False).Single()
@@ -594,14 +571,14 @@ Public Class ValetTests
 
     <Fact>
     Public Sub J6_28_ServiceLocations_Listed()
-        Dim desc = "Front door " & U()
-        Sql("INSERT INTO val.ServiceLocations (ServiceLocationDesc) VALUES (@p0)", desc)
+        Dim desc = "Front door " & NewTag(8)
+        Table("INSERT INTO val.ServiceLocations (ServiceLocationDesc) VALUES (@p0)", desc)
         Assert.Contains(New ServiceLocationDAL().RetrieveServiceLocation(), Function(s) s.ServiceLocationDesc = desc AndAlso s.ServiceLocationID > 0)
     End Sub
 
     <Fact>
     Public Sub J6_29_SharedAccounts_AddUpdateDelete_SeenInRetrieve()
-        Dim dal As New SharedAccountDAL(), tag = U()
+        Dim dal As New SharedAccountDAL(), tag = NewTag(8)
         Dim a As New SharedAccount With {.SharedAccountDesc = "Fleet " & tag, .FirstName = "Fay", .LastName = "Fleet", .City = "Reno", .StateAbbrev = "NV",
             .Email = "fleet@valet.example", .MaximumConcurrentVehiclesOnProperty = 3}
         Assert.True(dal.AddUpdateOrDeleteSharedAccount(a, 1, "tester"))
@@ -624,11 +601,10 @@ Public Class ValetTests
 #Region "Error paths"
     <Fact>
     Public Sub AFailedCall_GivesNothingWhereTheCodeSwallows_AndThrowsWhereItRethrows()
-        Const unreachable As String = "Data Source=127.0.0.1,1;Initial Catalog=ALRIRIX;User ID=x;Password=x;Connect Timeout=2"
-        Assert.Null(New ContractParkerDAL().RetrieveContractParker(1, ConnectionString:=unreachable))
-        Assert.Null(New GateVendDAL().RetrieveGateVendTypes(unreachable))
-        Assert.False(New ContractParkerDAL().AddUpdateOrDeleteContractParker(NewParker(U()), Enums.Actions.Insert, "tester", 0, ConnectionString:=unreachable))
-        Assert.ThrowsAny(Of Exception)(Function() New AccessTimeZonesDAL().RetreiveAccessTimeZones(-1, unreachable))
+        Assert.Null(New ContractParkerDAL().RetrieveContractParker(1, ConnectionString:=DeadConnection))
+        Assert.Null(New GateVendDAL().RetrieveGateVendTypes(DeadConnection))
+        Assert.False(New ContractParkerDAL().AddUpdateOrDeleteContractParker(NewParker(NewTag(8)), Enums.Actions.Insert, "tester", 0, ConnectionString:=DeadConnection))
+        Assert.ThrowsAny(Of Exception)(Function() New AccessTimeZonesDAL().RetreiveAccessTimeZones(-1, DeadConnection))
     End Sub
 #End Region
 
