@@ -15,8 +15,11 @@ Public Class ConnectionHelper
 
     ''' <summary>A new, closed connection; the default one when ConnectionString is empty.</summary>
     Public Shared Function GetConnection(Optional ByVal ConnectionString As String = "") As SqlConnection
-        If String.IsNullOrEmpty(ConnectionString) Then ConnectionString = DefaultConnectionString
-        Return New SqlConnection(ConnectionString)
+        Return New SqlConnection(OrDefault(ConnectionString))
+    End Function
+
+    Private Shared Function OrDefault(ByVal ConnectionString As String) As String
+        Return If(String.IsNullOrEmpty(ConnectionString), DefaultConnectionString, ConnectionString)
     End Function
 
     ''' <summary>
@@ -26,8 +29,8 @@ Public Class ConnectionHelper
     ''' LeaveOpen is set; an open one (a caller's, perhaps in a transaction) stays open.
     ''' </summary>
     Public Shared Function GetDataSetFromCommand(ByVal cmd As SqlCommand, Optional ByVal ConnectionString As String = "", Optional ByVal LeaveOpen As Boolean = False) As DataSet
-        If cmd.Connection Is Nothing Then cmd.Connection = GetConnection(ConnectionString)
-        If String.IsNullOrEmpty(cmd.Connection.ConnectionString) Then cmd.Connection.ConnectionString = If(String.IsNullOrEmpty(ConnectionString), DefaultConnectionString, ConnectionString)
+        If cmd.Connection Is Nothing Then cmd.Connection = New SqlConnection()
+        If String.IsNullOrEmpty(cmd.Connection.ConnectionString) Then cmd.Connection.ConnectionString = OrDefault(ConnectionString)
         Dim opened As Boolean = False
         If cmd.Connection.State <> ConnectionState.Open Then
             cmd.Connection.Open()
