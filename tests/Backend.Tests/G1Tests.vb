@@ -566,7 +566,8 @@ Public Class G1Tests
     Public Sub J1_27_NBCEndOfDay_ExportPeriodAndTickets_AndTheSendControl()
         Dim dal As New ReportsDAL()
         Dim location = "Lot " & NewTag()
-        Dim locationID = CInt(Scalar("INSERT INTO syst.Locations (LocationDesc) VALUES (@p0) RETURNING LocationID", location))
+        ' An ID of its own, so that no other test's ticket delivered at a location that shares it counts here.
+        Dim locationID = CInt(Scalar("INSERT INTO syst.Locations (LocationID, LocationDesc) VALUES (@p0, @p1) RETURNING LocationID", NewId(), location))
         Dim id = CLng(Scalar("INSERT INTO prk.ParkingTransactions (TicketNumber, DeliveryLocationID, ArrivalDateTime, DeliveryDateTime, TotalFee) VALUES ('NBC1', @p0, localtimestamp - interval '2 hours', date_trunc('second', localtimestamp) - interval '1 minute', 12.50) RETURNING ParkingTransID", locationID))
         Dim startAt = "", endAt = ""
         Dim ds = dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 1, location)
