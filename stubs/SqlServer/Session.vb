@@ -195,16 +195,23 @@ Public Class Session
         End Select
         Dim more = If(last, 0US, TdsWriter.DoneMore)
         If res Is Nothing Then outp.Done(&HFE, TdsWriter.DoneError Or more) : Return
-        For Each rs In res : WriteResult(rs, &HFF) : Next
+        ' A result set whose columns all name output parameters carries output values only: SQL Server
+        ' returns those as parameters, so it is not sent.
+        Dim outs As New HashSet(Of String)(ps.Where(Function(p) (p.Status And 1) <> 0).Select(Function(p) p.Name.TrimStart("@"c)), StringComparer.OrdinalIgnoreCase)
+        For Each rs In res
+            If rs.Count >= 0 OrElse rs.Names.Count = 0 OrElse Not rs.Names.All(AddressOf outs.Contains) Then WriteResult(rs, &HFF)
+        Next
         outp.ReturnStatus(0)
-        ' An output parameter takes the same-named column of the last row of the first result set.
-        Dim first = res.FirstOrDefault(Function(x) x.Count < 0)
+        ' An output parameter takes the same-named column of the last row of the first result set that
+        ' has that column and a row.
         For i = 0 To ps.Count - 1
             If (ps(i).Status And 1) = 0 Then Continue For
             Dim pname = ps(i).Name.TrimStart("@"c)
             Dim v As Object = DBNull.Value
-            Dim col = If(first Is Nothing, -1, first.Names.FindIndex(Function(n) String.Equals(n, pname, StringComparison.OrdinalIgnoreCase)))
-            If col >= 0 AndAlso first.Rows.Count > 0 Then v = first.Rows(first.Rows.Count - 1)(col)
+            For Each rs In res.Where(Function(x) x.Count < 0 AndAlso x.Rows.Count > 0)
+                Dim col = rs.Names.FindIndex(Function(n) String.Equals(n, pname, StringComparison.OrdinalIgnoreCase))
+                If col >= 0 Then v = rs.Rows(rs.Rows.Count - 1)(col) : Exit For
+            Next
             outp.ReturnValue(i, ps(i).Name, ps(i).Type.ForOutput(), v)
         Next
         outp.Done(&HFE, more)

@@ -573,9 +573,9 @@ Public Class G1Tests
         Dim ds = dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 1, location)
         Dim exitAt = CDate(Scalar("SELECT DeliveryDateTime FROM prk.ParkingTransactions WHERE ParkingTransID = @p0", id))
         Assert.True(CDate(startAt) <= exitAt AndAlso exitAt < CDate(endAt))
-        Dim row = Assert.Single(ds.Tables(1).Rows.Cast(Of DataRow)())
+        Dim row = Assert.Single(ds.Tables(0).Rows.Cast(Of DataRow)())
         Assert.Equal(Tuple.Create(id, 12.5D), Tuple.Create(CLng(row("ParkingTransID")), CDec(row("Amount"))))
-        Dim summary = Assert.Single(dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 2, location).Tables(1).Rows.Cast(Of DataRow)())
+        Dim summary = Assert.Single(dal.RetrieveNBCFilesEOD(Nothing, startAt, endAt, 2, location).Tables(0).Rows.Cast(Of DataRow)())
         Assert.Equal(1, CInt(summary("Transactions")))
 
         ' A file that failed is listed for resending until it is recorded as sent.

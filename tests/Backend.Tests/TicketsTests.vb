@@ -243,7 +243,7 @@ Public Class TicketsTests
         Dim count As Integer = -7
         Dim none = dal.RetrieveAllTimeOrCurrentlyParkedVehicles("", "", "", "", "NoSuchMake" & Uid(), "", -1, -1, "", "", "CURRENTLY", "", "", 1, 10, "", "", count)
         Assert.Empty(none)
-        Assert.Equal(-7, count)
+        Assert.Equal(0, count)
 
         Dim make = "HM" & Uid()
         SaveTicket(Sub(x)

@@ -233,22 +233,24 @@ BEGIN
 EXCEPTION WHEN OTHERS THEN RETURN QUERY SELECT * FROM prk.g1_err('AddUpdateOrDeleteEmployee_Types', SQLSTATE, SQLERRM);
 END $$;
 
--- J1.7-J1.9 Employees. Text filters match from the start of the value, without case. The rows
--- carry pRecordCount, the number of rows found, for the output parameter.
+-- J1.7-J1.9 Employees. Text filters match from the start of the value, without case. Then the
+-- number of rows found as pRecordCount, for the output parameter.
 CREATE OR REPLACE FUNCTION prk.RetrieveEmployees(EmployeeID int DEFAULT NULL, FirstName text DEFAULT NULL,
   LastName text DEFAULT NULL, EmployeeNumber text DEFAULT NULL, EmployeeTypeID int DEFAULT NULL, ShiftID int DEFAULT NULL,
   Title text DEFAULT NULL, PrimaryPhone text DEFAULT NULL, Deleted boolean DEFAULT NULL, Available boolean DEFAULT NULL,
   PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
-DECLARE c refcursor;
+DECLARE c refcursor; n refcursor; ids int[];
 BEGIN
-  OPEN c FOR SELECT e.*, count(*) OVER ()::int AS "pRecordCount" FROM prk.Employees e
+  SELECT coalesce(array_agg(e.EmployeeID), '{}') INTO ids FROM prk.Employees e
     WHERE ($1 IS NULL OR e.EmployeeID = $1) AND ($2 IS NULL OR e.FirstName ILIKE $2 || '%')
       AND ($3 IS NULL OR e.LastName ILIKE $3 || '%') AND ($4 IS NULL OR e.EmployeeNumber = $4)
       AND ($5 IS NULL OR e.EmployeeTypeID = $5) AND ($6 IS NULL OR e.ShiftID = $6) AND ($7 IS NULL OR e.Title ILIKE $7 || '%')
       AND ($8 IS NULL OR e.PrimaryPhone ILIKE $8 || '%') AND ($9 IS NULL OR e.Delete = $9)
-      AND ($10 IS NULL OR e.IsAvailable = $10) AND ($11 IS NULL OR e.PropertyID = $11)
-    ORDER BY e.LastName, e.FirstName, e.EmployeeID;
+      AND ($10 IS NULL OR e.IsAvailable = $10) AND ($11 IS NULL OR e.PropertyID = $11);
+  OPEN c FOR SELECT e.* FROM prk.Employees e WHERE e.EmployeeID = ANY(ids) ORDER BY e.LastName, e.FirstName, e.EmployeeID;
   RETURN NEXT c;
+  OPEN n FOR SELECT cardinality(ids) AS "pRecordCount";
+  RETURN NEXT n;
 END $$;
 
 CREATE OR REPLACE FUNCTION prk.RetrieveEmployeesByEmployeeType(EmployeeTypeID int DEFAULT NULL, PropertyID int DEFAULT NULL)

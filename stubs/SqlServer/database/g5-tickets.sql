@@ -133,17 +133,20 @@ BEGIN
   RETURN r || ', ' || fallback;
 END $$;
 
--- Opens one page of "SELECT ... FROM src WHERE cond" with the total count as pRecordCount (NULL
--- when no count is asked for). Page numbers start at 1; no page size returns every row.
+-- Opens one page of "SELECT ... FROM src WHERE cond", then, when the count is asked for, the total
+-- as pRecordCount (for the output parameter). Page numbers start at 1; no page size returns every row.
 CREATE OR REPLACE FUNCTION val.g5Page(src text, cond text, intPageNo int, intPageSize int, blnGetRecordCount boolean,
-  orderBy text) RETURNS refcursor LANGUAGE plpgsql AS $$
-DECLARE c refcursor;
+  orderBy text) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE c refcursor; n refcursor;
 BEGIN
-  OPEN c FOR EXECUTE format('SELECT q.*, %s AS pRecordCount FROM %s q WHERE %s ORDER BY %s%s',
-    CASE WHEN coalesce(blnGetRecordCount, false) THEN 'count(*) OVER ()::int' ELSE 'NULL::int' END, src, cond, orderBy,
+  OPEN c FOR EXECUTE format('SELECT q.* FROM %s q WHERE %s ORDER BY %s%s', src, cond, orderBy,
     CASE WHEN intPageSize IS NULL OR intPageSize <= 0 THEN ''
          ELSE format(' LIMIT %s OFFSET %s', intPageSize, (greatest(coalesce(intPageNo, 1), 1) - 1) * intPageSize) END);
-  RETURN c;
+  RETURN NEXT c;
+  IF coalesce(blnGetRecordCount, false) THEN
+    OPEN n FOR EXECUTE format('SELECT count(*)::int AS pRecordCount FROM %s q WHERE %s', src, cond);
+    RETURN NEXT n;
+  END IF;
 END $$;
 
 -- " AND col ILIKE '%v%'" (contains) or " AND col = 'v'" (exact) when v is given, else ''.
@@ -327,7 +330,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveAllTimeOrCurrentlyParkedVehicles(Mode tex
   PropertyID int DEFAULT NULL, SearchBy text DEFAULT NULL, PhoneNumber text DEFAULT NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
+  RETURN QUERY SELECT * FROM val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
     ColorDesc, ParkedAreaID, GuestTypeID, LastName, FirstName, SpaceNumber, VIPNumber, ExternalTicket, AllTimeOrCurrently,
     BeginDate, EndDate, ArrivalOrRequest, bIncludeRequestedVehicles, PropertyID, PhoneNumber),
     intPageNo, intPageSize, blnGetRecordCount, val.g5OrderBy(strSort, strSortOrder, 'ArrivalDateTime DESC, ParkingTransID DESC'));
@@ -346,7 +349,7 @@ RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE f text := lower(regexp_replace(trim(coalesce(Field, '')), '^.*\.', ''));
 BEGIN
   IF f <> '' AND f !~ '^[a-z_][a-z0-9_]*$' THEN RAISE EXCEPTION 'Invalid filter field %', Field; END IF;
-  RETURN NEXT val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
+  RETURN QUERY SELECT * FROM val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
     ColorDesc, ParkedAreaID, GuestTypeID, LastName, FirstName, SpaceNumber, VIPNumber, NULL, AllTimeOrCurrently,
     BeginDate, EndDate, ArrivalOrRequest, bIncludeRequestedVehicles, PropertyID, NULL)
     || CASE WHEN f = '' OR coalesce(FilterContains, '') = '' THEN '' ELSE val.g5Like(quote_ident(f) || '::text', FilterContains) END,
@@ -368,7 +371,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveHotelVehicles(TicketNumber text DEFAULT N
   blnGetRecordCount boolean DEFAULT NULL, strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL,
   pRecordCount int DEFAULT NULL, PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
+  RETURN QUERY SELECT * FROM val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
     ColorDesc, ParkedAreaID, GuestTypeID, LastName, FirstName, SpaceNumber, VIPNumber, NULL, 'CURRENTLY', NULL, NULL, NULL, true,
     PropertyID, NULL) || ' AND SystemGuestTypeID IN (1, 2)' || val.g5Eq('HotelRegistrationNumber', HotelRegistrationNumber)
     || val.g5Eq('HotelGroupCode', HotelGroupCode)
@@ -384,7 +387,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveWillCallVehicles(TicketNumber text DEFAUL
   strSortOrder text DEFAULT NULL, bIncludeRequestedVehicles boolean DEFAULT NULL, pRecordCount int DEFAULT NULL,
   PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
+  RETURN QUERY SELECT * FROM val.g5Page('val.vG5Tickets', val.g5ParkedFilter(TicketNumber, HotelRoomNumber, License, ModelDesc, MakeDesc,
     ColorDesc, NULL, NULL, NULL, NULL, SpaceNumber, VIPNumber, NULL, 'CURRENTLY', NULL, NULL, NULL, bIncludeRequestedVehicles,
     PropertyID, NULL) || ' AND coalesce(WillCallName, '''') <> ''''' || val.g5Like('WillCallName', WillCallName),
     intPageNo, intPageSize, blnGetRecordCount, val.g5OrderBy(strSort, strSortOrder,
@@ -398,7 +401,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveStacking(TicketNumber text DEFAULT NULL, 
   blnGetRecordCount boolean DEFAULT NULL, strSort text DEFAULT NULL, strSortOrder text DEFAULT NULL,
   pRecordCount int DEFAULT NULL, PropertyID int DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g5Page('val.Stacking', 'true' || val.g5Eq('TicketNumber', TicketNumber) || val.g5Eq('OldParkedSpace', OldParkedSpace)
+  RETURN QUERY SELECT * FROM val.g5Page('val.Stacking', 'true' || val.g5Eq('TicketNumber', TicketNumber) || val.g5Eq('OldParkedSpace', OldParkedSpace)
     || val.g5Eq('NewParkedSpace', NewParkedSpace) || val.g5Eq('KeysOutEmployeeNumber', KeysOutEmployeeNumber)
     || val.g5Eq('KeysInEmployeeNumber', KeysInEmployeeNumber) || val.g5Eq('PropertyID', PropertyID)
     || CASE upper(coalesce(KeysOutOrHistory, '')) WHEN 'KEYSOUT' THEN ' AND KeysInDateTime IS NULL'

@@ -24,17 +24,21 @@ BEGIN
   FOREACH c IN ARRAY cols[2:] LOOP EXECUTE format('ALTER TABLE %s ADD COLUMN IF NOT EXISTS %s', t, c); END LOOP;
 END $$;
 -- One page of a query as a cursor: sorted by strSort/strSortOrder (else by defsort), page size 0
--- or NULL meaning every row, and pRecordCount (the total) on each row when the count is asked for.
+-- or NULL meaning every row; then, when the count is asked for, the total as pRecordCount.
 CREATE OR REPLACE FUNCTION val.g6_page(q text, pageno int, pagesize int, getcount boolean, sort text, sortorder text, defsort text)
-RETURNS refcursor LANGUAGE plpgsql AS $$
-DECLARE c refcursor;
+RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+DECLARE c refcursor; n refcursor;
 BEGIN
-  OPEN c FOR EXECUTE format('SELECT r.*, CASE WHEN %L THEN count(*) OVER () END AS pRecordCount FROM (%s) r ORDER BY %s %s, %s OFFSET %s LIMIT %s',
-    COALESCE(getcount, false), q, COALESCE(quote_ident(lower(NULLIF(sort, ''))), defsort),
+  OPEN c FOR EXECUTE format('SELECT r.* FROM (%s) r ORDER BY %s %s, %s OFFSET %s LIMIT %s',
+    q, COALESCE(quote_ident(lower(NULLIF(sort, ''))), defsort),
     CASE WHEN upper(sortorder) = 'DESC' THEN 'DESC' ELSE 'ASC' END, defsort,
     CASE WHEN COALESCE(pagesize, 0) > 0 THEN (GREATEST(COALESCE(pageno, 1), 1) - 1) * pagesize ELSE 0 END,
     CASE WHEN COALESCE(pagesize, 0) > 0 THEN pagesize::text ELSE 'ALL' END);
-  RETURN c;
+  RETURN NEXT c;
+  IF COALESCE(getcount, false) THEN
+    OPEN n FOR EXECUTE format('SELECT count(*)::int AS pRecordCount FROM (%s) r', q);
+    RETURN NEXT n;
+  END IF;
 END $$;
 
 -- Shared with other groups (created only if their file did not): employees (G1), parking
@@ -418,7 +422,7 @@ BEGIN
         OR (%3$L::text IS NOT NULL AND l.License = %3$L AND (%4$L::text IS NULL OR l.StateAbbrev = %4$L))
         OR (%6$L::bigint IS NOT NULL AND l.VehicleID = %6$L::bigint))$q$,
       VIPNumber, TicketNumber, License, StateAbbrev, PropertyID, VehicleID);
-    RETURN NEXT val.g6_page(q, 1, 0, false, NULL, NULL, 'contractparkerid');
+    RETURN QUERY SELECT * FROM val.g6_page(q, 1, 0, false, NULL, NULL, 'contractparkerid');
     RETURN;
   END IF;
   q := format($q$SELECT * FROM val.g6_ContractParkerList l WHERE NOT l.IsDeleted AND (%8$L::int IS NULL OR l.PropertyID = %8$L::int)
@@ -427,7 +431,7 @@ BEGIN
     AND (%5$L::text IS NULL OR l.VIPNumber = %5$L) AND (%6$L::text IS NULL OR l.TicketNumber = %6$L)
     AND (%7$L::boolean IS NULL OR l.Active = %7$L::boolean)$q$,
     LastName, FirstName, License, PlayerCard, VIPNumber, TicketNumber, IsActive, PropertyID);
-  RETURN NEXT val.g6_page(q, intPageNo, intPageSize, blnGetRecordCount, strSort, strSortOrder, 'contractparkerid');
+  RETURN QUERY SELECT * FROM val.g6_page(q, intPageNo, intPageSize, blnGetRecordCount, strSort, strSortOrder, 'contractparkerid');
 END $$;
 
 -- @ValidThroughDate comes as text ("yyyy-MM-dd"); "end" is a reserved word in PostgreSQL, hence quoted.
@@ -573,7 +577,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveGarageEntryExit(EmployeeName text = NULL,
   intPageSize int = NULL, blnGetRecordCount boolean = NULL, strSort text = NULL, strSortOrder text = NULL,
   pRecordCount int = NULL, PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g6_page(format($q$SELECT * FROM val.g6_GarageEntryExitList l WHERE (%1$L::text IS NULL OR l.EmployeeName ILIKE '%%' || %1$L || '%%')
+  RETURN QUERY SELECT * FROM val.g6_page(format($q$SELECT * FROM val.g6_GarageEntryExitList l WHERE (%1$L::text IS NULL OR l.EmployeeName ILIKE '%%' || %1$L || '%%')
     AND (%2$L::text IS NULL OR l.EmployeeNumber = %2$L) AND (%3$L::text IS NULL OR l.Direction = upper(trim(%3$L)))
     AND (%4$L::text IS NULL OR l.MovementDateTime >= %4$L::date) AND (%5$L::text IS NULL OR l.MovementDateTime < %5$L::date + 1)
     AND (%6$L::int IS NULL OR l.PropertyID = %6$L::int)$q$, $1, $2, $3, $4, $5, $12),
@@ -682,7 +686,7 @@ BEGIN
     RETURN NEXT c2;
     RETURN;
   END IF;
-  RETURN NEXT val.g6_page(format($q$SELECT * FROM val.g6_IncidentReportList l WHERE (%13$L::int IS NULL OR l.PropertyID = %13$L::int)
+  RETURN QUERY SELECT * FROM val.g6_page(format($q$SELECT * FROM val.g6_IncidentReportList l WHERE (%13$L::int IS NULL OR l.PropertyID = %13$L::int)
     AND (%1$L::text IS NULL OR l.IncidentDate >= %1$L::date) AND (%2$L::text IS NULL OR l.IncidentDate < %2$L::date + 1)
     AND (%3$L::text IS NULL OR l.TicketNumber = %3$L)
     AND (%4$L::text IS NULL OR l.ReportDateTime >= %4$L::date) AND (%5$L::text IS NULL OR l.ReportDateTime < %5$L::date + 1)
@@ -784,7 +788,7 @@ CREATE OR REPLACE FUNCTION val.RetrieveParcsGarageEntryExit(PropertyDesc text = 
   blnGetRecordCount boolean = NULL, strSort text = NULL, strSortOrder text = NULL,
   pRecordCount int = NULL, PropertyID int = NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  RETURN NEXT val.g6_page(format($q$SELECT g.ParcsGarageEntryExitID, g.TicketNumber, g.Direction, g.MovementDateTime,
+  RETURN QUERY SELECT * FROM val.g6_page(format($q$SELECT g.ParcsGarageEntryExitID, g.TicketNumber, g.Direction, g.MovementDateTime,
       g.PropertyDesc, g.PropertyID FROM val.ParcsGarageEntryExit g
     WHERE (%1$L::text IS NULL OR g.PropertyDesc ILIKE '%%' || %1$L || '%%') AND (%2$L::text IS NULL OR g.Direction = upper(trim(%2$L)))
     AND (%3$L::text IS NULL OR g.MovementDateTime >= %3$L::date) AND (%4$L::text IS NULL OR g.MovementDateTime < %4$L::date + 1)
