@@ -12,12 +12,7 @@ Public Class G2RatesTests
 
     Private Shared Function NewRate(ByVal desc As String) As Rate
         Return New Rate With {.RateDesc = desc, .IsEnabled = True, .IsManuallySelectable = True, .NumberOfReceipts = 1,
-            .MinimumCharge = 2D, .MaximumCharge = 40D, .MaximumDays = 30, .PlayerCardRanking = "",
-            .ValidStartDateTime = New DateTime(2026, 1, 1), .ValidEndDateTime = New DateTime(2027, 1, 1),
-            .SundayRateScheduleID = Integer.MinValue, .MondayRateScheduleID = Integer.MinValue,
-            .TuesdayRateScheduleID = Integer.MinValue, .WednesdayRateScheduleID = Integer.MinValue,
-            .ThursdayRateScheduleID = Integer.MinValue, .FridayRateScheduleID = Integer.MinValue,
-            .SaturdayRateScheduleID = Integer.MinValue, .DefaultDiscountID = Integer.MinValue}
+            .MinimumCharge = 2D, .MaximumCharge = 40D, .MaximumDays = 30, .PlayerCardRanking = ""}
     End Function
 
     Private Shared Function AddRate(ByVal rate As Rate) As Rate
@@ -28,8 +23,7 @@ Public Class G2RatesTests
     End Function
 
     Private Shared Function AddDiscount(ByVal desc As String) As Discount
-        Dim d As New Discount With {.DiscountDesc = desc, .DiscountFlatFee = Decimal.MinValue, .DiscountPercentage = 25D,
-            .DiscountComplimentaryHours = Decimal.MinValue, .DiscountRateID = Integer.MinValue, .IsActive = True,
+        Dim d As New Discount With {.DiscountDesc = desc, .DiscountPercentage = 25D, .IsActive = True,
             .IsManuallySelectable = True, .ScanCode = "SC" & desc}
         Assert.True(New DiscountsDAL().AddUpdateOrDeleteDiscounts(d, Enums.Actions.Add, User))
         Assert.True(d.DiscountID > 0)
@@ -37,9 +31,8 @@ Public Class G2RatesTests
     End Function
 
     Private Shared Function SellBatch(ByVal discountId As Integer, ByVal first As Integer, ByVal last As Integer) As DiscountSold
-        Dim sold As New DiscountSold With {.DiscountCompanyID = Integer.MinValue, .DiscountID = discountId,
-            .UseSequentialRange = True, .SequentialNumberStart = first, .SequentialNumberEnd = last,
-            .NonSequentialCount = Integer.MinValue, .IsActive = True, .SoldByUserID = 7, .SoldDateTime = New DateTime(2026, 2, 3, 9, 0, 0)}
+        Dim sold As New DiscountSold With {.DiscountID = discountId, .UseSequentialRange = True,
+            .SequentialNumberStart = first, .SequentialNumberEnd = last, .IsActive = True, .SoldByUserID = 7}
         Assert.True(New DiscountsDAL().AddUpdateOrDeleteDiscountSold(sold, Enums.Actions.Add, User))
         Return sold
     End Function
@@ -86,14 +79,18 @@ Public Class G2RatesTests
     Public Sub J2_15_Rate_UpdateAndDelete_AreSeenOnTheNextRead_AndADuplicateDescriptionGivesErrorID1030()
         Dim u = NewTag()
         Dim dal As New RatesDAL()
-        Dim rate = AddRate(NewRate("Upd " & u))
+        ' A plain rate, read and saved back: its days without a schedule stay without one.
+        Dim rate = dal.RetrieveRates(AddRate(New Rate With {.RateDesc = "Upd " & u}).RateID)(0)
         Dim errorId As Integer
 
         rate.Notes = "changed " & u
         rate.IsEventRate = True
         rate.AriaDisplayRate = Nothing
         Assert.True(dal.AddUpdateOrDeleteRates(rate, 2, User, errorId))
-        Assert.Equal("changed " & u, dal.RetrieveRates(rate.RateID)(0).Notes)
+        Dim got = dal.RetrieveRates(rate.RateID)(0)
+        Assert.Equal("changed " & u, got.Notes)
+        Assert.Equal(Integer.MinValue, got.SundayRateScheduleID)
+        Assert.Empty(got.RateSchedules)
         Assert.Contains(dal.RetrieveRates(EventType:="EVENT"), Function(r) r.RateID = rate.RateID)
 
         Dim twin = NewRate("UPD " & u)
@@ -295,8 +292,8 @@ Public Class G2RatesTests
         Dim u = NewTag()
         Dim dal As New DiscountsDAL()
         Dim d = AddDiscount(u)
-        Dim hidden As New Discount With {.DiscountDesc = "Hidden " & u, .DiscountFlatFee = 0D, .DiscountPercentage = Decimal.MinValue,
-            .DiscountComplimentaryHours = 2D, .DiscountRateID = Integer.MinValue, .IsActive = False, .IsManuallySelectable = False,
+        Dim hidden As New Discount With {.DiscountDesc = "Hidden " & u, .DiscountFlatFee = 0D,
+            .DiscountComplimentaryHours = 2D, .IsActive = False, .IsManuallySelectable = False,
             .ValidHours = -3, .ScanCode = "HID" & u}
         Assert.True(dal.AddUpdateOrDeleteDiscounts(hidden, Enums.Actions.Add, User))
 
@@ -309,6 +306,7 @@ Public Class G2RatesTests
         Assert.Equal(0D, got.DiscountFlatFee)
         Assert.Equal(2D, got.DiscountComplimentaryHours)
         Assert.Equal(0, got.ValidHours)
+        Assert.Equal(Decimal.MinValue, dal.RetrieveDiscount(d.DiscountID).DiscountFlatFee)   ' left unset: not stored
 
         d.DiscountPercentage = 40D
         Assert.True(dal.AddUpdateOrDeleteDiscounts(d, Enums.Actions.Edit, User))
@@ -328,7 +326,7 @@ Public Class G2RatesTests
         Dim first = dal.GetNextValidationNumber()
         Dim sold As New DiscountSold With {.DiscountCompanyID = co.DiscountCompanyID, .DiscountID = d.DiscountID,
             .UseSequentialRange = True, .SequentialNumberStart = first, .SequentialNumberEnd = first + 9,
-            .NonSequentialCount = Integer.MinValue, .AllowMultipleUse = True, .MaxNumOfUsages = 3, .IsActive = True,
+            .AllowMultipleUse = True, .MaxNumOfUsages = 3, .IsActive = True,
             .SoldByUserID = 7, .SoldDateTime = New DateTime(2026, 2, 3, 9, 0, 0), .ExpirationDateTime = New DateTime(2026, 12, 31),
             .ValidStartTime = "08:00", .ValidEndTime = "18:30", .ValidDays = "0111110", .Notes = "Batch " & u}
         Assert.True(dal.AddUpdateOrDeleteDiscountSold(sold, Enums.Actions.Add, User))
@@ -338,6 +336,7 @@ Public Class G2RatesTests
         Assert.Equal("Batch " & u, got.Notes)
         Assert.Equal("18:30:00", got.ValidEndTime)
         Assert.Equal(co.DiscountCompanyID, got.DiscountCompanyID)
+        Assert.Equal(Integer.MinValue, got.NonSequentialCount)   ' left unset: not stored
         Assert.Equal(sold.DiscountIssueID, dal.RetrieveDiscountSold(ValidationID:=first + 4).DiscountIssueID)
         Assert.Contains(dal.RetrieveDiscountsSold(), Function(s) s.DiscountIssueID = sold.DiscountIssueID)
         Assert.Null(dal.RetrieveDiscountSold())
