@@ -5,6 +5,10 @@
 Public Class Driver
 
     Public Property DriverID As Integer
+    Public Property FirstName As String
+    Public Property LastName As String
+    Public Property PlayerCard As String
     Public Property VehicleID As Long
+    Public Property VIPNumber As String
 
 End Class

@@ -13,7 +13,7 @@ Public Class ValetTests
         Return New ContractParker With {.ContractParkerID = -1, .VehicleID = -1, .DriverID = -1, .TicketNumber = "CP" & tag,
             .ValidThroughDate = New DateTime(2027, 1, 31), .Active = True, .GarageStatus = "OUT",
             .Vehicle = New Vehicle With {.VehicleID = -1, .License = "L" & tag, .LicenseStateAbbrev = "NV", .MakeID = 3},
-            .Driver = New Driver With {.DriverID = -1},
+            .Driver = New Driver With {.DriverID = -1, .LastName = "Ln" & tag, .FirstName = "Fn" & tag, .PlayerCard = "PC" & tag, .VIPNumber = "V" & tag},
             .AccessGroups = New List(Of AccessGroup) From {New AccessGroup With {.AccessGroupID = 4}, New AccessGroup With {.AccessGroupID = 7}}}
     End Function
 
@@ -198,6 +198,10 @@ Public Class ValetTests
         Assert.Equal(cp.VehicleID, got.Driver.VehicleID)   ' the driver saved with the new vehicle's ID
         Assert.Equal({4, 7}, got.AccessGroups.Select(Function(g) g.AccessGroupID).ToArray())
         Assert.Equal(cp.ContractParkerID, dal.RetrieveContractParker(0, "CP" & tag).ContractParkerID)   ' by ticket number
+        Assert.Equal("Fn" & tag, dal.RetrieveContractParker(0, "", "V" & tag).Driver.FirstName)   ' by VIP number
+        Dim rc As Integer, byDriver As DataTable = Nothing
+        Assert.True(dal.RetrieveContractParkers("Ln" & tag, "Fn" & tag, "", "PC" & tag, "V" & tag, "", "", 1, 10, "", "", rc, byDriver))
+        Assert.Equal(cp.ContractParkerID, CInt(byDriver.Rows.Cast(Of DataRow).Single()("ContractParkerID")))
 
         Dim dt = SearchByLicense("L" & tag, "1")
         Assert.Equal(cp.ContractParkerID, CInt(dt.Rows.Cast(Of DataRow).Single()("ContractParkerID")))

@@ -22,6 +22,10 @@ Namespace ValetHandler
                 cmd.Parameters.Add(New SqlParameter("@DriverID", SqlDbType.BigInt)).Value = Driver.DriverID
                 If Action <> 3 Then
                     cmd.Parameters.Add(New SqlParameter("@VehicleID", SqlDbType.BigInt)).Value = DBHelper.CheckSqlBigInt(Driver.VehicleID)
+                    cmd.Parameters.Add(New SqlParameter("@FirstName", SqlDbType.NVarChar)).Value = DBHelper.CheckSqlString(Driver.FirstName)
+                    cmd.Parameters.Add(New SqlParameter("@LastName", SqlDbType.NVarChar)).Value = DBHelper.CheckSqlString(Driver.LastName)
+                    cmd.Parameters.Add(New SqlParameter("@PlayerCard", SqlDbType.NVarChar)).Value = DBHelper.CheckSqlString(Driver.PlayerCard)
+                    cmd.Parameters.Add(New SqlParameter("@VIPNumber", SqlDbType.NVarChar)).Value = DBHelper.CheckSqlString(Driver.VIPNumber)
                 End If
                 cmd.Parameters.Add(New SqlParameter("@UserName", SqlDbType.NVarChar)).Value = UserName
                 cmd.Parameters.Add(New SqlParameter("@Action", SqlDbType.Int)).Value = Action

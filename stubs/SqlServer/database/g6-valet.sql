@@ -357,16 +357,19 @@ EXCEPTION WHEN others THEN RETURN NEXT val.g6_fail('val.AddUpdateOrDeleteVehicle
 END $$;
 
 CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteDriver(DriverID bigint = NULL, VehicleID bigint = NULL,
+  FirstName text = NULL, LastName text = NULL, PlayerCard text = NULL, VIPNumber text = NULL,
   UserName text = NULL, Action int = NULL, RowCount int = NULL, Identity bigint = NULL)
 RETURNS SETOF val.g6_status LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 DECLARE n int := 0; id bigint;
 BEGIN
   IF Action = 1 THEN
-    INSERT INTO val.Drivers (VehicleID, UserName) VALUES (VehicleID, UserName) RETURNING Drivers.DriverID INTO id;
+    INSERT INTO val.Drivers (VehicleID, FirstName, LastName, PlayerCard, VIPNumber, UserName)
+      VALUES (VehicleID, FirstName, LastName, PlayerCard, VIPNumber, UserName) RETURNING Drivers.DriverID INTO id;
     n := 1;
   ELSIF Action = 2 THEN
-    UPDATE val.Drivers d SET VehicleID = VehicleID, UserName = UserName WHERE d.DriverID = DriverID;
+    UPDATE val.Drivers d SET VehicleID = VehicleID, FirstName = FirstName, LastName = LastName, PlayerCard = PlayerCard,
+      VIPNumber = VIPNumber, UserName = UserName WHERE d.DriverID = DriverID;
     GET DIAGNOSTICS n = ROW_COUNT;
   ELSIF Action = 3 THEN
     DELETE FROM val.Drivers d WHERE d.DriverID = DriverID;
