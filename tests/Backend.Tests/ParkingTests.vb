@@ -309,6 +309,7 @@ Public Class ParkingTests
         Dim f As New FrontingArea With {.AreaID = NewId(), .GroupAValets = 2, .GroupAMinutes = 5, .GroupCMinutes = 15, .FrontsWaiting = 3}
         Assert.True(dal.AddUpdateOrDeleteFrontingArea(f, 1, T))
         Assert.Equal(15, Assert.Single(dal.RetrieveFrontingAreas(f.AreaID)).GroupCMinutes)
+        Assert.Contains("GroupCMinutes:15 , ", dal.ConvertToString(f))
         f.FrontsWaiting = 1
         Assert.True(dal.AddUpdateOrDeleteFrontingArea(f, 2, T))
         Assert.Equal(1, dal.RetrieveFrontingAreas().Single(Function(x) x.AreaID = f.AreaID).FrontsWaiting)

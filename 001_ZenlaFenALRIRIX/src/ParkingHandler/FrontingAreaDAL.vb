@@ -118,7 +118,7 @@ Public Class FrontingAreaDAL
     Public Function ConvertToString(ByVal a As FrontingArea) As String
         Dim sb As New System.Text.StringBuilder
         Try
-            Dim props As Reflection.PropertyInfo() = GetType(Area).GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
+            Dim props As Reflection.PropertyInfo() = GetType(FrontingArea).GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
             For Each prop In props
                 sb.AppendLine(String.Format("{0}:{1} , ", prop.Name, prop.GetValue(a, Nothing)))
             Next
