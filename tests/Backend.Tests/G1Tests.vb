@@ -176,6 +176,7 @@ Public Class G1Tests
         Assert.Equal(e.EmployeeID, CInt(Assert.Single(dt.Rows.Cast(Of DataRow)())("EmployeeID")))
         Assert.Equal(1, count)
         Assert.Null(dal.RetrieveEmployees("Last" & tag, "Nobody", "", -1, -1, "", "", 1, 20, "", "", count))
+        Assert.Equal(0, count)
     End Sub
 
     <Fact>
