@@ -436,12 +436,16 @@ Public Class ParkingTests
     ' J3.24, J3.28, J3.33
     <Fact>
     Public Sub KronosRows_Members_AndTextFilePlayers_AreRead()
-        Sql("INSERT INTO prk.KronosPunches (EmployeeNumber, PunchDateTime) VALUES ('K{0}', '2031-09-09 07:58'), " &
-            "('K{0}', '2031-09-09 16:02'), ('K{0}', '2031-09-10 08:00')", U)
+        Dim emp As New Employee With {.EmployeeNumber = "K" & U, .FirstName = "Kay", .LastName = "Ro"}
+        Assert.True(New EmployeesHandler.EmployeesDAL().AddUpdateOrDeleteEmployee(emp, Enums.ABCAction.Create))
+        Dim shift As New EmployeeTime With {.EmployeeID = emp.EmployeeID, .LocationID = 1, .StartDateTime = #2026-03-04 07:58#}
+        Assert.True(New EmployeesHandler.EmployeeTimeDAL().AddUpdateOrDeleteEmployeeTime(shift, User(), 1))
+        shift.EndDateTime = #2026-03-04 16:05#
+        Assert.True(New EmployeesHandler.EmployeeTimeDAL().AddUpdateOrDeleteEmployeeTime(shift, User(), 2))
         Dim k As New KronosDAL()
-        Assert.Equal({"07:58", "16:02"}, k.RetrieveKronosFileRecords("2031-09-09").Where(Function(r) r.EmployeeNumber = "K" & U).Select(Function(r) r.PunchTime))
-        Assert.Single(k.RetrieveKronosFileRecords("2031-09-10", Caller()).Where(Function(r) r.EmployeeNumber = "K" & U))
-        Assert.Equal(2, k.RetrieveKronosFileRecords("2031-09-09", Nothing, Cs).Where(Function(r) r.EmployeeNumber = "K" & U).Count())
+        Assert.Equal({"03/04/2026 07:58 IN", "03/04/2026 16:05 OUT"}, k.RetrieveKronosFileRecords("2026-03-04").Where(Function(r) r.EmployeeNumber = "K" & U).Select(Function(r) $"{r.PunchDate} {r.PunchTime} {r.PunchType}"))
+        Assert.Empty(k.RetrieveKronosFileRecords("2026-03-05", Caller()).Where(Function(r) r.EmployeeNumber = "K" & U))
+        Assert.Equal(2, k.RetrieveKronosFileRecords("2026-03-04", Nothing, Cs).Where(Function(r) r.EmployeeNumber = "K" & U).Count())
         Sql("INSERT INTO prk.MemberRecords (MemberNumber, LastName, MemberLevel) VALUES ('N{0}', 'Lee', 'Gold')", U)
         Assert.Equal("Gold", New MemberDAL().RetrieveMemberRecords().Single(Function(m) m.MemberNumber = "N" & U).MemberLevel)
         Assert.Contains(New MemberDAL().RetrieveMemberRecords(Caller()), Function(m) m.MemberNumber = "N" & U)

@@ -82,13 +82,15 @@ RETURNS SETOF prk.g3_status LANGUAGE sql AS $$ SELECT * FROM prk.g3_write('AddUp
     'InterfacePort', NULLIF($7, -1), 'ArrivalListURL', $8, 'Shift4AuthToken', $9, 'Shift4AccessToken', $10, 'PropertyID', $11))
     $$;
 
--- J3.24 Kronos export rows: the punches of the given day ('yyyy-MM-dd')
-CREATE TABLE prk.KronosPunches (PunchID serial PRIMARY KEY, EmployeeNumber text, PunchDateTime timestamp, PunchType text, PayCode text);
+-- J3.24 Kronos export rows of the given day ('yyyy-MM-dd'): the employees' time records (J1.3), an
+-- IN punch at a shift's start and an OUT punch at its end.
 CREATE OR REPLACE FUNCTION prk.RetrieveKronosFileRecords(Date text = NULL)
 RETURNS TABLE(EmployeeNumber text, PunchDate text, PunchTime text, PunchType text, PayCode text) LANGUAGE sql AS $$
-  SELECT p.EmployeeNumber, to_char(p.PunchDateTime, 'MM/DD/YYYY'), to_char(p.PunchDateTime, 'HH24:MI'), p.PunchType, p.PayCode
-  FROM prk.KronosPunches p WHERE p.PunchDateTime >= $1::date AND p.PunchDateTime < $1::date + 1
-  ORDER BY p.EmployeeNumber, p.PunchDateTime $$;
+  SELECT e.EmployeeNumber, to_char(p.At, 'MM/DD/YYYY'), to_char(p.At, 'HH24:MI'), p.Kind, NULL
+  FROM prk.Employee_Time x JOIN prk.Employees e ON e.EmployeeID = x.EmployeeID
+  CROSS JOIN LATERAL (VALUES (x.StartDateTime, 'IN'), (x.EndDateTime, 'OUT')) p(At, Kind)
+  WHERE p.At >= $1::date AND p.At < $1::date + 1
+  ORDER BY e.EmployeeNumber, p.At $$;
 
 -- J3.25 Plate-issuing states. Duplicates answer as SQL Server words them.
 CREATE TABLE prk.States (StateID serial PRIMARY KEY, StateDesc text CONSTRAINT UK_StateDesc UNIQUE, StateAbbrev text, OrderBy text);
