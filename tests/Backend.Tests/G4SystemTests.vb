@@ -312,29 +312,36 @@ Public Class G4SystemTests
     Public Sub J4_16_ProfileBundle_AllSets_OrDiscountsAndReasonsForAClient()
         Dim perm As New Permission With {.ApplicationID = NewId(), .PermissionName = "P", .PermissionParentID = -1}
         Assert.True(New PermissionsDAL().AddUpdateOrDeletePermission(perm, New User With {.CreatedBy = "t"}, 1))
-        Dim profile As New UserProfile With {.UserProfileDesc = "Bundle " & NewTag()}
+        Dim t = NewTag(), dd As New RatesHandler.DiscountsDAL()
+        Dim report = CInt(Scalar("INSERT INTO rpt.Reports (ReportName) VALUES (@p0) RETURNING ReportID", "Report " & t))
+        Dim rate = CInt(Scalar("INSERT INTO prk.Rates (RateDesc) VALUES (@p0) RETURNING RateID", "Rate " & t))
+        Dim d1 As New Discount With {.DiscountDesc = "D1 " & t}, d2 As New Discount With {.DiscountDesc = "D2 " & t}
+        Dim reason As New DiscountReason With {.DiscountReasonDesc = "Reason " & t}
+        Assert.True(dd.AddUpdateOrDeleteDiscounts(d1, Actions.Add, "tests") And dd.AddUpdateOrDeleteDiscounts(d2, Actions.Add, "tests"))
+        Assert.True(dd.AddUpdateOrDeleteDiscountReason(reason, Actions.Add, "tests"))
+        Dim profile As New UserProfile With {.UserProfileDesc = "Bundle " & t}
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
             Levels(Of Integer)(perm.PermissionID, AccessLevel.Full),
-            Levels(Of Integer)(11, AccessLevel.Read),
-            Levels(Of Integer)(21, AccessLevel.Full, 22, AccessLevel.Read),
-            Levels(Of Integer)(31, AccessLevel.Full), 1, "tests",
-            Levels(Of Integer)(41, AccessLevel.Full)))
+            Levels(Of Integer)(report, AccessLevel.Read),
+            Levels(Of Integer)(d1.DiscountID, AccessLevel.Full, d2.DiscountID, AccessLevel.Read),
+            Levels(Of Integer)(rate, AccessLevel.Full), 1, "tests",
+            Levels(Of Integer)(reason.DiscountReasonID, AccessLevel.Full)))
         Dim dal As New PermissionsDAL()
 
         Dim permissions As List(Of Permission) = Nothing, reports As List(Of Report) = Nothing
         Dim discounts As List(Of Discount) = Nothing, rates As List(Of Rate) = Nothing, reasons As List(Of DiscountReason) = Nothing
         Assert.True(dal.RetrievePermissionAndReportsByUserProfile(profile.UserProfileID, permissions, reports, discounts, rates, "", reasons))
         Assert.Equal(perm.PermissionID, permissions.Single().PermissionID)
-        Assert.Equal(11, reports.Single().ReportID)
-        Assert.Equal({21, 22}, discounts.Select(Function(d) d.DiscountID).ToArray())
-        Assert.Equal(31, rates.Single().RateID)
-        Assert.Equal(41, reasons.Single().DiscountReasonID)
+        Assert.Equal("Report " & t, reports.Single().ReportName)
+        Assert.Equal({"D1 " & t, "D2 " & t}, discounts.Select(Function(d) d.DiscountDesc).ToArray())
+        Assert.Equal("Rate " & t, rates.Single().RateDesc)
+        Assert.Equal("Reason " & t, reasons.Single().DiscountReasonDesc)
         Assert.Equal(perm.PermissionID, dal.RetrievePermissionByUserProfile(profile.UserProfileID).Single().PermissionID)
 
         Dim clientDiscounts As List(Of Discount) = Nothing, clientReasons As List(Of DiscountReason) = Nothing
         Assert.True(dal.RetrievePermissionAndReportsByUserProfile(profile.UserProfileID, Nothing, Nothing, clientDiscounts, Nothing, "web", clientReasons))
         Assert.Equal(2, clientDiscounts.Count)
-        Assert.Equal(41, clientReasons.Single().DiscountReasonID)
+        Assert.Equal(reason.DiscountReasonID, clientReasons.Single().DiscountReasonID)
 
         ' -1: refused before the call (False here, an exception from the list form).
         Assert.False(dal.RetrievePermissionAndReportsByUserProfile(-1, permissions, reports, discounts, rates))
@@ -355,10 +362,10 @@ Public Class G4SystemTests
         Assert.True(New UserProfileDAL().AddUpdateOrDeleteUserProfile(profile,
             Levels(Of Integer)(viaProfile.PermissionID, AccessLevel.Read), none, none, none, 1, "tests", none))
         Dim user = NewUser(NewTag(), profile.UserProfileID)
-        Dim app = NewId()
+        Dim app = NewId(), report = CInt(Scalar("INSERT INTO rpt.Reports (ReportName) VALUES ('Extra') RETURNING ReportID"))
         Assert.True(New UserDAL().AddUpdateOrDeleteUser(user, 1, 0, 0,
             AdditionalUserAccessApplications:=Levels(Of Long)(app, AccessLevel.Read),
-            AdditionalUserReports:=Levels(Of Long)(77, AccessLevel.Full)))
+            AdditionalUserReports:=Levels(Of Long)(report, AccessLevel.Full)))
 
         Assert.True(pdal.AddUpdateOrDeleteUserAdditionalPermissions(user.UserID, extra.PermissionID, AccessLevel.Full, who, 1))
         Assert.Equal({extra.PermissionID}, pdal.RetrieveAdditionalPermissionByUserID(user.UserID).Select(Function(p) p.PermissionID).ToArray())
@@ -368,7 +375,7 @@ Public Class G4SystemTests
         Dim apps As List(Of UserAccess) = Nothing
         Assert.True(pdal.RetrieveAdditionalPermissionAndReportsByUserID(user.UserID, permissions, reports, Nothing, Nothing, UserAccessApplications:=apps))
         Assert.Equal(extra.PermissionID, permissions.Single().PermissionID)
-        Assert.Equal(77, reports.Single().ReportID)
+        Assert.Equal("Extra", reports.Single().ReportName)
         ' One application row is one access, not none.
         Assert.Equal(app, apps.Single().AccessID)
 

@@ -437,14 +437,19 @@ BEGIN
   END IF;
   RETURN NEXT syst.SaveOk(n, coalesce(id, p));
 END $$;
--- One access result set: the rows of ItemType owned by (OwnerType, OwnerID), under the name of the
--- entity's key column.
-CREATE OR REPLACE FUNCTION syst.OpenAccessItems(c refcursor, OwnerType text, OwnerID int, ItemType text, KeyName text)
+-- One access result set: the rows of ItemType owned by (OwnerType, OwnerID); with ItemTable each
+-- item's own row of that table plus its access level, else the item under the name of the entity's
+-- key column.
+CREATE OR REPLACE FUNCTION syst.OpenAccessItems(c refcursor, OwnerType text, OwnerID int, ItemType text, KeyName text,
+  ItemTable text DEFAULT NULL)
 RETURNS refcursor LANGUAGE plpgsql AS $$
 BEGIN
-  OPEN c FOR EXECUTE format('SELECT i.ItemID AS %I, i.AccessLevel, i.OwnerID AS %I FROM syst.AccessItems i
+  OPEN c FOR EXECUTE CASE WHEN ItemTable IS NULL THEN format('SELECT i.ItemID AS %I, i.AccessLevel, i.OwnerID AS %I FROM syst.AccessItems i
     WHERE i.OwnerType = $1 AND i.OwnerID = $2 AND i.ItemType = $3 ORDER BY i.ItemID', KeyName,
-    CASE OwnerType WHEN 'P' THEN 'UserProfileID' ELSE 'UserID' END) USING OwnerType, OwnerID, ItemType;
+    CASE OwnerType WHEN 'P' THEN 'UserProfileID' ELSE 'UserID' END)
+    ELSE format('SELECT t.*, i.AccessLevel FROM %s t JOIN syst.AccessItems i ON i.ItemID = t.%s
+    WHERE i.OwnerType = $1 AND i.OwnerID = $2 AND i.ItemType = $3 ORDER BY i.ItemID', ItemTable, KeyName) END
+    USING OwnerType, OwnerID, ItemType;
   RETURN c;
 END $$;
 -- A profile's bundle: permissions, reports, discounts, rates, discount reasons; with a ClientID only
@@ -459,11 +464,11 @@ BEGIN
       JOIN syst.AccessItems i ON i.OwnerType = 'P' AND i.OwnerID = id AND i.ItemType = 'PERMISSION' AND i.ItemID = p.PermissionID
       ORDER BY p.PermissionID;
     RETURN NEXT c;
-    RETURN NEXT syst.OpenAccessItems('reports', 'P', id, 'REPORT', 'ReportID');
+    RETURN NEXT syst.OpenAccessItems('reports', 'P', id, 'REPORT', 'ReportID', 'rpt.Reports');
   END IF;
-  RETURN NEXT syst.OpenAccessItems('discounts', 'P', id, 'DISCOUNT', 'DiscountID');
-  IF ClientID IS NULL THEN RETURN NEXT syst.OpenAccessItems('rates', 'P', id, 'RATE', 'RateID'); END IF;
-  RETURN NEXT syst.OpenAccessItems('reasons', 'P', id, 'REASON', 'DiscountReasonID');
+  RETURN NEXT syst.OpenAccessItems('discounts', 'P', id, 'DISCOUNT', 'DiscountID', 'prk.Discounts');
+  IF ClientID IS NULL THEN RETURN NEXT syst.OpenAccessItems('rates', 'P', id, 'RATE', 'RateID', 'prk.Rates'); END IF;
+  RETURN NEXT syst.OpenAccessItems('reasons', 'P', id, 'REASON', 'DiscountReasonID', 'prk.DiscountsReasons');
 END $$;
 -- A user's additional access: the same sets, then the application and report access.
 CREATE OR REPLACE FUNCTION syst.RetrievePermissionByUserID(UserID int DEFAULT NULL, ClientID text DEFAULT NULL)
@@ -475,11 +480,11 @@ BEGIN
       JOIN syst.AccessItems i ON i.OwnerType = 'U' AND i.OwnerID = id AND i.ItemType = 'PERMISSION' AND i.ItemID = p.PermissionID
       ORDER BY p.PermissionID;
     RETURN NEXT c;
-    RETURN NEXT syst.OpenAccessItems('reports', 'U', id, 'REPORT', 'ReportID');
+    RETURN NEXT syst.OpenAccessItems('reports', 'U', id, 'REPORT', 'ReportID', 'rpt.Reports');
   END IF;
-  RETURN NEXT syst.OpenAccessItems('discounts', 'U', id, 'DISCOUNT', 'DiscountID');
-  IF ClientID IS NULL THEN RETURN NEXT syst.OpenAccessItems('rates', 'U', id, 'RATE', 'RateID'); END IF;
-  RETURN NEXT syst.OpenAccessItems('reasons', 'U', id, 'REASON', 'DiscountReasonID');
+  RETURN NEXT syst.OpenAccessItems('discounts', 'U', id, 'DISCOUNT', 'DiscountID', 'prk.Discounts');
+  IF ClientID IS NULL THEN RETURN NEXT syst.OpenAccessItems('rates', 'U', id, 'RATE', 'RateID', 'prk.Rates'); END IF;
+  RETURN NEXT syst.OpenAccessItems('reasons', 'U', id, 'REASON', 'DiscountReasonID', 'prk.DiscountsReasons');
   IF ClientID IS NULL THEN
     RETURN NEXT syst.OpenAccessItems('applications', 'U', id, 'APPLICATION', 'AccessID');
     RETURN NEXT syst.OpenAccessItems('accessreports', 'U', id, 'ACCESSREPORT', 'AccessID');
