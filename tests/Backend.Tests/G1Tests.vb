@@ -508,11 +508,13 @@ Public Class G1Tests
 
     <Fact>
     Public Sub J1_23_ReportsOfAUser_AllWhenNoUserIsGiven()
-        Dim tag = NewTag(), userID = NewId()
+        Dim tag = NewTag()
         Dim r1 = AddReport("Daily " & tag), r2 = AddReport("Weekly " & tag)
-        Scalar("INSERT INTO rpt.UserReports VALUES (@p0, @p1)", userID, r1)
+        Dim u As New ZenlaFen.BRAMEVEX_Objects.User With {.Username = "r" & tag, .PWD = "pw", .CreatedBy = "g1"}
+        Assert.True(New SystemHandler.UserDAL().AddUpdateOrDeleteUser(u, 1, 0, 0,
+            AdditionalUserReports:=New Dictionary(Of Long, Enums.AccessLevel) From {{r1, Enums.AccessLevel.Full}}))
         Dim dal As New ReportsDAL()
-        Assert.Equal("Daily " & tag, Assert.Single(dal.RetrieveReports(userID)).ReportName)
+        Assert.Equal("Daily " & tag, Assert.Single(dal.RetrieveReports(u.UserID)).ReportName)
         Dim all = dal.RetrieveReports(0)
         Assert.Contains(all, Function(x) x.ReportID = r1)
         Assert.Contains(all, Function(x) x.ReportID = r2)

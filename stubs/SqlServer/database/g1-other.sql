@@ -252,14 +252,17 @@ CREATE OR REPLACE FUNCTION vp.RetrieveBlackOuts() RETURNS SETOF vp.BlackOuts LAN
 CREATE TABLE IF NOT EXISTS rpt.Reports (ReportID serial PRIMARY KEY);
 ALTER TABLE rpt.Reports ADD COLUMN IF NOT EXISTS ReportName text, ADD COLUMN IF NOT EXISTS ReportDesc text,
   ADD COLUMN IF NOT EXISTS ReportFileName text;
-CREATE TABLE IF NOT EXISTS rpt.UserReports (UserID int, ReportID int, PRIMARY KEY (UserID, ReportID));
 CREATE TABLE IF NOT EXISTS rpt.AutomatedReports (AutomatedReportID serial PRIMARY KEY);
 ALTER TABLE rpt.AutomatedReports ADD COLUMN IF NOT EXISTS GroupID int, ADD COLUMN IF NOT EXISTS ReportID int,
   ADD COLUMN IF NOT EXISTS ExportFormat text;
-CREATE OR REPLACE FUNCTION rpt.RetrieveReports(UserID int DEFAULT NULL) RETURNS SETOF rpt.Reports LANGUAGE sql AS $$
-  SELECT r.* FROM rpt.Reports r
-  WHERE $1 IS NULL OR EXISTS (SELECT 1 FROM rpt.UserReports u WHERE u.UserID = $1 AND u.ReportID = r.ReportID)
-  ORDER BY r.ReportName, r.ReportID $$;
+-- A user's reports: those the user or the user's profile has report access to (syst.UserAccess,
+-- g4-system.sql, loaded later: hence plpgsql, whose body is checked when it runs).
+CREATE OR REPLACE FUNCTION rpt.RetrieveReports(UserID int DEFAULT NULL) RETURNS SETOF rpt.Reports LANGUAGE plpgsql AS $$
+BEGIN
+  RETURN QUERY SELECT r.* FROM rpt.Reports r
+  WHERE $1 IS NULL OR r.ReportID IN (SELECT a.ItemID FROM syst.UserAccess($1, 'REPORT') a WHERE a.AccessLevel > 0)
+  ORDER BY r.ReportName, r.ReportID;
+END $$;
 CREATE OR REPLACE FUNCTION rpt.RetrieveAutomatedReports(GroupID int DEFAULT NULL)
 RETURNS TABLE("AutomatedReportID" int, "GroupID" int, "ReportID" int, "ReportName" text, "ExportFormat" text)
 LANGUAGE sql AS $$
