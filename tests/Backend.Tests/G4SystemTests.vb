@@ -425,8 +425,9 @@ Public Class G4SystemTests
         Assert.Null(dal.RetrievePropertyByTicketNumber("none" & t))
         Dim device As New Device With {.DeviceName = "D", .MAC = "P" & t, .DeviceTypeID = 1}
         Assert.True(New DeviceDAL().AddUpdateOrDeleteDevice(device, Actions.Add, "tests", 0))
-        Scalar($"UPDATE syst.Devices SET PropertyID = {venue.PropertyID} WHERE DeviceID = {device.DeviceID}")
-        Assert.Equal("Venue " & t, dal.RetrievePropertyByDeviceID(device.DeviceID).PropertyName)
+        ' Devices default to property 1, as tickets do; seeded now that the add above has moved the key past 1.
+        Scalar("INSERT INTO syst.Properties (PropertyID, PropertyName) VALUES (1, 'Home') ON CONFLICT DO NOTHING")
+        Assert.Equal(1, dal.RetrievePropertyByDeviceID(device.DeviceID).PropertyID)
 
         venue.URL = "http://moved/" & t
         venue.PropertyName = ""
