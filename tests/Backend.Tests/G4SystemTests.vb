@@ -631,7 +631,9 @@ Public Class G4SystemTests
     <Fact>
     Public Sub J4_29_Archive_ByCondition_MoveData_ByRange_AndRevert()
         Dim t = NewTag(), dal As New TunningDAL()
-        Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber, IsContractParker) VALUES ('{t}1', false), ('{t}2', true), ('{t}3', false), ('{t}9', false)")
+        Scalar($"INSERT INTO prk.ParkingTransactions(TicketNumber) VALUES ('{t}1'), ('{t}2'), ('{t}3'), ('{t}9')")
+        Dim parker As New ContractParker With {.TicketNumber = t & "2", .ValidThroughDate = New DateTime(2027, 1, 31)}
+        Assert.True(New ValetHandler.ContractParkerDAL().AddUpdateOrDeleteContractParker(parker, Actions.Insert, "tests", 0))
         Dim live = Function() CInt(Scalar($"SELECT count(*) FROM prk.ParkingTransactions WHERE TicketNumber LIKE '{t}%'"))
 
         Assert.True(dal.ExecuteArchive($"p.TicketNumber = '{t}9'"))
