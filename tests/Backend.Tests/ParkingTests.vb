@@ -378,7 +378,7 @@ Public Class ParkingTests
         Assert.Null(dal.RetrieveGuestType(g.GuestTypeID, Cs))
     End Sub
 
-    ' J3.21
+    ' J3.21, J5.2
     <Fact>
     Public Sub TicketRequests_IssueTheRangeInTurn_ThenMinus110_AndAreMarkedGenerated()
         Dim dal As New GuestTypesDAL()
@@ -387,6 +387,7 @@ Public Class ParkingTests
         Assert.True(dal.AddUpdateOrDeleteGuestType(g, 1, T, errorId))
         Assert.True(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, T, errorId, first))
         Assert.Equal("T" & U & "0098", ticket)
+        Assert.Equal("T" & U & "0099", New ValetHandler.TicketsDAL().LookNextTicketNumber(g.GuestTypeID))
         Assert.True(dal.AddGenerateTicketRequest(device, g.GuestTypeID, ticket, T, errorId, second, Cs))
         Assert.Equal("T" & U & "0099", ticket)
         Assert.True(second > first)

@@ -3,7 +3,8 @@
 -- g3-parking.sql, whose status row (prk.g3_status, prk.g3_ok, prk.g3_err) it uses.
 
 -- J3.21 Ticket-generation requests: the next number of the guest type's range, with its prefix,
--- padded to the width of TicketStart; ErrorNumber -110 when the range is used up.
+-- padded to the width of TicketStart (as is the stored next number); ErrorNumber -110 when the
+-- range is used up.
 CREATE TABLE prk.GenerateTicketRequests (GenerateTicketRequestID serial PRIMARY KEY, GuestTypeID int, DeviceID int,
   TicketNumber text, RequestDateTime timestamp DEFAULT now(), UserName text, IsGenerated boolean DEFAULT false,
   GeneratedDateTime timestamp, PropertyID int DEFAULT 1);
@@ -20,7 +21,8 @@ BEGIN
     RETURN;
   END IF;
   tn := COALESCE(g.TicketPrefix, '') || lpad(nxt::text, length(g.TicketStart), '0');
-  UPDATE prk.GuestTypes x SET TicketNext = (nxt + 1)::text WHERE x.GuestTypeID = $1;
+  UPDATE prk.GuestTypes x SET TicketNext = lpad((nxt + 1)::text, greatest(length(g.TicketStart), length((nxt + 1)::text)), '0')
+  WHERE x.GuestTypeID = $1;
   INSERT INTO prk.GenerateTicketRequests (GuestTypeID, DeviceID, TicketNumber, UserName, PropertyID)
   VALUES ($1, $2, tn, $6, COALESCE($7, 1)) RETURNING GenerateTicketRequestID INTO id;
   RETURN QUERY SELECT 0, 0, 0, NULL::text, 0, NULL::text, 1, id, tn;
