@@ -402,6 +402,7 @@ Public Class TicketsTests
         Assert.Equal("S2", updated.ParkedSpace)
         Assert.Equal("moved", updated.Notes)
         Assert.Equal("cf1b", updated.ParkingCustom.CustomField1)
+        Assert.Single(dal.RetrieveTicketDamages(t.TicketNumber))
     End Sub
 
     <Fact>
