@@ -797,8 +797,8 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
--- Action 1 (Add) adds the list to the damages of the ticket's latest transaction (a damage whose
--- DamageTypeID is already there stays one row), 2 and 8 (SaveData) replace them with it, 3
+-- Action 1 (Add) adds the list to the damages of the ticket's latest transaction (a damage already
+-- there, the same DamageTypeID at the same Top and left, stays one row), 2 and 8 (SaveData) replace them with it, 3
 -- deletes them. An unknown ticket gives ErrorNumber 50001. The list's rows are DamageTypeID,
 -- DamageNotes, Top, left (keyed c0..c3 by position, or by name).
 CREATE OR REPLACE FUNCTION val.AddUpdateOrDeleteParkingDamages(TicketNumber text DEFAULT NULL, Action int DEFAULT NULL,
@@ -816,7 +816,8 @@ BEGIN
       SELECT id, $1, coalesce(e->>'c0', e->>'DamageTypeID')::int, coalesce(e->>'c1', e->>'DamageNotes'),
         coalesce(e->>'c2', e->>'Top')::int, coalesce(e->>'c3', e->>'left')::int
       FROM jsonb_array_elements(coalesce($3, '[]')) e WHERE NOT EXISTS (SELECT 1 FROM prk.ParkingDamages d
-        WHERE d.ParkingTransID = id AND d.DamageTypeID = coalesce(e->>'c0', e->>'DamageTypeID')::int);
+        WHERE d.ParkingTransID = id AND d.DamageTypeID = coalesce(e->>'c0', e->>'DamageTypeID')::int
+          AND d."Top" IS NOT DISTINCT FROM coalesce(e->>'c2', e->>'Top')::int AND d."Left" IS NOT DISTINCT FROM coalesce(e->>'c3', e->>'left')::int);
     GET DIAGNOSTICS n = ROW_COUNT;
   END IF;
   RETURN NEXT val.g5Status(0, NULL, n, id, 'val.AddUpdateOrDeleteParkingDamages');
