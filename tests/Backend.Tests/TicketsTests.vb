@@ -402,7 +402,9 @@ Public Class TicketsTests
         Assert.Equal("S2", updated.ParkedSpace)
         Assert.Equal("moved", updated.Notes)
         Assert.Equal("cf1b", updated.ParkingCustom.CustomField1)
-        Assert.Single(dal.RetrieveTicketDamages(t.TicketNumber))
+        Assert.Single(dal.RetrieveTicketDamages(t.TicketNumber))   ' the damage sent again stays one row
+        Assert.True(dal.AddOrDeleteTicketDamages(t.TicketNumber, New List(Of ParkingDamage) From {New ParkingDamage With {.DamageTypeID = 2, .Top = 50, .Left = 20}}, Enums.Actions.Add))
+        Assert.Equal(2, dal.RetrieveTicketDamages(t.TicketNumber).Count)   ' one of the same type elsewhere is added
     End Sub
 
     <Fact>
