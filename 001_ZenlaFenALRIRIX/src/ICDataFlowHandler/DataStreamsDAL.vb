@@ -169,13 +169,13 @@ Namespace ICDataFlowHandler
             Dim cmd As SqlCommand = Nothing
             Dim ds As DataSet = Nothing
             Dim _value As Decimal
+            Dim cnn As SqlConnection = Nothing
             Try
                 cmd = New SqlCommand(DataStream.DataStreamMethodName)
 
                 ' The connection is chosen in this order: the property's connection string, then
                 ' conn_string, then the ConnectionHelperV2 default when no sqlconn is given, and
                 ' otherwise the caller's sqlconn.
-                Dim cnn As SqlConnection
                 If [Property] IsNot Nothing Then
                     cnn = New SqlConnection([Property].ConnectionGenericString)
                     cnn.Open()
@@ -272,6 +272,7 @@ Namespace ICDataFlowHandler
                     ds.Dispose()
                     ds = Nothing
                 End If
+                If cnn IsNot Nothing Then cnn.Dispose()
             End Try
             Return _value
         End Function
