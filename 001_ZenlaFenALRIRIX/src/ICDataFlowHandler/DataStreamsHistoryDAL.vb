@@ -199,7 +199,7 @@ Namespace ICDataFlowHandler
                 ResultList = Nothing
                 ' Unlike AddDataStreamHistory, errors here are logged and rethrown, so callers
                 ' must handle the exception.
-                Throw ex
+                Throw
             Finally
                 If Not Cmd Is Nothing Then
                     Cmd.Dispose()
