@@ -277,7 +277,7 @@ Namespace ICDataFlowHandler
                 End If
                 cmd.Parameters.Add(New SqlParameter("@Action", SqlDbType.Int)).Value = Action
                 cmd.Parameters.Add(New SqlParameter("@RowCount", SqlDbType.Int)).Direction = ParameterDirection.Output
-                cmd.Parameters.Add(New SqlParameter("@Identity", SqlDbType.Int)).Direction = ParameterDirection.Output
+                cmd.Parameters.Add(New SqlParameter("@Identity", SqlDbType.BigInt)).Direction = ParameterDirection.Output
                 cmd.Parameters.Add(New SqlParameter("@UserName", SqlDbType.NVarChar)).Value = UserName
 
                 Dim DS As DataSet = GetDataSetFromCommand(cmd)
