@@ -118,7 +118,7 @@ Namespace ParkingHandler
                         If Not String.IsNullOrEmpty(AreaSpot.MaxHeight) Then Command.Parameters.Add(New SqlParameter("@MaxHeight", SqlDbType.Int)).Value = AreaSpot.MaxHeight
                         If Not String.IsNullOrEmpty(AreaSpot.MaxLength) Then Command.Parameters.Add(New SqlParameter("@MaxLength", SqlDbType.Int)).Value = AreaSpot.MaxLength
                         If Not String.IsNullOrEmpty(AreaSpot.Proximity) Then Command.Parameters.Add(New SqlParameter("@Proximity", SqlDbType.Int)).Value = AreaSpot.Proximity
-                        If Not String.IsNullOrEmpty(AreaSpot.MaxLength) Then Command.Parameters.Add(New SqlParameter("@BlockedBy", SqlDbType.NVarChar)).Value = AreaSpot.BlockedBy
+                        If Not String.IsNullOrEmpty(AreaSpot.BlockedBy) Then Command.Parameters.Add(New SqlParameter("@BlockedBy", SqlDbType.NVarChar)).Value = AreaSpot.BlockedBy
                         'Added 05-18-2021 Added PropertyID
                         _PropertyID = ConfigHandler.GetConfigValue(Of String)("PropertyID", "1")
                         ' PropertyID is sent only with the field set, so deletes never pass it.
