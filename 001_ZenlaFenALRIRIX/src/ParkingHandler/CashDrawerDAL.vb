@@ -75,11 +75,11 @@ Namespace ParkingHandler
                     ' correct if the method is renamed.
                     _log.Error(String.Format("An error Ocurred. {0} - {1}", System.Reflection.MethodInfo.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodInfo.GetCurrentMethod().Name), ex)
 
-                    ' Unlike the other methods, exceptions are logged and swallowed here. The
-                    ' caller gets False and cannot tell an exception apart from a rejected insert.
-                    Return False
+                    ' As in the other methods, exceptions are logged and rethrown so the caller
+                    ' can tell an exception apart from a rejected insert.
+                    Throw
                 Finally
-                    ' The data set is disposed even when the exception is swallowed.
+                    ' The data set is disposed even when an exception is thrown.
                     If DS IsNot Nothing Then DS.Dispose()
                 End Try
             End Using
