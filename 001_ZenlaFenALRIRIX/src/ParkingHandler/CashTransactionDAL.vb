@@ -255,7 +255,7 @@ Public Class CashTransactionDAL
             ' VB string comparison treats Nothing as equal to String.Empty, so a Nothing result
             ' also yields 0.
             If sResult <> String.Empty Then
-                dResult = Convert.ToDecimal(GetValueFromCommand(Command, ConnectionString))
+                dResult = Convert.ToDecimal(sResult)
             Else
                 dResult = 0
             End If
