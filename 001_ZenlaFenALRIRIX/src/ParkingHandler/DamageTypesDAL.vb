@@ -122,7 +122,7 @@ Public Class DamageTypesDAL
             Resultado = False
             ' Exceptions are logged and rethrown, so a caller gets either a Boolean or the
             ' exception.
-            Throw ex
+            Throw
         Finally
             If Command IsNot Nothing Then Command.Dispose()
             Command = Nothing
