@@ -261,7 +261,7 @@ Namespace ParkingHandler
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@TicketNumber", TicketNumber))
                 ' The paid time is passed as text in a fixed pattern with a 24-hour clock. For
                 ' example, 2:05:09 PM becomes "14:05:09" after the date part.
-                cmd.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+                cmd.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
                 _PropertyID = CInt(ConfigHandler.GetConfigValue(Of String)("PropertyID", "1"))
                 If _PropertyID > 1 Then cmd.Parameters.Add(New SqlClient.SqlParameter("@PropertyID", SqlDbType.Int)).Value = _PropertyID
