@@ -253,6 +253,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, GuestTypeDal.", "AddGenerateTicketRequest_Generate"), ex)
                 results = Nothing
+                Return False
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
