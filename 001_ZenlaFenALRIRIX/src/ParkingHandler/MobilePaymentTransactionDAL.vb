@@ -297,7 +297,7 @@ Public Class MobilePaymentTransactionDAL
             command.Parameters.Add(New SqlParameter("@TicketNumber", TicketNumber))
             ' Sent as text in a fixed 24-hour format, so 2:05:09 PM becomes 14:05:09 after the
             ' date part, whatever the client culture.
-            command.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+            command.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             _PropertyID = ConfigHandler.GetConfigValue("PropertyID", "1")
             ' With the config default of "1" no @PropertyID is sent; only values above 1 add it.
             If _PropertyID > 1 Then
