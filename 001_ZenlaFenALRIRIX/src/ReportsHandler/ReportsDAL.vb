@@ -139,7 +139,9 @@ Public Class ReportsDAL
                                                                              System.Reflection.MethodBase.GetCurrentMethod().Name))
                 End If
             Else
-                IsSuccess = True
+                IsSuccess = False
+                _log.Error(String.Format("An error ocurred on method {0}, ReportsDAL. DS variable is nothing",
+                                                                         "CashierReportDataGeneration"))
             End If
 
             SqlCmd.Parameters.Clear()
