@@ -11,6 +11,8 @@ Namespace SystemHandler
 
         Public Function RetrieveDefaultCustomProviders(Optional conn As System.Data.SqlClient.SqlConnection = Nothing) As List(Of BRAMEVEX_Objects.CustomProviderItem)
             Dim comm As System.Data.SqlClient.SqlCommand = Nothing
+            Dim tmpConn As System.Data.SqlClient.SqlConnection = Nothing
+            Dim dr As System.Data.SqlClient.SqlDataReader = Nothing
 
             Dim customProviders As New List(Of BRAMEVEX_Objects.CustomProviderItem)
 
@@ -19,7 +21,7 @@ Namespace SystemHandler
                 comm.CommandType = System.Data.CommandType.StoredProcedure
                 ' This fallback connection uses the default connection string. It is created even
                 ' when conn is given, but it is opened only when conn is Nothing.
-                Dim tmpConn As New System.Data.SqlClient.SqlConnection(CommonUtilities.ConnectionHelper.DefaultConnectionString)
+                tmpConn = New System.Data.SqlClient.SqlConnection(CommonUtilities.ConnectionHelper.DefaultConnectionString)
 
                 If Not conn Is Nothing Then
                     ' A passed connection with no connection string gets the default one so that
@@ -40,7 +42,7 @@ Namespace SystemHandler
                     End If
                 End If
 
-                Dim dr As System.Data.SqlClient.SqlDataReader = comm.ExecuteReader()
+                dr = comm.ExecuteReader()
                 Dim customProvider As BRAMEVEX_Objects.CustomProviderItem
                 While dr.Read
                     customProvider = New BRAMEVEX_Objects.CustomProviderItem
@@ -58,6 +60,12 @@ Namespace SystemHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(RetrieveDefaultCustomProviders) & "()"}, SystemHandler.", ex)
             Finally
+                If dr IsNot Nothing Then
+                    dr.Dispose()
+                End If
+                If tmpConn IsNot Nothing Then
+                    tmpConn.Dispose()
+                End If
                 If comm IsNot Nothing Then
                     comm.Dispose()
                 End If
