@@ -83,8 +83,8 @@ Namespace SystemHandler
         End Function
         ''' <summary>
         ''' Returns the first row from RetrieveDevices for DeviceId as a Device, or Nothing. Errors
-        ''' are neither logged nor rethrown. When RetrieveDevices gives Nothing, reading Rows
-        ''' throws, and the Catch also returns Nothing.
+        ''' are logged and not rethrown. When RetrieveDevices gives Nothing, this also returns
+        ''' Nothing.
         ''' </summary>
         Public Function RetrieveDevice(DeviceId As Integer, Optional ConnectionString As String = "") As Device
             Dim dtList As DataTable = Nothing
@@ -94,7 +94,7 @@ Namespace SystemHandler
 
                 dtList = RetrieveDevices(DeviceId, , , ConnectionString)
 
-                If dtList.Rows.Count > 0 Then
+                If dtList IsNot Nothing AndAlso dtList.Rows.Count > 0 Then
                     ' The Device is built before the Finally block disposes the table.
                     device = ConnectionHelper.ConvertToList(Of Device)(dtList)(0)
                     Return device
@@ -105,6 +105,7 @@ Namespace SystemHandler
 
 
             Catch ex As Exception
+                _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveDevice"), ex)
                 Return Nothing
             Finally
 
