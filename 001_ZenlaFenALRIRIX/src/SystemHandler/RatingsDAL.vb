@@ -77,8 +77,8 @@ Namespace SystemHandler
                             If resultDataSet.Tables(0).Rows.Count > 0 Then
                                 ErrorNumber = CInt(resultDataSet.Tables(0).Rows(0).Item("ErrorNumber"))
 
-                                ' ErrorNumber 0 only means the procedure succeeded. The alert
-                                ' steps below can still turn the result into False.
+                                ' ErrorNumber 0 only means the procedure succeeded. A failure in
+                                ' the alert steps below is logged and leaves the result as is.
                                 If ErrorNumber = 0 Then
                                     _log.Info("Success")
                                     'Check that stored procedure returns the @RowCount parameter
@@ -107,11 +107,12 @@ Namespace SystemHandler
                                                         If resultDataSet.Tables.Count > 1 AndAlso resultDataSet.Tables(1).Rows.Count > 0 Then
                                                             ' The alert is skipped silently when table 1 is
                                                             ' missing or empty, even though @SendAlert is True.
+                                                            Try
                                                             _log.Info("Calling RetrieveTicketByParkingTransID")
 
                                                             ' The rating has already been saved at this point. A
-                                                            ' missing ticket throws, and the Catch returns False
-                                                            ' even though the save succeeded.
+                                                            ' missing ticket throws, and the alert Catch below logs
+                                                            ' it and keeps the True result.
                                                             oTicket = oTickets.RetrieveTicketByParkingTransID(Rating.ParkingTransID, conn_string)
                                                             If oTicket Is Nothing Then
                                                                 Throw New Exception("oTicket is nothing")
@@ -139,8 +140,8 @@ Namespace SystemHandler
 
                                                             Try
                                                                 ' A missing table 3 or empty template row throws
-                                                                ' here. The Catch below turns that into a False
-                                                                ' result and sends no email.
+                                                                ' here. The alert Catch logs it and no email is
+                                                                ' sent.
                                                                 Body = CStr(resultDataSet.Tables(3).Rows(0).Item("TemplateEmail"))
                                                             Catch ex As Exception
                                                                 Throw New Exception("Not Email Template found.")
@@ -151,8 +152,8 @@ Namespace SystemHandler
                                                             Recipients = New List(Of String)
 
                                                             Body = Body.Replace("#RATING#", Rating.Rating.ToString())
-                                                            ' A null Comments throws here, which also makes the
-                                                            ' method return False and send no email.
+                                                            ' A null Comments throws here, which is also logged
+                                                            ' by the alert Catch and sends no email.
                                                             Body = Body.Replace("#COMMENTS#", Rating.Comments.ToString())
                                                             Body = Body.Replace("#TICKET_INFORMATION#", sbDetails.ToString())
 
@@ -179,6 +180,9 @@ Namespace SystemHandler
                                                             ' built-in fallback when the setting is absent.
                                                             AlertHandler.SendMailForAlerts(ConfigHandler.GetConfigValue(Of String)("MailFrom_Alerts", "alerts@mailer.example"), Recipients.Distinct.ToList, String.Empty, Subject, Body, Nothing)
                                                             _log.Info($"Emails:{Recipients.Distinct.ToList}")
+                                                            Catch exAlert As Exception
+                                                                _log.Error($"{System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName} - {System.Reflection.MethodBase.GetCurrentMethod().Name}", exAlert)
+                                                            End Try
                                                         End If
                                                     End If
                                                 Else
@@ -214,8 +218,8 @@ Namespace SystemHandler
                     End If
                 Catch ex As Exception
                     _log.Error($"{System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName} - {System.Reflection.MethodBase.GetCurrentMethod().Name}", ex)
-                    ' Exceptions are logged and swallowed here. Callers only ever see False,
-                    ' including after a rating was saved but the alert failed.
+                    ' Exceptions are logged and swallowed here. Callers see False for any
+                    ' exception that reaches this point.
                     AddUpdateOrDeleteRatings = False
                 Finally
                     ' The data set is disposed on every path. The other references are only
