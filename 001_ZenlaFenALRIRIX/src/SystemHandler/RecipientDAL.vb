@@ -85,7 +85,7 @@ Public Class RecipientDAL
             Select Case GetValueFromCommand(Command)
                 Case "1"
                     If Action = EnumDBAction.Add Then
-                        If Not IsDBNull(Command.Parameters("@Identity")) Then
+                        If Not IsDBNull(Command.Parameters("@Identity").Value) Then
                             ' RecipientId is ByRef, so on a successful add the caller's variable
                             ' receives the new id.
                             RecipientId = Command.Parameters("@Identity").Value
