@@ -306,8 +306,8 @@ Namespace ValetHandler
                     ' vehicle is inserted and its new ID copied to the parker; otherwise the
                     ' existing vehicle is edited. When Vehicle is Nothing, no vehicle write
                     ' happens in either branch.
+                    authuser.Username = UserName
                     If Not ContractParker.VehicleID = -1 Then
-                        authuser.Username = UserName
                         If Not ContractParker.Vehicle Is Nothing Then
                             If Not vDAL.AddUpdateOrDeleteVehicle(ContractParker.Vehicle, Enums.Actions.Edit, authuser, 0, "", conn, trans) Then Throw New Exception("An error ocurred processing Vehicle")
                         End If
@@ -418,6 +418,7 @@ Namespace ValetHandler
                                         Try
                                             trans.Commit()
                                         Catch
+                                            Throw
                                         End Try
 
                                         ' The new @Identity is copied onto ContractParkerID only
