@@ -105,6 +105,7 @@ Namespace ValetHandler
                                             ' row is committed.
                                             tran.Commit()
                                         Catch ext As Exception
+                                            Throw
                                         End Try
                                         If Action = CommonUtilities.Enums.Actions.Add Then
                                             If cmd.Parameters.Contains("@Identity") Then
