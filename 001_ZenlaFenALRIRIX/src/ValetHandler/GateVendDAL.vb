@@ -212,6 +212,7 @@ Namespace ValetHandler
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.Clear()
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@ContractParkerID", ContractParkerID))
+                If Not String.IsNullOrEmpty(ConnectionString) Then cmd.Connection = New SqlClient.SqlConnection(ConnectionString)
 
                 ds = MyBase.GetDataSetFromCommand(cmd)
                 If Not ds Is Nothing Then
