@@ -19,7 +19,7 @@ Public Class ParkingPagerDAL
     Public Function AddUpdateOrDeleteParkingPager(ByVal ParkingPager As ParkingPager, Action As CommonUtilities.Enums.Actions, ByRef ErrorID As Integer, Optional ConnectionString As String = "") As Boolean
         ' Returns True only when ErrorNumber is 0 and @RowCount is above zero. ErrorID is set only
         ' for a nonzero ErrorNumber and otherwise keeps the caller's value. Any exception is
-        ' caught without logging, and the call returns False.
+        ' caught and logged, and the call returns False.
         Dim blnReturnedValue As Boolean
         Dim intErrorNumber As Integer
 
@@ -93,7 +93,7 @@ Public Class ParkingPagerDAL
                 _log.Error(String.Format("An error ocurred on method {0}, HotelsDAL. DS variable is nothing", "AddUpdateOrDeleteParkingPager"))
             End If
         Catch ex As Exception
-
+            _log.Error(String.Format("An error ocurred on method {0}, ParkingPagerDAL.", "AddUpdateOrDeleteParkingPager"), ex)
 
         End Try
 
@@ -113,6 +113,7 @@ Public Class ParkingPagerDAL
         Dim lstReturnValue As List(Of ParkingPager) = Nothing
         Dim ds As DataSet = Nothing
         Dim myCmd As SqlClient.SqlCommand = Nothing
+        Dim myConn As SqlConnection = Nothing
 
         Try
             myCmd = New SqlClient.SqlCommand("val.[RetrieveParkingPager]")
@@ -120,7 +121,8 @@ Public Class ParkingPagerDAL
             myCmd.Parameters.Clear()
 
             If Not String.IsNullOrEmpty(ConnectionString) Then
-                myCmd.Connection = New SqlConnection(ConnectionString)
+                myConn = New SqlConnection(ConnectionString)
+                myCmd.Connection = myConn
             End If
 
             myCmd.Parameters.Add(New SqlParameter("@DeviceID", Data.SqlDbType.Int)).Value = DeviceID
@@ -155,6 +157,7 @@ Public Class ParkingPagerDAL
                 ds = Nothing
             End If
             If myCmd IsNot Nothing Then myCmd.Dispose()
+            If myConn IsNot Nothing Then myConn.Dispose()
             myCmd = Nothing
             GC.Collect()
         End Try
