@@ -117,7 +117,7 @@ Public Class ParkingPlayerCardUsageDAL
                                                         ' The sender comes from MailFrom_Alerts, with a
                                                         ' built-in fallback when that key is absent.
                                                         AlertHandler.SendMailForAlerts(CommonUtilities.ConfigHandler.GetConfigValue(Of String)("MailFrom_Alerts", "alerts@parking-alerts.example"), recipents.Distinct.ToList, String.Empty, emailSubject, templateEmail, Nothing)
-                                                        _log.Info($"Emails:{recipents.Distinct.ToList}")
+                                                        _log.Info($"Emails:{String.Join(", ", recipents.Distinct)}")
                                                     End If
                                                 End If
                                             End If
