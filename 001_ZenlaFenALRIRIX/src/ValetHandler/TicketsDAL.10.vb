@@ -32,7 +32,11 @@ Namespace ValetHandler
                     da.CommandType = CommandType.StoredProcedure
                     da.Parameters.Clear()
                     da.Parameters.Add("@ParkingTransID", SqlDbType.BigInt).Value = TransID
-                    ds = GetDataSetFromCommand(da)
+                    Try
+                        ds = GetDataSetFromCommand(da)
+                    Finally
+                        da.Dispose()
+                    End Try
                     If Not ds Is Nothing AndAlso ds.Tables.Count > 0 Then
                         If ds.Tables(0).Rows.Count > 0 Then
                             ' Only the first row is used, even if the procedure returns several.
