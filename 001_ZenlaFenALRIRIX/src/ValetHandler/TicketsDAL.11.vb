@@ -161,8 +161,8 @@ Namespace ValetHandler
 
       Dim ts As New TicketImageInformation
 
-      ' Unlike the photo lookup, errors here are swallowed. The caller gets whichever letters were
-      ' set before the failure, possibly none, and no exception. ImageType is not read here.
+      ' As in the photo lookup, errors here are logged and rethrown, so the caller gets an
+      ' exception rather than a partial set of letters. ImageType is not read here.
       Try
 
         ' The letters always come from GetImageConfig, since this method takes no caller-supplied
@@ -214,7 +214,8 @@ Namespace ValetHandler
         Next
 
       Catch ex As Exception
-
+        _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveImagesLetters"), ex)
+        Throw
       End Try
 
       Return ts
