@@ -287,6 +287,7 @@ Partial Public Class TicketsDAL
                                                 _log.Error(String.Format("An error ocurred on method {0}, TicketDAL. Saving Custom Fields ", "AddUpdateOrDeleteParkingCustom"))
                                             End If
                                         Catch ex As Exception
+                                            _log.Error(String.Format("An error ocurred on method {0}, TicketDAL. Saving Custom Fields ", "InsertOrUpdateTicketFromValetApp"), ex)
 
                                         Finally
                                             cph = Nothing
@@ -300,7 +301,7 @@ Partial Public Class TicketsDAL
                             retval = -1
                             If res.Tables.Count > 1 Then
                                 If res.Tables(1).Rows.Count > 0 Then
-                                    _log.Error("An error ocurred on method InsertOrUpdateTicketFromValetApp, InsertOrUpdateTicketFromValetApp. ErrorNumer:{1}, Severity:{2}, State:{3}, Procedure:{4}, Line:{5}, Message:{6} ", _
+                                    _log.Error("An error ocurred on method InsertOrUpdateTicketFromValetApp, InsertOrUpdateTicketFromValetApp. ErrorNumer:{0}, Severity:{1}, State:{2}, Procedure:{3}, Line:{4}, Message:{5} ", _
                                                CStr(res.Tables(1).Rows(0).Item("ERROR_NUMBER")), CStr(res.Tables(1).Rows(0).Item("ERROR_SEVERITY")), CStr(res.Tables(1).Rows(0).Item("ERROR_STATE")), _
                                                CStr(res.Tables(1).Rows(0).Item("ERROR_PROCEDURE")), CStr(res.Tables(1).Rows(0).Item("ERROR_LINE")), CStr(res.Tables(1).Rows(0).Item("ERROR_MESSAGE")))
                                 End If
