@@ -290,6 +290,7 @@ Namespace ValetHandler
                                             End If
 
                                         Catch ex3 As Exception
+                                            _log.Error($"An error ocurred on method {NameOf(SaveNewTicket)}, TicketDAL. Saving Custom Fields ", ex3)
                                         Finally
                                             aDal = Nothing
                                         End Try
