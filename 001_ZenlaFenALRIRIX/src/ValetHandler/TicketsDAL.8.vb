@@ -394,7 +394,9 @@ Namespace ValetHandler
                                         End If
 
                                     Catch ex As Exception
-
+                                        _log.Error(String.Format("AddUpdateOrDeleteParkingCustom {0} - {1}",
+                                                                   MethodBase.GetCurrentMethod().ReflectedType.FullName,
+                                                                   MethodBase.GetCurrentMethod().Name), ex)
                                     Finally
                                         pCustomDAL = Nothing
                                     End Try
