@@ -52,6 +52,7 @@ ByRef ErrorID As Integer, ByRef TotalRowAffected As Integer, Optional Commit As 
                             ' Only the first row's ErrorNumber decides the outcome, and 0 means
                             ' success. The error columns are read only when it is nonzero.
                             ResultError = DS.Tables(0).Rows(0).Item("ErrorNumber")
+                            ErrorID = ResultError
 
                             If ResultError = 0 Then
                                 If mycommand.Parameters.Contains("@RowCount") Then
