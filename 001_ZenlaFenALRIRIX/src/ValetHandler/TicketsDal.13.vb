@@ -53,7 +53,7 @@ Namespace ValetHandler
                     ' exception, so callers must handle Nothing.
                     If (System.IO.File.Exists(sFilename)) Then
 
-                        Dim fs As New IO.FileStream(sFilename, IO.FileMode.Open)
+                        Dim fs As New IO.FileStream(sFilename, IO.FileMode.Open, IO.FileAccess.Read)
                         Dim br As New IO.BinaryReader(fs)
                         Dim B() As Byte
                         ' Length is narrowed to Integer. A file beyond that range throws, and the
@@ -66,14 +66,18 @@ Namespace ValetHandler
                     End If
                 Else
 
-                    Dim bmp As New System.Windows.Media.Imaging.BitmapImage(New Uri(sFilename))
+                    Dim bmp As New System.Windows.Media.Imaging.BitmapImage()
+                    bmp.BeginInit()
+                    bmp.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
+                    bmp.StreamSource = New IO.MemoryStream(New System.Net.WebClient().DownloadData(sFilename))
+                    bmp.EndInit()
                     Dim ms As New IO.MemoryStream()
                     Dim encoder As New System.Windows.Media.Imaging.JpegBitmapEncoder()
                     Try
                         encoder.QualityLevel = 50
                         encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(bmp))
                         encoder.Save(ms)
-                        Return ms.GetBuffer()
+                        Return ms.ToArray()
                     Catch ex As Exception
                         Return Nothing
                     Finally
