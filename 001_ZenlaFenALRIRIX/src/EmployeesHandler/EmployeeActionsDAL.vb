@@ -162,7 +162,7 @@ Namespace EmployeesHandler
                 End If
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteEmployeeActions)}, EmployeeActionsDAL.", ex)
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = Nothing

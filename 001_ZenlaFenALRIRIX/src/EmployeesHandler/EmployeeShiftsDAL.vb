@@ -153,7 +153,7 @@ Namespace EmployeesHandler
                 End If
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteEmployeeShift)}, EmployeeShiftsDAL.", ex)
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -278,7 +278,7 @@ Namespace EmployeesHandler
                 _log.Error(String.Format("An error ocurred on method {0}, EmployeeTimeDAL.", "AddUpdateOrDeleteEmployeeTime"), ex)
                 result = False
                 ' The caller sees the exception, and the False assigned above is never returned.
-                Throw ex
+                Throw
             Finally
                 If cmdGetData IsNot Nothing Then cmdGetData.Dispose()
                 cmdGetData = Nothing
@@ -370,7 +370,7 @@ Namespace EmployeesHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, EmployeeTimeDAL.", "AddEmployeeTimeLog"), ex)
                 result = False
-                Throw ex
+                Throw
             Finally
                 If cmdGetData IsNot Nothing Then cmdGetData.Dispose()
                 cmdGetData = Nothing

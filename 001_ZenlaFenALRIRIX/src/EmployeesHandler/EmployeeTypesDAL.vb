@@ -120,7 +120,7 @@ Public Class EmployeeTypesDAL : Inherits GenericDALv2(Of BRAMEVEX_Objects.Employ
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, EmployeeTypesDAL.", "AddUpdateOrDeleteEmployeeType"), ex)
             _Result = False
-            Throw ex
+            Throw
         Finally
             If Cmd IsNot Nothing Then Cmd.Dispose()
             Cmd = Nothing

@@ -256,7 +256,7 @@ Namespace EmployeesHandler
                 Return GetItemFromCommand(Of Employee)(cmd)
             Catch ex As Exception
                 _log.Error($"{MethodInfo.GetCurrentMethod().ReflectedType.FullName} - {MethodInfo.GetCurrentMethod().Name}", ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -289,7 +289,7 @@ Namespace EmployeesHandler
                 End If
             Catch ex As Exception
                 _log.Error($"{MethodInfo.GetCurrentMethod().ReflectedType.FullName} - {MethodInfo.GetCurrentMethod().Name}", ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -490,7 +490,7 @@ Namespace EmployeesHandler
             Catch ex As Exception
                 _log.Error($"{MethodInfo.GetCurrentMethod().ReflectedType.FullName} - {MethodInfo.GetCurrentMethod().Name}", ex)
                 ret = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -675,7 +675,7 @@ Namespace EmployeesHandler
                 Return ret
             Catch ex As Exception
                 _log.Error($"{MethodInfo.GetCurrentMethod().ReflectedType.FullName} - {MethodInfo.GetCurrentMethod().Name}", ex)
-                Throw ex
+                Throw
             Finally
                 If ds IsNot Nothing Then
                     ds.Dispose()

@@ -118,7 +118,7 @@ Namespace ExpressPayReservationHandler
                 ck = False
                 ' The exception is logged and then rethrown, so the caller gets the exception and
                 ' ck is never returned on this path.
-                Throw ex
+                Throw
             Finally
                 ' This runs on every path, including the rethrow, and disposes the command and the
                 ' DataSet created in this call.
@@ -255,7 +255,7 @@ Namespace ExpressPayReservationHandler
             Catch ex As Exception
                 _log.Error((String.Format("An error ocurred on method {0}, MasterVehicleDAL.", System.Reflection.MethodBase.GetCurrentMethod().Name)), ex)
                 ck = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -316,7 +316,7 @@ Namespace ExpressPayReservationHandler
 
             Catch ex As Exception
                 _log.Error((String.Format("An error ocurred on method {0}, MasterVehicleDAL.", System.Reflection.MethodBase.GetCurrentMethod().Name)), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -360,7 +360,7 @@ Namespace ExpressPayReservationHandler
 
             Catch ex As Exception
                 _log.Error((String.Format("An error ocurred on method {0}, MasterVehicleDAL.", System.Reflection.MethodBase.GetCurrentMethod().Name)), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -472,7 +472,7 @@ Namespace ExpressPayReservationHandler
             Catch ex As Exception
                 _log.Error((String.Format("An error ocurred on method {0}, MasterVehicleDAL.", System.Reflection.MethodBase.GetCurrentMethod().Name)), ex)
                 ck = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

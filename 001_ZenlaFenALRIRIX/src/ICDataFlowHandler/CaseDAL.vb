@@ -64,7 +64,7 @@ Public Class CaseDAL
             Cases = Nothing
             ' Failures are logged and rethrown, so callers must handle the exception; no list is
             ' returned on error.
-            Throw ex
+            Throw
         Finally
             ' This runs on both success and error, so the command and data set are released either
             ' way.
@@ -111,7 +111,7 @@ Public Class CaseDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveCaseNotes"), ex)
             CaseNotes = Nothing
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing
@@ -157,7 +157,7 @@ Public Class CaseDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveCaseAcknowledgements"), ex)
             CaseAcknowledgements = Nothing
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing
@@ -277,7 +277,7 @@ Public Class CaseDAL
             AddUpdateOrDeleteCase = False
             ' Only the database-reported and empty-result paths return False. Anything thrown
             ' reaches the caller.
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing
@@ -380,7 +380,7 @@ Public Class CaseDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, CaseDAL.", "AddUpdateOrDeleteCaseNotes"), ex)
             AddUpdateOrDeleteCaseNotes = False
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing
@@ -483,7 +483,7 @@ Public Class CaseDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, CaseDAL.", "AddUpdateOrDeleteCaseAcknowledgements"), ex)
             AddUpdateOrDeleteCaseAcknowledgements = False
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing
@@ -536,7 +536,7 @@ Public Class CaseDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveCases"), ex)
             Cases = Nothing
-            Throw ex
+            Throw
         Finally
             If sqlCmd IsNot Nothing Then sqlCmd.Dispose()
             sqlCmd = Nothing

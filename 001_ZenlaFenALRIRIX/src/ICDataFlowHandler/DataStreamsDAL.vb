@@ -56,7 +56,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveDataStreamsToBeUpdated"), ex)
                 dss = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -104,7 +104,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveDataStreamsToBeUpdated"), ex)
                 dss = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -148,7 +148,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveDataStreamsToBeUpdated"), ex)
                 ds = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -264,7 +264,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetreiveDataStreamsValueFromSQLServer"), ex)
                 dss = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -360,7 +360,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, DatastreamsDAL.", "AddUpdateOrDeleteDatastreams"), ex)
                 result = False
                 ' Failures of the call itself are rethrown rather than turned into False.
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

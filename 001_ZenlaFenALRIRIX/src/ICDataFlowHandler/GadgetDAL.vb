@@ -65,7 +65,7 @@ Namespace ICDataFlowHandler
                 ResultList = Nothing
                 ' Logged and then rethrown, so a database failure reaches the caller instead of an
                 ' empty list.
-                Throw ex
+                Throw
             Finally
                 If Not Cmd Is Nothing Then
                     Cmd.Dispose()

@@ -39,7 +39,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveLocations"), ex)
                 Locations = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -105,7 +105,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, LocationDAL.", "UpdateLocationSettings"), ex)
                 _Result = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -41,7 +41,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveDataStreamsToBeUpdated"), ex)
                 Properties = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -122,7 +122,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveDataStreamsToBeUpdated"), ex)
                 properties = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -202,7 +202,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, PropertyDAL.", "AddUpdateOrDeleteProperty"), ex)
                 _Result = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -53,7 +53,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler." _
                   , "RetrieveSnapshotChoices"), ex)
                 result = Nothing
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -162,7 +162,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, SnapshotChoiceDAL." _
                         , "AddUpdateOrDeleteSnapshotChoice"), ex)
                 ret = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()

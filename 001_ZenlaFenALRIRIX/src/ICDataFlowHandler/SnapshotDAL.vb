@@ -46,7 +46,7 @@ Namespace ICDataFlowHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetrieveSnapshots"), ex)
                 s = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -53,7 +53,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler." _
                   , "RetreiveThresholds"), ex)
                 result = Nothing
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -164,7 +164,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, DatastreamsDAL." _
                         , "AddUpdateOrDeleteDatastreams"), ex)
                 ret = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -221,7 +221,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler." _
                   , "RetreiveThresholds"), ex)
                 result = Nothing
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -337,7 +337,7 @@ Namespace ICDataFlowHandler
                 _log.Error(String.Format("An error ocurred on method {0}, DatastreamsDAL." _
                         , "AddUpdateOrDeleteDatastreams"), ex)
                 ret = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()

@@ -92,7 +92,7 @@ Public Class UserDAL
 
             ' The exception is logged and rethrown, so callers get the exception rather than a
             ' Nothing result.
-            Throw ex
+            Throw
         Finally
             If Not cmdToExecute Is Nothing Then
                 cmdToExecute.Dispose()
@@ -179,7 +179,7 @@ Public Class UserDAL
             _log.Error(String.Format("An error ocurred on method {0}, UserDAL.", "AddUpdateOrDeletePermissions"), ex)
             bReturn = False
 
-            Throw ex
+            Throw
         Finally
             If Not myCMD Is Nothing Then
                 myCMD.Dispose()

@@ -52,7 +52,7 @@ Public Class ViewDAL
 
             ' The exception is logged and rethrown, so callers see the exception rather than a
             ' Nothing result.
-            Throw ex
+            Throw
         Finally
             If Not cmdToExecute Is Nothing Then
                 cmdToExecute.Dispose()
@@ -98,7 +98,7 @@ Public Class ViewDAL
             _log.Error(String.Format("An error ocurred on method {0}, ICDataFlowHandler.", "RetreiveThresholds"), ex)
             lReturn = Nothing
 
-            Throw ex
+            Throw
         Finally
             If Not cmdToExecute Is Nothing Then
                 cmdToExecute.Dispose()
@@ -197,7 +197,7 @@ Public Class ViewDAL
             _log.Error(String.Format("An error ocurred on method {0}, DatastreamsDAL.", "AddUpdateOrDeleteDatastreams"), ex)
             bReturn = False
 
-            Throw ex
+            Throw
         Finally
             If Not myCMD Is Nothing Then
                 myCMD.Dispose()
@@ -289,7 +289,7 @@ Public Class ViewDAL
             _log.Error(String.Format("An error ocurred on method {0}, DatastreamsDAL.", "AddUpdateOrDeleteDatastreams"), ex)
             bReturn = False
 
-            Throw ex
+            Throw
         Finally
             If Not myCMD Is Nothing Then
                 myCMD.Dispose()

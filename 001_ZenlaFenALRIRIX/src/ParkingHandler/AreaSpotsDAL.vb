@@ -37,7 +37,7 @@ Namespace ParkingHandler
                     ' rather than a Nothing result.
                     _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveAreaSpots"), ex)
                     RetrieveAreaSpots = Nothing
-                    Throw ex
+                    Throw
                 End Try
             End Using
         End Function
@@ -58,7 +58,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveAreaSpots"), ex)
                     RetrieveAreaSpotsByAreaId = Nothing
-                    Throw ex
+                    Throw
                 End Try
             End Using
         End Function
@@ -85,7 +85,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveAreaSpotsByAreaIDAndSpotNumber"), ex)
                     RetrieveAreaSpotsByAreaIDAndSpotNumber = Nothing
-                    Throw ex
+                    Throw
                 End Try
             End Using
         End Function
@@ -191,7 +191,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, AreaSpotsDAL.", "AddUpdateOrDeleteAreaSpot"), ex)
                     AddUpdateOrDeleteAreaSpot = False
-                    Throw ex
+                    Throw
                 Finally
                     ' The data set is disposed on every path, including after a rethrow.
                     If DS IsNot Nothing Then DS.Dispose()
@@ -259,7 +259,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, AreasDAL.", "UpdateAreasSpotStatusBySpotNumber"), ex)
                     UpdateAreaSpotStatusBySpotNumber = False
-                    Throw ex
+                    Throw
                 Finally
                     If DS IsNot Nothing Then DS.Dispose()
                 End Try
@@ -282,7 +282,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetClosestSpots"), ex)
                     IsValidSpot = False
-                    Throw ex
+                    Throw
                 End Try
             End Using
         End Function
@@ -313,7 +313,7 @@ Namespace ParkingHandler
                 Catch ex As Exception
                     _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetClosestSpots"), ex)
                     mylist = Nothing
-                    Throw ex
+                    Throw
                 End Try
             End Using
             ' Returned only on success; any error is rethrown before this line is reached.

@@ -59,7 +59,7 @@ Namespace ParkingHandler
                 lRetVal = Nothing
                 ' Unlike RetrieveHotelInterfaceBatchTransactions, this rethrows after logging, so
                 ' callers never receive Nothing from a failure.
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -197,7 +197,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, AreasDAL.", "AddUpdateOrDeleteArea"), ex)
                 lRetVal = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

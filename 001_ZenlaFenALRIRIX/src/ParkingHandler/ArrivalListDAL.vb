@@ -64,7 +64,7 @@ Public Class ArrivalListDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, AreasDAL.", "AddArrivalListLog"), ex)
             AddArrivalListLog = False
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing

@@ -177,7 +177,7 @@ Public Class CashTransactionDAL
         Catch ex As Exception
             _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteCashTransaction)}, CashTransactionDAL.", ex)
             Resultado = False
-            Throw ex
+            Throw
         Finally
             If Command IsNot Nothing Then Command.Dispose()
             Command = Nothing
@@ -216,7 +216,7 @@ Public Class CashTransactionDAL
 
         Catch ex As Exception
             _log.Error($"An error ocurred on method {NameOf(UpdateCashTaxes)}, CashTransactionDAL.", ex)
-            Throw ex
+            Throw
         Finally
             If Command IsNot Nothing Then Command.Dispose()
             Command = Nothing
@@ -261,7 +261,7 @@ Public Class CashTransactionDAL
             End If
         Catch ex As Exception
             _log.Error($"An error ocurred on method {NameOf(GetPrepaidCashAmount)}, ParkingHandler.", ex)
-            Throw ex
+            Throw
         Finally
             If Command IsNot Nothing Then Command.Dispose()
             Command = Nothing

@@ -229,7 +229,7 @@ Namespace ParkingHandler
             _log.Error(String.Format("An error ocurred on method {0}, CompTransactionDAL.",
                                      "AddUpdateOrDeleteCompTransaction"),
                        ex)
-            Throw ex
+            Throw
          Finally
             'Close Connection
             If Not Cmd Is Nothing Then
@@ -280,7 +280,7 @@ Namespace ParkingHandler
 
          Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, CompTransactionDAL.", "UpdateCompTaxes"), ex)
-            Throw ex
+            Throw
          Finally
             If Not (Cmd Is Nothing) Then
                Cmd.Dispose()
@@ -341,7 +341,7 @@ Namespace ParkingHandler
 
          Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetPrepaidCompAmount"), ex)
-            Throw ex
+            Throw
          Finally
             If Not (Cmd Is Nothing) Then
                Cmd.Dispose()

@@ -172,7 +172,7 @@ Namespace ParkingHandler
             _log.Error(String.Format("An error ocurred on method {0}, CreditCardResponseDAL.",
                                      "AddUpdateOrDeleteCreditCardResponse"),
                        ex)
-            Throw ex
+            Throw
          Finally
             'Close Connection
             If Not Cmd Is Nothing Then

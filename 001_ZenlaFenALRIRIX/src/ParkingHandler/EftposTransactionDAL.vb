@@ -206,7 +206,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, EftposTransactionDAL.", "AddUpdateOrDeleteEftposTransaction"), ex)
                 AddUpdateOrDeleteEftposTransaction = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -240,7 +240,7 @@ Namespace ParkingHandler
                 Next
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, EftposTransactionDAL.", "UpdateEftposTaxes"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -288,7 +288,7 @@ Namespace ParkingHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetPrepaidEftposAmount"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

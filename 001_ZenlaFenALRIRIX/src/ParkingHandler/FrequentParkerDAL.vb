@@ -112,7 +112,7 @@ Public Class FrequentParkerDAL
             ' The exception is logged here, then rethrown so the caller still sees it.
             _log.Error(String.Format("An error ocurred on method {0}, FrequentParkerDAL.", "AddUpdateOrDeleteFrequentParkerActivity"), ex)
             AddUpdateOrDeleteFrequentParkerActivity = False
-            Throw ex
+            Throw
         Finally
             ' Runs on success and failure alike, so the command and DataSet are released on every
             ' path.
@@ -218,7 +218,7 @@ Public Class FrequentParkerDAL
             ' Logged, then rethrown to the caller.
             _log.Error(String.Format("An error ocurred on method {0}, FrequentParkerDAL.", "AddUpdateOrDeleteFrequentParkerActivity"), ex)
             AddUpdateOrDeleteFrequentParkerActivityAtMaster = False
-            Throw ex
+            Throw
         Finally
             ' Disposes the command and DataSet whether or not the call succeeded.
             If cmdToExecute IsNot Nothing Then
@@ -274,7 +274,7 @@ Public Class FrequentParkerDAL
         Catch ex As Exception
             ' Logged under ParkingHandler, then rethrown to the caller.
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveFrequentParkerActivity"), ex)
-            Throw ex
+            Throw
         Finally
             If ds IsNot Nothing Then
                 ds.Dispose()

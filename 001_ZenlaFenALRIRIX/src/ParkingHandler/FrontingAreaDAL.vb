@@ -31,7 +31,7 @@ Public Class FrontingAreaDAL
             ' Nothing.
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveFrontingAreas"), ex)
             RetrieveFrontingAreas = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing
@@ -105,7 +105,7 @@ Public Class FrontingAreaDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, AreasDAL.", "AddUpdateOrDeleteFrontingArea"), ex)
             AddUpdateOrDeleteFrontingArea = False
-            Throw ex
+            Throw
         Finally
             ' cmd and ds are disposed on every path, including when an exception is rethrown.
             If cmd IsNot Nothing Then cmd.Dispose()

@@ -35,7 +35,7 @@ Public Class FrontingEmployeeDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveFrontingEmployees"), ex)
             RetrieveFrontingEmployees = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing

@@ -31,7 +31,7 @@ Public Class FrontingMonitorEmployeeDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveFrontingMonitorEmployees"), ex)
             RetrieveFrontingMonitorEmployees = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing

@@ -39,7 +39,7 @@ Namespace ParkingHandler
          Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveGarageAccess"), ex)
             rtn = Nothing
-            Throw ex
+            Throw
          Finally
             If Not (Cmd Is Nothing) Then
                Cmd.Dispose()
@@ -157,7 +157,7 @@ Namespace ParkingHandler
             _log.Error(String.Format("An error ocurred on method {0}, GarageAccessDAL.",
                                      "AddUpdateOrDeleteGarageAccess"),
                        ex)
-            Throw ex
+            Throw
          Finally
             'Close Connection
             If Not Cmd Is Nothing Then

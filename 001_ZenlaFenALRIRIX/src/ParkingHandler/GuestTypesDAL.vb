@@ -384,7 +384,7 @@ Namespace ParkingHandler
                 IsSuccessful = False
                 ' Unlike the other methods in this class, exceptions here are logged and rethrown.
                 ' Callers must catch them, and ErrorID is not updated on this path.
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

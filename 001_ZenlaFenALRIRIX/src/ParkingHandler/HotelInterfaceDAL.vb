@@ -194,7 +194,7 @@ Namespace ParkingHandler
                 lRetVal = False
                 ' Rethrowing sends execution failures to the caller. Errors the procedure reports
                 ' itself only come back as False.
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -285,7 +285,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, HotelInterfaceDAL.", "AddInterfaceStatus"), ex)
                 lRetVal = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -26,7 +26,7 @@ Public Class HotelsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveHotels"), ex)
             RetrieveHotels = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing
@@ -114,7 +114,7 @@ Public Class HotelsDAL
         Catch ex As Exception
             _log.Error(String.Format("{0} - {1}", Reflection.MethodBase.GetCurrentMethod.ReflectedType.FullName, Reflection.MethodBase.GetCurrentMethod.Name), ex)
             AddUpdateOrDeleteHotel = False
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing

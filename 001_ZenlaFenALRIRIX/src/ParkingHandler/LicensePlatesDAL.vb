@@ -40,7 +40,7 @@ Namespace ParkingHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", NameOf(RetrieveStates)), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -94,7 +94,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 IsValidLicensePlate = False
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", NameOf(IsValidLicensePlate)), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -128,7 +128,7 @@ Namespace ParkingHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", NameOf(RetrieveStateByAbbrev)), ex)
 
                 ret = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -242,7 +242,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, StateDAL.", NameOf(AddUpdateOrDeleteState)), ex)
                 AddUpdateOrDeleteState = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

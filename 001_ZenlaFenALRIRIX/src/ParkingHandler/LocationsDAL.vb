@@ -40,7 +40,7 @@ Public Class LocationsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetreiveLocations"), ex)
             RetrieveLocations = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing
@@ -59,7 +59,7 @@ Public Class LocationsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetreiveLocations"), ex)
             RetrieveAllLocations = Nothing
-            Throw ex
+            Throw
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
             cmd = Nothing
@@ -159,7 +159,7 @@ Public Class LocationsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, LocationsDAL.", "AddUpdateOrDeleteLocation"), ex)
             AddUpdateOrDeleteLocation = False
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then cmd.Dispose()
             cmd = Nothing

@@ -105,7 +105,7 @@ Public Class ManagersLogEventDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, AreasDAL.", "AddManagersLogEvent"), ex)
             AddManagersEventLog = False
-            Throw ex
+            Throw
         Finally
             If Not command Is Nothing Then
                 command.Dispose()

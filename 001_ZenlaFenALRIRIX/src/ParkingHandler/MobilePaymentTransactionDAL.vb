@@ -266,7 +266,7 @@ Public Class MobilePaymentTransactionDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, CreditCardTransactionDAL.", "AddUpdateOrDeleteMobilePaymentTransaction"), ex)
             AddUpdateOrDeleteMobilePaymentTransaction = False
-            Throw ex
+            Throw
         Finally
             If Not command Is Nothing Then
                 command.Dispose()
@@ -324,7 +324,7 @@ Public Class MobilePaymentTransactionDAL
             End If
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetPrepaidMobilePaymentAmount"), ex)
-            Throw ex
+            Throw
         Finally
             If Not command Is Nothing Then
                 command.Dispose()
@@ -374,7 +374,7 @@ Public Class MobilePaymentTransactionDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, MobilePaymentTransactionDAL.", "UpdateMobilePaymentTaxes"), ex)
 
-            Throw ex
+            Throw
         Finally
 
             If Not command Is Nothing Then

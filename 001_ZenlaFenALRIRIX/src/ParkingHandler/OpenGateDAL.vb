@@ -43,7 +43,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveOpenGate"), ex)
                 oReturnList = Nothing
-                Throw ex
+                Throw
             Finally
                 If oCmd IsNot Nothing Then oCmd.Dispose()
                 oCmd = Nothing
@@ -148,7 +148,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, OpenGateDAL.", "AddUpdateOrDeleteOpenGate"), ex)
                 bResult = False
-                Throw ex
+                Throw
             Finally
                 If oCmd IsNot Nothing Then oCmd.Dispose()
                 oCmd = Nothing

@@ -227,7 +227,7 @@ Public Class PartiesDAL
                                      "AddUpdateOrDeleteParties",
                                      "PartiesDAL"), ex)
             bSuccess = False
-            Throw ex
+            Throw
         Finally
             If sp IsNot Nothing Then
                 sp.Dispose()

@@ -41,7 +41,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrievePlayerCardEntry"), ex)
                 oReturnList = Nothing
-                Throw ex
+                Throw
             Finally
                 If oCmd IsNot Nothing Then oCmd.Dispose()
                 oCmd = Nothing
@@ -82,7 +82,7 @@ Namespace ParkingHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveNumberOfDailyVisits"), ex)
-                Throw ex
+                Throw
             Finally
                 If oCmd IsNot Nothing Then oCmd.Dispose()
                 oCmd = Nothing
@@ -195,7 +195,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, PlayerCardEntryDAL.", "AddUpdateOrDeletePlayerCardEntry"), ex)
                 bResult = False
-                Throw ex
+                Throw
             Finally
                 If oCmd IsNot Nothing Then oCmd.Dispose()
                 oCmd = Nothing

@@ -181,7 +181,7 @@ Public Class PlayerCardTransactionDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, PlayerCardTransactionDAL.", "AddUpdateOrDeletePlayerCardTransaction"), ex)
             AddUpdateOrDeletePlayerCardTransaction = False
-            Throw ex
+            Throw
         Finally
             If cmdDiscount IsNot Nothing Then
                 cmdDiscount.Dispose()
@@ -229,7 +229,7 @@ Public Class PlayerCardTransactionDAL
             Next
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, PlayerCardTransactionDAL.", "UpdatePlayerCardTaxes"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdPlayerCardTax IsNot Nothing Then
                 cmdPlayerCardTax.Dispose()
@@ -290,7 +290,7 @@ Public Class PlayerCardTransactionDAL
 
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "GetPrepaidPlayerCardAmount"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdPrepaidPC IsNot Nothing Then
                 cmdPrepaidPC.Dispose()

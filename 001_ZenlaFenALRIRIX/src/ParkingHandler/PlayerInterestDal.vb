@@ -38,7 +38,7 @@ Public Class PlayerInterestDAL
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrievePlayerInterest"), ex)
             ' The Nothing is never seen by callers because the exception is rethrown right after.
             RetrievePlayerInterest = Nothing
-            Throw ex
+            Throw
         Finally
             If cmdPlayerInterest IsNot Nothing Then
                 cmdPlayerInterest.Dispose()
@@ -122,7 +122,7 @@ Public Class PlayerInterestDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, PlayerInterestDAL.", "AddUpdateOrDeletePlayerInterest"), ex)
             AddUpdateOrDeletePlayerInterest = False
-            Throw ex
+            Throw
         Finally
             If cmdDiscount IsNot Nothing Then
                 cmdDiscount.Dispose()

@@ -37,7 +37,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetreiveTaxes"), ex)
                 RetreiveTaxes = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -141,7 +141,7 @@ Namespace ParkingHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, TaxesDAL.", "AddUpdateOrDeleteTax"), ex)
                 AddUpdateOrDeleteTax = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -188,7 +188,7 @@ Namespace ParkingHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, TaxesDAL.", "UpdateTicketTaxes"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then cmd.Dispose()
                 cmd = Nothing

@@ -32,7 +32,7 @@ Public Class TypeClaimsDAL
             _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.",
                                      "RetreiveTypeClaims"), ex)
             oList = Nothing
-            Throw ex
+            Throw
         Finally
             If sp IsNot Nothing Then
                 sp.Dispose()
@@ -145,7 +145,7 @@ Public Class TypeClaimsDAL
             _log.Error(String.Format("An error ocurred on method {0}, TypeClaimsDAL.",
                                      "AddUpdateOrDeleteTypeClaim"), ex)
             bSuccess = False
-            Throw ex
+            Throw
         Finally
             If sp IsNot Nothing Then
                 sp.Dispose()

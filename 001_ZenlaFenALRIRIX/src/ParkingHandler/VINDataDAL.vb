@@ -114,7 +114,7 @@ Namespace ParkingHandler
                     ' The exception is logged and then rethrown, so a failure inside the call
                     ' reaches the caller. The method only returns False for errors the procedure
                     ' itself reports.
-                    Throw ex
+                    Throw
                 Finally
                     ' ds is still Nothing if the call failed before the data set was assigned.
                     If Not ds Is Nothing Then

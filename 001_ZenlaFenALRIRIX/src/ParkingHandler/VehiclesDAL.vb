@@ -39,7 +39,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveVehicleMakes"), ex)
                 RetrieveVehicleMakes = Nothing
-                Throw ex
+                Throw
 
             Finally
                 ' The command is disposed whether the lookup succeeded or threw.
@@ -136,7 +136,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, VehicleDAL.", "AddUpdateOrDeleteMakes"), ex)
                 AddUpdateOrDeleteMake = False
-                Throw ex
+                Throw
 
             Finally
                 ' Disposal runs on every path. On the rethrow path, the exception still reaches
@@ -166,7 +166,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveVehicleModels"), ex)
                 RetrieveVehicleModels = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -250,7 +250,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, VehicleDAL.", "AddUpdateOrDeleteModel"), ex)
                 AddUpdateOrDeleteModel = False
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -283,7 +283,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveVehicleColors"), ex)
                 RetrieveVehicleColors = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -369,7 +369,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, VehicleDAL.", "AddUpdateOrDeleteColors"), ex)
                 AddUpdateOrDeleteColors = False
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -399,7 +399,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetrieveVehicleModesByMake"), ex)
                 RetrieveVehicleModesByMake = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -433,7 +433,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "IsValidVehicleMake"), ex)
                 CVPObj = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -469,7 +469,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "IsValidVehicleModel"), ex)
                 CVPObj = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -503,7 +503,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "IsValidVehicleColor"), ex)
                 CVPObj = Nothing
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()
@@ -568,7 +568,7 @@ Namespace ParkingHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, VehicleDAL.", "CheckAndAddMakeAndModel"), ex)
                 CheckAndAddMakeAndModel = False
-                Throw ex
+                Throw
 
             Finally
                 If Not CMD Is Nothing Then CMD.Dispose()

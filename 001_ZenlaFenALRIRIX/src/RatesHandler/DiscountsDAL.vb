@@ -103,7 +103,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(RetrieveDiscountGroup)}, RatesHandler.", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlcomm IsNot Nothing Then sqlcomm.Dispose() : sqlcomm = Nothing
             End Try
@@ -152,7 +152,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(RetrieveDiscountReason)}, RatesHandler.", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlcomm IsNot Nothing Then sqlcomm.Dispose() : sqlcomm = Nothing
             End Try
@@ -232,7 +232,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"AddUpdateOrDeleteDiscount_Groups"}, DiscountsDAL.", ex)
 
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 ' The data set is disposed on every path, including the True returns, after its
@@ -310,7 +310,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"AddUpdateOrDeleteDiscount_Reasons"}, DiscountsDAL.", ex)
 
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 If ds IsNot Nothing Then ds.Dispose() : ds = Nothing
@@ -413,7 +413,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteDiscountCompany)}, DiscountsDAL.", ex)
 
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 If ds IsNot Nothing Then ds.Dispose() : ds = Nothing
@@ -869,7 +869,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error Ocurred. {Reflection.MethodBase.GetCurrentMethod.ReflectedType.FullName} - {Reflection.MethodBase.GetCurrentMethod.Name}", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlCommTD IsNot Nothing Then sqlCommTD.Dispose() : sqlCommTD = Nothing
             End Try
@@ -958,7 +958,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(IsValidationUsed)}, DiscountsDAL.", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlcomm IsNot Nothing Then sqlcomm.Dispose() : sqlcomm = Nothing
             End Try
@@ -986,7 +986,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(IsValidationRangeValid)}, DiscountsDAL.", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlcomm IsNot Nothing Then sqlcomm.Dispose() : sqlcomm = Nothing
             End Try
@@ -1086,7 +1086,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteDiscounts)}, DiscountsDAL.", ex)
 
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 If ds IsNot Nothing Then ds.Dispose() : ds = Nothing
@@ -1187,7 +1187,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {NameOf(AddUpdateOrDeleteDiscountSold)}, DiscountsDAL.", ex)
 
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 If ds IsNot Nothing Then ds.Dispose() : ds = Nothing
@@ -1251,7 +1251,7 @@ Namespace RatesHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"AddUpdateDiscountSoldPrinted"}, DiscountsDAL.", ex)
-                Throw ex
+                Throw
             Finally
                 If sqlComm IsNot Nothing Then sqlComm.Dispose() : sqlComm = Nothing
                 If ds IsNot Nothing Then ds.Dispose() : ds = Nothing

@@ -140,7 +140,7 @@ Namespace RatesHandler
                 ' Logged here and rethrown; the assignment to bResult has no effect on the caller.
                 _log.Error(String.Format("An error ocurred on method {0}, PostingDAL.", "AddUpdateOrDeletePosting"), ex)
                 bResult = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -277,7 +277,7 @@ Namespace RatesHandler
                 End If
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, PostingHandler.", "GetHotelPostingAmount"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -392,7 +392,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, PostingDAL.", "AddUpdateOrDeleteHotelRegistration"), ex)
                 bResult = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -613,7 +613,7 @@ Namespace RatesHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveHotelRegistrations"), ex)
                 Registrations = Nothing
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -709,7 +709,7 @@ Namespace RatesHandler
                 Next
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, PostingDAL.", "UpdatePostingTaxes"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

@@ -105,7 +105,7 @@ Public Class RatesDAL
             ' receives the Nothing assigned here.
             _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveRates"), ex)
             rateList = Nothing
-            Throw ex
+            Throw
         Finally
             ' Only the command and dataset are disposed here; connections are not closed by this
             ' method.
@@ -152,7 +152,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveRateSchedule"), ex)
             rateScheduleList = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -192,7 +192,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveRateScheduleTimeframes"), ex)
             rateScheduleTimeframeList = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -227,7 +227,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveSwitchRates"), ex)
             rateList = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -262,7 +262,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, RatesHandler.", "RetrieveAriaDisplayRates"), ex)
             rateList = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -453,7 +453,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, , {1}.", "AddUpdateOrDeleteRates", "RatesDAL"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -584,7 +584,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, , {1}.", "AddUpdateOrDeleteRateSchedules", "RatesDAL"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -691,7 +691,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, , {1}.", "AddUpdateOrDeleteRateSchedulesTimeFrames", "RatesDAL"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing
@@ -909,7 +909,7 @@ Public Class RatesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, RatesDAL.", "AddUpdateOrDeleteHotelGroups"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then cmd.Dispose()
             cmd = Nothing

@@ -35,7 +35,7 @@ Public Class ReportsDAL
                                        ex)
             Reports = Nothing
 
-            Throw ex
+            Throw
         Finally
             SqlCmd?.Dispose()
             SqlCmd = Nothing
@@ -358,7 +358,7 @@ Public Class ReportsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ReportsDAL.", "NBCAddOrUpdateEODFiles"), ex)
             retval = False
-            Throw ex
+            Throw
         Finally
             If SqlCmd IsNot Nothing Then
                 SqlCmd.Dispose()

@@ -34,7 +34,7 @@ Public Class SessionKeysDAL
             _log.Error(String.Format("An error ocurred on method {0}, SessionHandler.", "RetrieveSessionKey"), ex)
             RetrieveSessionKey = Nothing
 
-            Throw ex
+            Throw
         Finally
 
             If (Not cmd Is Nothing) Then

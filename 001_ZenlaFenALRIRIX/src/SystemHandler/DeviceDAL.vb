@@ -232,7 +232,7 @@ Namespace SystemHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, DeviceDAL.", "AddUpdateOrDeleteDevice"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -261,7 +261,7 @@ Namespace SystemHandler
                 Return GetItemFromCommand(Of Device)(cmd)
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveDeviceByMACAddresses"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -296,7 +296,7 @@ Namespace SystemHandler
                 Return valToReturn
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "DeviceMACMatchesSessionMAC"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -324,7 +324,7 @@ Namespace SystemHandler
                 Return valToReturn
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "SendDeviceNotes"), ex)
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

@@ -172,7 +172,7 @@ Public Class PermissionsDAL
             Return lstRes
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrievePermissions"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
             cmdToExecute = Nothing
@@ -218,7 +218,7 @@ Public Class PermissionsDAL
             Return lstRes
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrievePermissionsByUserProfile"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
             cmdToExecute = Nothing
@@ -420,7 +420,7 @@ Public Class PermissionsDAL
             Return lstRes
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrievePermissionsByUserID"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
             cmdToExecute = Nothing
@@ -505,7 +505,7 @@ Public Class PermissionsDAL
             Return bRes
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, UserDAL.", "AddUpdateOrDeletePermission"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
             cmdToExecute = Nothing
@@ -585,7 +585,7 @@ Public Class PermissionsDAL
             Return bRes
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, UserDAL.", "AddUpdateOrDeleteAdditionalPermission"), ex)
-            Throw ex
+            Throw
         Finally
             If cmdToExecute IsNot Nothing Then cmdToExecute.Dispose()
             cmdToExecute = Nothing

@@ -37,7 +37,7 @@ Namespace SystemHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {System.Reflection.MethodBase.GetCurrentMethod().Name}, MasterVehicleDAL.", ex)
-                Throw ex
+                Throw
             End Try
         End Function
 

@@ -25,7 +25,7 @@ Public Class PreferencesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrievePreference"), ex)
             RetrievePreference = Nothing
-            Throw ex
+            Throw
         Finally
             ' The command is disposed on both the success path and the rethrow path.
             If Not (Command Is Nothing) Then
@@ -50,7 +50,7 @@ Public Class PreferencesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "SetPreference"), ex)
             SetPreference = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (Command Is Nothing) Then
                 Command.Dispose()

@@ -44,7 +44,7 @@ Namespace SystemHandler
                 ' The exception is logged and rethrown, so callers see failures rather than an
                 ' empty list.
                 _log.Error($"An error ocurred on method {"RetrieveProperties"}, SystemHandler.", ex)
-                Throw ex
+                Throw
             End Try
         End Function
 
@@ -70,7 +70,7 @@ Namespace SystemHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"RetrievePropertiesFromCentral"}, SystemHandler.", ex)
-                Throw ex
+                Throw
             End Try
         End Function
 
@@ -115,7 +115,7 @@ Namespace SystemHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"RetrieveProperties"}, SystemHandler.", ex)
-                Throw ex
+                Throw
             End Try
         End Function
 
@@ -157,7 +157,7 @@ Namespace SystemHandler
 
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"RetrievePropertyByDeviceID"}, SystemHandler.", ex)
-                Throw ex
+                Throw
             End Try
         End Function
 
@@ -276,7 +276,7 @@ Namespace SystemHandler
                     AddUpdateOrDeleteProperties = False
                     ' Unlike AddUpdateOrDeleteRatings, this method rethrows. Callers get either a
                     ' Boolean or an exception.
-                    Throw ex
+                    Throw
                 Finally
                     ' This runs on every path, including the rethrow, so the data set is always
                     ' disposed.

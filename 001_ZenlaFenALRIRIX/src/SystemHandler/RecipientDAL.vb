@@ -98,7 +98,7 @@ Public Class RecipientDAL
         Catch ex As Exception
             _log.Error(String.Format("{0} - {1}", System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name), ex)
             AddUpdateOrDeleteRecipient = False
-            Throw ex
+            Throw
         Finally
             If Not (Command Is Nothing) Then
                 Command.Dispose()

@@ -28,7 +28,7 @@ Namespace SystemHandler
 
       Catch ex As Exception
         _log.Error(String.Format("An error ocurred on method {0}, ParkingHandler.", "RetreiveServiceStatus"), ex)
-        Throw ex
+        Throw
       Finally
         If Not cmd Is Nothing Then
           cmd.Dispose()

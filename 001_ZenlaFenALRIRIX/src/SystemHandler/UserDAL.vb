@@ -61,7 +61,7 @@ Public Class UserDAL
             ' The error is logged here and still propagates to the caller.
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveUsers"), ex)
             RetrieveUsers = Nothing
-            Throw ex
+            Throw
         Finally
             ' Runs after the Return value has been produced, so the command is disposed on success
             ' and on failure alike.
@@ -101,7 +101,7 @@ Public Class UserDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveUserByUsername"), ex)
             RetrieveUserByUsername = Nothing
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then
                 cmd.Dispose()
@@ -129,7 +129,7 @@ Public Class UserDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveUserByUserId"), ex)
             RetrieveUserByUserId = Nothing
-            Throw ex
+            Throw
         End Try
 
     End Function
@@ -349,7 +349,7 @@ Public Class UserDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, UserDAL.", "AddUpdateOrDeleteUser"), ex)
             AddUpdateOrDeleteUser = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then
                 cmd.Dispose()
@@ -430,7 +430,7 @@ Public Class UserDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, UserDAL.", "AddUpdateOrDeleteUser"), ex)
             AddUserFailedAttempt = False
-            Throw ex
+            Throw
         Finally
             If Not (cmd Is Nothing) Then
                 cmd.Dispose()

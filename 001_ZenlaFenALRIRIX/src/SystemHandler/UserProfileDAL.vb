@@ -47,7 +47,7 @@ Namespace SystemHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, SystemHandler.", "RetrieveUserProfiles"), ex)
                 RetrieveUserProfiles = Nothing
-                Throw ex
+                Throw
             Finally
                 If (Command IsNot Nothing) Then
                     Command.Dispose()
@@ -178,7 +178,7 @@ Namespace SystemHandler
                 _log.Error(String.Format("An error ocurred on method {0}, UserProfileDAL.", _
                                             "AddUpdateOrDeleteUserProfile"), ex)
                 AddUpdateOrDeleteUserProfile = False
-                Throw ex
+                Throw
             Finally
                 If (Command IsNot Nothing) Then
                     Command.Dispose()

@@ -88,7 +88,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, AccessTimeZonesDAL.", "AddUpdateOrDeleteAccessTimeZones"), ex)
                 AddUpdateOrDeleteAccessTimeZones = False
-                Throw ex
+                Throw
             Finally
                 ' Finally runs on every path, including the early Returns and the rethrow, so the
                 ' command and data set are always released.
@@ -117,7 +117,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveAccessTimeZones"), ex)
                 RetreiveAccessTimeZones = Nothing
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose() : cmd = Nothing
             End Try
@@ -194,7 +194,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, AccessTimeZonesDAL.", "AddUpdateOrDeleteAccessTimeZoneRanges"), ex)
                 AddUpdateOrDeleteAccessTimeZoneRanges = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose() : cmd = Nothing
                 If Not ds Is Nothing Then ds.Dispose() : ds = Nothing
@@ -220,7 +220,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveAccessTimeZoneRanges"), ex)
                 RetrieveAccessTimeZoneRanges = Nothing
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose() : cmd = Nothing
             End Try

@@ -70,7 +70,7 @@ Namespace ValetHandler
                 result = 0
                 ' Because the exception is rethrown, the result = 0 above never reaches the
                 ' caller.
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -127,7 +127,7 @@ Namespace ValetHandler
                 _log.Error($"An error ocurred on method {"AddOrDeleteAlertLogEntry"}, SystemHandler.",
                            ex)
                 result = 0
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -214,7 +214,7 @@ Namespace ValetHandler
                 _log.Error($"An error ocurred on method {"AddOrDeleteAlertLogEntry"}, SystemHandler.",
                            ex)
                 result = 0
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()

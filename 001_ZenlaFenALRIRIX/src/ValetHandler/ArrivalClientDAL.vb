@@ -96,7 +96,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ArrivalClientDAL.", "AddArrivalListData"), ex)
                 AddArrivalListData = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then cmd.Dispose()
                 cmd = Nothing
@@ -126,7 +126,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ArrivalClientDAL.", "AddArrivalListData"), ex)
                 bResult = False
-                Throw ex
+                Throw
             End Try
             ' Reached only on success, since every failure rethrows.
             _log.Info(String.Format("End : {0}", System.Reflection.MethodBase.GetCurrentMethod().Name))

@@ -68,7 +68,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"RetrieveAudioByPTID"}, ValetHandler.",
                            ex)
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -94,7 +94,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error($"An error ocurred on method {"RetrieveAudioByAudioID"}, ValetHandler.",
                            ex)
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()

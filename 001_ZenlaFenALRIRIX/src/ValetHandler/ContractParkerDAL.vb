@@ -140,7 +140,7 @@ Namespace ValetHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", MethodBase.GetCurrentMethod.Name), ex)
-                Throw ex
+                Throw
             Finally
                 If ds IsNot Nothing Then
                     ds.Dispose()

@@ -89,7 +89,7 @@ Public Class GarageEntryExitDAL
             _log.Error(String.Format("An error ocurred on method {0}, GarageEntryExitDAL.",
                                      "AddGarageEntryExit"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()
@@ -190,7 +190,7 @@ Public Class GarageEntryExitDAL
             End If
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveGarageEntryExit"), ex)
-            Throw ex
+            Throw
         Finally
             If Not ds Is Nothing Then
                 ds.Dispose()
@@ -222,7 +222,7 @@ Public Class GarageEntryExitDAL
 
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsEmployeeInGarage"), ex)
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()

@@ -66,7 +66,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, AddGateVend.", "AddGateVend"), ex)
                 AddGateVend = False
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()
@@ -140,7 +140,7 @@ Namespace ValetHandler
                 End If
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveGarageEntryExit"), ex)
-                Throw ex
+                Throw
             Finally
                 If Not ds Is Nothing Then
                     ds.Dispose()
@@ -168,7 +168,7 @@ Namespace ValetHandler
                 IsEmployeeInGarage = CBool(MyBase.GetValueFromCommand(cmd))
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsEmployeeInGarage"), ex)
-                Throw ex
+                Throw
             Finally
                 If Not cmd Is Nothing Then
                     cmd.Dispose()

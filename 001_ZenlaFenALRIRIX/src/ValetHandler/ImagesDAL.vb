@@ -59,7 +59,7 @@ Public Class ImagesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveImagesByPTID"), ex)
             _Result = Nothing
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()
@@ -80,7 +80,7 @@ Public Class ImagesDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveImageByImageID"), ex)
             _Result = Nothing
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()

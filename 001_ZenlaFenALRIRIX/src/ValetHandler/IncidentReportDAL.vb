@@ -155,7 +155,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveIncidentReports"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If DS IsNot Nothing Then
                     DS.Dispose()
@@ -381,7 +381,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, IncidentReportDAL.", "AddUpdateOrDeleteIncidentReport"), ex)
                 blnResult = False
-                Throw ex
+                Throw
             Finally
                 If SqlCmd IsNot Nothing Then SqlCmd.Dispose()
                 SqlCmd = Nothing

@@ -88,7 +88,7 @@ Public Class ParcsGarageEntryExitDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ParcsGarageEntryExitDAL.", "AddParcsGarageEntryExit"), ex)
             blnReturnedValue = False
-            Throw ex
+            Throw
         Finally
             ' Both objects are disposed on every path, including the rethrow.
             If myCmd IsNot Nothing Then myCmd.Dispose() : myCmd = Nothing
@@ -198,7 +198,7 @@ Public Class ParcsGarageEntryExitDAL
             End If
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveparcsGarageEntryExit"), ex)
-            Throw ex
+            Throw
         Finally
             If ds IsNot Nothing Then
                 ds.Dispose()

@@ -89,7 +89,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ParkingEmailReceiptsDAL.", "AddParkingEMailReceipt"), ex)
                 blnResult = False
-                Throw ex
+                Throw
             Finally
                 If SqlCmd IsNot Nothing Then SqlCmd.Dispose()
                 SqlCmd = Nothing

@@ -124,7 +124,7 @@ Public Class ParkingMovementDAL
             _log.Error(String.Format("An error ocurred on method {0}, TaxesDAL.",
                                      "AddParkingMovement"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()
@@ -206,7 +206,7 @@ Public Class ParkingMovementDAL
             _log.Error(String.Format("An error ocurred on method {0}, ParkingMovementDAL.",
                                      "AddParkingLog"), ex)
             success = False
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()

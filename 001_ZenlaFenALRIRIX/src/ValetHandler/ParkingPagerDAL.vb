@@ -150,7 +150,7 @@ Public Class ParkingPagerDAL
 
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveParkingPager"), ex)
-            Throw ex
+            Throw
         Finally
             If ds IsNot Nothing Then
                 ds.Dispose()

@@ -233,7 +233,7 @@ Namespace ValetHandler
                 ' The exception is logged and then thrown again, so callers of this method must
                 ' handle database failures themselves. The Local variant instead returns False and
                 ' puts the exception text in ErrorID.
-                Throw ex
+                Throw
             Finally
                 If _Cmd IsNot Nothing Then _Cmd.Dispose()
                 _Cmd = Nothing

@@ -27,7 +27,7 @@ Namespace ValetHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveSharedAccounts"), ex)
                 ' Unlike the retrieval-time methods, this method rethrows after logging.
                 ' Callers see the exception, not Nothing.
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()
@@ -131,7 +131,7 @@ Namespace ValetHandler
                 ' This assignment is never seen by the caller because the exception is
                 ' rethrown on the next line.
                 AddUpdateOrDeleteSharedAccount = False
-                Throw ex
+                Throw
             Finally
                 If cmd IsNot Nothing Then
                     cmd.Dispose()

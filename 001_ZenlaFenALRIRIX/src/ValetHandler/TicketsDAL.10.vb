@@ -331,7 +331,7 @@ Namespace ValetHandler
                 _log.Error($"An error ocurred on method {NameOf(RetrieveTicketImages)}, ValetHandler.", ex)
                 ' The exception is rethrown, so the caller gets no return value on failure.
                 item = Nothing
-                Throw ex
+                Throw
             End Try
             Return item
         End Function

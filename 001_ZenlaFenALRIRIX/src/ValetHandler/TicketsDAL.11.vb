@@ -146,7 +146,7 @@ Namespace ValetHandler
         ' caller gets an exception rather than a partly filled result.
         _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveTicketImages"), ex)
         ts = Nothing
-        Throw ex
+        Throw
       End Try
 
       Return ts

@@ -121,7 +121,7 @@ Partial Public Class TicketsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveTicketImages"), ex)
             TicketImages = Nothing
-            Throw ex
+            Throw
         End Try
 
         Return TicketImages
@@ -581,7 +581,7 @@ Partial Public Class TicketsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, , {1}.", "AddCardAction", "CardDAL"), ex)
             AddOrDeleteTicketDamages = False
-            Throw ex
+            Throw
         Finally
             If Not cmd Is Nothing Then
                 cmd.Dispose()

@@ -742,7 +742,7 @@ Namespace ValetHandler
                 Tickets = Nothing
                 ' Unlike the other methods here, which return Nothing or 0 on failure, this one
                 ' rethrows after logging, so callers must handle the exception.
-                Throw ex
+                Throw
             Finally
                 If ds IsNot Nothing Then
                     ds.Dispose()

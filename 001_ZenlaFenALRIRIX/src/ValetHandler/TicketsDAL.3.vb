@@ -139,7 +139,7 @@ Partial Public Class TicketsDAL
             End If
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveAllTimeOrCurrentlyParkedVehicles"), ex)
-            Throw ex
+            Throw
         Finally
             If Not dsView Is Nothing Then
                 dsView.Dispose()
@@ -342,7 +342,7 @@ Partial Public Class TicketsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, Class:TicketDAL, Namespace:ValetHandler.", "RetrieveAllTimeOrCurrentlyParkedVehiclesVisualMode"), ex)
             _tickets = Nothing
-            Throw ex
+            Throw
         End Try
 
         ' The result is whatever GetListFromCommand returned. When that is Nothing, the image
@@ -464,7 +464,7 @@ Partial Public Class TicketsDAL
             End If
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveCurrentlyParkedVehiclesOnlyCountByFilter"), ex)
-            Throw ex
+            Throw
         Finally
             If Not dsView Is Nothing Then
                 dsView.Dispose()

@@ -140,7 +140,7 @@ Namespace ValetHandler
 
       Catch ex As Exception
         _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", System.Reflection.MethodInfo.GetCurrentMethod.Name), ex)
-        Throw ex
+        Throw
       Finally
         If Not ds Is Nothing Then
           ds.Dispose()
@@ -253,7 +253,7 @@ Namespace ValetHandler
 
       Catch ex As Exception
         _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", System.Reflection.MethodInfo.GetCurrentMethod.Name), ex)
-        Throw ex
+        Throw
       Finally
         If Not ds Is Nothing Then
           ds.Dispose()
@@ -399,7 +399,7 @@ Namespace ValetHandler
       Catch ex As Exception
         _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveTicketHistory"), ex)
         tkti = Nothing
-        Throw ex
+        Throw
       Finally
         If Not ds Is Nothing Then
           ds.Dispose()
@@ -531,7 +531,7 @@ Namespace ValetHandler
 
       Catch ex As Exception
         _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", System.Reflection.MethodInfo.GetCurrentMethod.Name), ex)
-        Throw ex
+        Throw
       Finally
         If Not ds Is Nothing Then
           ds.Dispose()

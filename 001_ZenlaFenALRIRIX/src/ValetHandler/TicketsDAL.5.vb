@@ -358,7 +358,7 @@ Partial Public Class TicketsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "LookNextTicketNumber"), ex)
             result = String.Empty
-            Throw ex
+            Throw
         Finally
             gt = Nothing
         End Try
@@ -482,7 +482,7 @@ Partial Public Class TicketsDAL
         Catch ex As Exception
             _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "InitializeNewTicketByTicketNumber"), ex)
             result = Nothing
-            Throw ex
+            Throw
         End Try
 
         Return result

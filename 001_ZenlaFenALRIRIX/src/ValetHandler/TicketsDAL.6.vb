@@ -109,7 +109,7 @@ Namespace ValetHandler
 
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", NameOf(InitializeNewTicketByGuestType)), ex)
-                Throw ex
+                Throw
             End Try
         End Function
 
@@ -176,7 +176,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, TicketDAL.", NameOf(DeleteTicket)), ex)
                 retValue = False
-                Throw ex
+                Throw
             Finally
                 If Not sqlCmd Is Nothing Then
                     sqlCmd.Dispose()

@@ -100,7 +100,7 @@ ByRef ErrorID As Integer, ByRef TotalRowAffected As Integer, Optional Commit As 
                 retval = False
                 ' The exception still reaches the caller after logging, so no result is returned
                 ' on this path.
-                Throw ex
+                Throw
             Finally
                 ' This runs on both success and rethrow, so the command and data set are released
                 ' either way.

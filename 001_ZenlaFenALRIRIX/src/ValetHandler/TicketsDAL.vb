@@ -37,7 +37,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsIssuedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -76,7 +76,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsRequestedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -120,7 +120,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsRequestedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -153,7 +153,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsRequestedUnpaidTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -186,7 +186,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsRequestInTheFuture"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -263,7 +263,7 @@ Namespace ValetHandler
 
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsTicketNumberValid"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -298,7 +298,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsRetrievedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -331,7 +331,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsDeliveredTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -365,7 +365,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsPaidTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -396,7 +396,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsReParkedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -429,7 +429,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsDeliveredTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -462,7 +462,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "IsScrubbedTicket"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing
@@ -497,7 +497,7 @@ Namespace ValetHandler
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "RetrieveTicketTransID"), ex)
 
-                Throw ex
+                Throw
             Finally
                 If (cmd IsNot Nothing) Then cmd.Dispose()
                 cmd = Nothing

@@ -33,7 +33,7 @@ Namespace ValetHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ValetHandler.", "GetImageConfig"), ex)
                 GetImageConfig = Nothing
                 ' The error is logged and then rethrown, so callers still see the failure.
-                Throw ex
+                Throw
             Finally
                 If Not sqlComm Is Nothing Then sqlComm.Dispose()
                 sqlComm = Nothing

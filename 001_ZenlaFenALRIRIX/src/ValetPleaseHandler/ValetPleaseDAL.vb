@@ -84,7 +84,7 @@ Namespace ValetPleaseHandler
                 _log.Error(String.Format("An error ocurred on method {0}, ValetPleaseDAL.", "InsertRequestSchedule"), ex)
                 ' Unexpected exceptions are logged and then rethrown, unlike the Retrieve methods,
                 ' which return Nothing.
-                Throw ex
+                Throw
             Finally
                 ' Runs on every path, including the Return statements inside the Try, so the
                 ' command and the DataSet are always released.
@@ -145,7 +145,7 @@ Namespace ValetPleaseHandler
                 End If
             Catch ex As Exception
                 _log.Error(String.Format("An error ocurred on method {0}, ValetPleaseDAL.", "InsertBlackOut"), ex)
-                Throw ex
+                Throw
             Finally
                 If _sqlComm IsNot Nothing Then _sqlComm.Dispose()
                 _sqlComm = Nothing
