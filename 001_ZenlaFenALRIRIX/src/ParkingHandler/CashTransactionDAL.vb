@@ -239,7 +239,7 @@ Public Class CashTransactionDAL
             Command.Parameters.Add(New SqlParameter("@TicketNumber", TicketNumber))
             ' Sent as text in a 24-hour format with whole seconds, so fractions of a second are
             ' dropped.
-            Command.Parameters.Add("@PaidDateTime", SqlDbType.NVarChar).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+            Command.Parameters.Add("@PaidDateTime", SqlDbType.NVarChar).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             _PropertyID = ConfigHandler.GetConfigValue(Of String)("PropertyID", "1")
             ' PropertyID is sent only when the setting is above 1.
             If _PropertyID > 1 Then Command.Parameters.Add("@PropertyID", SqlDbType.Int).Value = _PropertyID

@@ -314,7 +314,7 @@ Namespace ParkingHandler
             ' The date goes as text in a fixed year-month-day, 24-hour pattern, so fractional
             ' seconds are dropped.
             Cmd.Parameters.Add(New SqlClient.SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value =
-              PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+              PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             ' A non-numeric PropertyID setting makes CInt throw, which is logged and rethrown
             ' below. The parameter is sent only for values above 1, so the default "1" leaves it
             ' out.

@@ -261,7 +261,7 @@ Public Class PlayerCardTransactionDAL
             cmdPrepaidPC.Parameters.Add(New SqlParameter("@TicketNumber", TicketNumber))
             ' Sent as 24-hour text with no fractional seconds, so 14:05:09.750 reaches the
             ' procedure as 14:05:09.
-            cmdPrepaidPC.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+            cmdPrepaidPC.Parameters.Add(New SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
             _PropertyID = ConfigHandler.GetConfigValue(Of String)("PropertyID", "1")
             ' @PropertyID is sent only when the configured PropertyID is above 1. With the setting

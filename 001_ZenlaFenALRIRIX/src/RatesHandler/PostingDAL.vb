@@ -249,7 +249,7 @@ Namespace RatesHandler
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@TicketNumber", TicketNumber))
                 ' The time is sent as text to the second. For example, 14:05:09.750 goes over as
                 ' "…14:05:09", so the milliseconds never reach the procedure.
-                cmd.Parameters.Add(New SqlClient.SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@PaidDateTime", SqlDbType.NVarChar)).Value = PaidDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
                 _PropertyID = ConfigHandler.GetConfigValue(Of String)("PropertyID", "1")
                 If _PropertyID > 1 Then

@@ -127,10 +127,10 @@ Public Class RateSwitchRuleDAL
                 ' fractional seconds are dropped. A value that DBHelper treats as empty is not
                 ' sent at all.
                 If Not DBHelper.IsEmptyDotNetDateTime(rsr.BeginDateTime) Then
-                    sp.Parameters.Add(New SqlParameter("@BeginDateTime", SqlDbType.NVarChar)).Value = rsr.BeginDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+                    sp.Parameters.Add(New SqlParameter("@BeginDateTime", SqlDbType.NVarChar)).Value = rsr.BeginDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                 End If
                 If Not DBHelper.IsEmptyDotNetDateTime(rsr.EndDateTime) Then
-                    sp.Parameters.Add(New SqlParameter("@EndDateTime", SqlDbType.NVarChar)).Value = rsr.EndDateTime.ToString("yyyy-MM-dd HH:mm:ss")
+                    sp.Parameters.Add(New SqlParameter("@EndDateTime", SqlDbType.NVarChar)).Value = rsr.EndDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 ' @PropertyID is only added for Add or Update and only when the configured value

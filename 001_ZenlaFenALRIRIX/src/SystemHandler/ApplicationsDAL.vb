@@ -371,7 +371,7 @@ Public Class ApplicationsDAL
             ' designator, so 14:30 becomes "02:30:00 PM" on the following day. The "/" separator
             ' and the AM/PM designator follow the current culture, so the text the database
             ' receives depends on the thread's culture.
-            cmd.Parameters.Add(New SqlParameter("@NextRunDateTime", SqlDbType.NVarChar)).Value = WhenDateTime.AddDays(1).ToString("yyyy/MM/dd hh:mm:ss tt")
+            cmd.Parameters.Add(New SqlParameter("@NextRunDateTime", SqlDbType.NVarChar)).Value = WhenDateTime.AddDays(1).ToString("yyyy/MM/dd hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
             cmd.Parameters.Add(New SqlParameter("@GroupID", SqlDbType.BigInt)).Value = GroupID
             cmd.CommandType = CommandType.StoredProcedure
 

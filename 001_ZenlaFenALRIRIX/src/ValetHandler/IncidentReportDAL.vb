@@ -259,7 +259,7 @@ Namespace ValetHandler
                     If Not DBHelper.IsEmptyDotNetDateTime(IncidentReport.ReportDateTime) Then
                         ' Both dates are sent as formatted text, not as date parameters. A date
                         ' the helper treats as empty is sent as DBNull.
-                        SqlCmd.Parameters.Add("@ReportDateTime", SqlDbType.NVarChar).Value = IncidentReport.ReportDateTime.ToString("yyyy-MM-dd HH:mm")
+                        SqlCmd.Parameters.Add("@ReportDateTime", SqlDbType.NVarChar).Value = IncidentReport.ReportDateTime.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
                     Else
                         SqlCmd.Parameters.Add("@ReportDateTime", SqlDbType.NVarChar).Value = DBNull.Value
                     End If

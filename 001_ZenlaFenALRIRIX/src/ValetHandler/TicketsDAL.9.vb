@@ -19,7 +19,7 @@ ByRef ErrorID As Integer, ByRef TotalRowAffected As Integer, Optional Commit As 
 
                 ' The cut-off is sent as text with the time dropped, so any time on a given day
                 ' becomes that day at 00:00:00.000 and the whole day is covered.
-                mycommand.Parameters.Add(New SqlParameter("@DateTime", SqlDbType.NVarChar)).Value = ArrivalDateTime.ToString("yyyy-MM-dd 00:00:00.000")
+                mycommand.Parameters.Add(New SqlParameter("@DateTime", SqlDbType.NVarChar)).Value = ArrivalDateTime.ToString("yyyy-MM-dd 00:00:00.000", System.Globalization.CultureInfo.InvariantCulture)
 
                 ' @GuestType is left off entirely when the helper maps the value to DBNull.
                 If Not DBHelper.CheckSqlInt(GuestTypeID).Equals(DBNull.Value) Then
