@@ -334,7 +334,7 @@ Namespace ParkingHandler
             End If
             ' An empty scalar result yields 0.
             If PrepaidCompAmount <> String.Empty Then
-               rtn = Convert.ToDecimal(GetValueFromCommand(Cmd, ConnectionString))
+               rtn = Convert.ToDecimal(PrepaidCompAmount)
             Else
                rtn = 0
             End If

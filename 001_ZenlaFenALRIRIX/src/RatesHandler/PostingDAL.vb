@@ -271,7 +271,7 @@ Namespace RatesHandler
                 ' In Visual Basic, comparing Nothing with String.Empty counts as equal, so a
                 ' Nothing result also takes the zero path.
                 If result <> String.Empty Then
-                    amount = Convert.ToDecimal(GetValueFromCommand(cmd, ConnectionString))
+                    amount = Convert.ToDecimal(result)
                 Else
                     amount = Nothing
                 End If
