@@ -179,7 +179,7 @@ Namespace SystemHandler
                                                             ' The sender comes from MailFrom_Alerts, with a
                                                             ' built-in fallback when the setting is absent.
                                                             AlertHandler.SendMailForAlerts(ConfigHandler.GetConfigValue(Of String)("MailFrom_Alerts", "alerts@mailer.example"), Recipients.Distinct.ToList, String.Empty, Subject, Body, Nothing)
-                                                            _log.Info($"Emails:{Recipients.Distinct.ToList}")
+                                                            _log.Info($"Emails:{String.Join(", ", Recipients.Distinct)}")
                                                             Catch exAlert As Exception
                                                                 _log.Error($"{System.Reflection.MethodBase.GetCurrentMethod().ReflectedType.FullName} - {System.Reflection.MethodBase.GetCurrentMethod().Name}", exAlert)
                                                             End Try
