@@ -76,7 +76,9 @@ Public Class ParkingPlayerCardUsageDAL
                                                 ' usages, 2 the recipients, and 3 the template with
                                                 ' TemplateEmail and EmailSubject. Only table 1 is
                                                 ' checked; tables 2 and 3 are indexed directly, and
-                                                ' if either is missing the call throws into Catch.
+                                                ' if either is missing, the alert Catch logs it and the
+                                                ' saved usage still returns True.
+                                                Try
                                                 If ds.Tables.Count > 1 Then
                                                     If ds.Tables(1).Rows.Count > 0 Then
 
@@ -120,6 +122,9 @@ Public Class ParkingPlayerCardUsageDAL
                                                         _log.Info($"Emails:{String.Join(", ", recipents.Distinct)}")
                                                     End If
                                                 End If
+                                                Catch exAlert As Exception
+                                                    _log.Error(String.Format("An error ocurred on method {0}, ParkingPlayerCardUsageDAL. Sending the usage alert", "AddParkingPlayerCardUsageAndRetrieve"), exAlert)
+                                                End Try
                                             End If
                                         Else
                                             _log.Info("Not Usage Alert Needed.") '02/10/16 - Allow add playerCards without alert for usage.
