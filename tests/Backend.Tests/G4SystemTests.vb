@@ -495,6 +495,9 @@ Public Class G4SystemTests
         Assert.Contains("Rated 1: Slow " & t, text)
         Assert.Contains("on." & t & "@mail.example", text)
         Assert.DoesNotContain("off." & t, text)
+        ' A low rating without comments cannot fill the template; it is still saved, and reported saved.
+        Assert.True(New RatingsDAL().AddUpdateOrDeleteRatings(New Rating With {.ParkingTransID = trans, .Rating = 2, .[Module] = "Valet"}, 1))
+        Assert.Equal(2, New RatingsDAL().RetrieveRating(trans, "").Count)
         Scalar($"UPDATE syst.Alerts SET IsActive = false WHERE AlertID = {alert}")
     End Sub
 

@@ -196,6 +196,7 @@ Public Class ValetTests
         Assert.Equal(New DateTime(2027, 1, 31), got.ValidThroughDate)
         Assert.Equal("L" & tag, got.Vehicle.License)
         Assert.Equal(cp.VehicleID, got.Driver.VehicleID)   ' the driver saved with the new vehicle's ID
+        Assert.Equal("tester", CStr(Scalar("SELECT UserName FROM val.Vehicles WHERE VehicleID = @p0", cp.VehicleID)))   ' the new vehicle keeps who saved it
         Assert.Equal({4, 7}, got.AccessGroups.Select(Function(g) g.AccessGroupID).ToArray())
         Assert.Equal(cp.ContractParkerID, dal.RetrieveContractParker(0, "CP" & tag).ContractParkerID)   ' by ticket number
         Assert.Equal("Fn" & tag, dal.RetrieveContractParker(0, "", "V" & tag).Driver.FirstName)   ' by VIP number
