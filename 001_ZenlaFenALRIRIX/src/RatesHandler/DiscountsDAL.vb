@@ -794,7 +794,6 @@ Namespace RatesHandler
                         DiscountID = CInt(GetValueFromCommand(sqlcommD))
                     End If
 
-                    'NEW DISCOUNTS - ISSUE 43
                     sqlCommTD.Parameters.Clear()
                     sqlCommTD.Parameters.Add(New SqlClient.SqlParameter("@ParkingTransID", SqlDbType.BigInt)).Value = lParkingTransID
                     ' DiscountID is still 0 when the discount already existed, so the entry's own
