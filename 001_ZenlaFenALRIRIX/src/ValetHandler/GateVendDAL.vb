@@ -212,9 +212,8 @@ Namespace ValetHandler
                 cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.Clear()
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@ContractParkerID", ContractParkerID))
-                If Not String.IsNullOrEmpty(ConnectionString) Then cmd.Connection = New SqlClient.SqlConnection(ConnectionString)
 
-                ds = MyBase.GetDataSetFromCommand(cmd)
+                ds = MyBase.GetDataSetFromCommand(cmd, ConnectionString)
                 If Not ds Is Nothing Then
                     If ds.Tables.Count > 0 Then
                         If ds.Tables(0).Rows.Count > 0 Then

@@ -47,15 +47,10 @@ Namespace ValetHandler
                     Else
                         _log.Info("ds is nothing")
                     End If
-                    ' A missing dataset and an empty table end the same way. The command is
-                    ' disposed, the error is logged, and the exception thrown here is logged again
-                    ' by the outer catch.
+                    ' A missing dataset and an empty table end the same way. The error is logged,
+                    ' and the exception thrown here is logged again by the outer catch.
                     If ticketInfo Is Nothing Then
                         item = Nothing
-                        If Not da Is Nothing Then
-                            da.Dispose()
-                        End If
-                        da = Nothing
                         _log.Error($"Unable to retrieve ticket information for ParkingTransID {TransID}. Method {NameOf(RetrieveTicketImages)}, ValetHandler.")
                         Throw New Exception($"Unable to retrieve ticket information for ParkingTransID {TransID}. Method {NameOf(RetrieveTicketImages)}, ValetHandler.")
                     End If
