@@ -77,6 +77,15 @@ Public Class G4SystemTests
         dal.AddAutomatedReportItem(xml.ToString(), New SqlConnection(Cs))
         Assert.True(CLng(dal.DeleteAllAutomatedReportItems(New SqlConnection(Cs))) >= 1)
         Assert.Empty(dal.RetrievePendingAutomatedReportItems(New SqlConnection(Cs)))
+
+        ' A failed call closes the caller's connection again, so the next call on it still runs: an
+        ' insert the procedure refuses, a stored row of another shape, an ARIID beyond 32 bits.
+        Dim conn As New SqlConnection(Cs)
+        dal.AddAutomatedReportItem("not xml", conn)
+        dal.AddAutomatedReportItem("<Other><Title>x</Title></Other>", conn)
+        Assert.Empty(dal.RetrievePendingAutomatedReportItems(conn))
+        Assert.Equal(0L, dal.DeleteAutomatedReportItem(5000000000L, conn))
+        Assert.Equal(1L, CLng(dal.DeleteAllAutomatedReportItems(conn)))
     End Sub
 
     <Fact>
@@ -679,6 +688,9 @@ Public Class G4SystemTests
         dt.Rows(0)(3) = "Cashier"
         Assert.True(New TunningDAL().ExecuteImportEmployees(dt, New SqlConnection(Cs)))
         Assert.Equal(1, CInt(Scalar($"SELECT count(*) FROM prk.Employees WHERE EmployeeNumber = 'E{t}' AND Title = 'Cashier'")))
+        ' A table without the four columns is not imported as an empty list.
+        dt.Columns.Remove("Title")
+        Assert.False(New TunningDAL().ExecuteImportEmployees(dt))
     End Sub
 
     ' J4.32-J4.34 Users
@@ -692,6 +704,8 @@ Public Class G4SystemTests
         Assert.Equal(user.UserID, dal.RetrieveUsers(FilterUserName:="u" & t).Single().UserID)
         Assert.Equal("F" & t, dal.RetrieveUserByUsername("U" & t).FirstName)
         Assert.Equal("L" & t, dal.RetrieveUserByUserId(user.UserID.ToString(), Cs).LastName)
+        ' The lookup runs on the connection string it is given.
+        Assert.ThrowsAny(Of Exception)(Function() dal.RetrieveUserByUserId(user.UserID.ToString(), DeadConnection))
         Assert.Empty(dal.RetrieveUsers(FilterFirstName:="F" & t, FilterLastName:="nobody"))
 
         ' An update by someone other than the creator records who updated.

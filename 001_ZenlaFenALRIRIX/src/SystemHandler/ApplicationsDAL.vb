@@ -138,8 +138,7 @@ Public Class ApplicationsDAL
     ''' <summary>
     ''' Action 4 on the shared report-item procedure removes every automated report item. The return
     ''' value is the first row's Result, or 0 when there is no row or on error. The caller's
-    ''' connection is opened here, so it must be closed on entry. Close is only reached when no
-    ''' exception occurs.
+    ''' connection is opened here, so it must be closed on entry, and is closed again on every path.
     ''' </summary>
     Public Function DeleteAllAutomatedReportItems(ByVal conn As SqlConnection)
         Dim iResult As Long = 0
@@ -171,6 +170,8 @@ Public Class ApplicationsDAL
             Return 0
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
+            If conn IsNot Nothing Then conn.Close()
             command = Nothing
             reader = Nothing
         End Try
@@ -211,6 +212,8 @@ Public Class ApplicationsDAL
             Return 0
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
+            If conn IsNot Nothing Then conn.Close()
             command = Nothing
             reader = Nothing
         End Try
@@ -267,6 +270,8 @@ Public Class ApplicationsDAL
             reports = New List(Of AutomatedReportItem)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
+            If conn IsNot Nothing Then conn.Close()
             command = Nothing
             reader = Nothing
         End Try
@@ -304,6 +309,8 @@ Public Class ApplicationsDAL
             _log.Error(System.Reflection.MethodInfo.GetCurrentMethod().ReflectedType.FullName & " - " & _
                  System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
         Finally
+            If reader IsNot Nothing Then reader.Close()
+            If conn IsNot Nothing Then conn.Close()
             command = Nothing
             reader = Nothing
         End Try

@@ -302,6 +302,7 @@ Public Class TunningDAL
             Next
         Catch ex As Exception
             _log.Error(String.Format("{0} - {1}", MethodBase.GetCurrentMethod().ReflectedType.FullName, MethodBase.GetCurrentMethod().Name), ex)
+            Throw
         Finally
             field01 = Nothing
             field02 = Nothing

@@ -118,7 +118,7 @@ Public Class UserDAL
 
             ' Loads every user returned with no filter parameters sent, then filters in memory.
             ' The cost grows with the number of users, and Nothing is returned when no id matches.
-            Dim users As List(Of User) = RetrieveUsers(-1, "", "", "", False, False, "", Nothing, False)
+            Dim users As List(Of User) = RetrieveUsers(-1, "", "", "", False, False, conn_string, Nothing, False)
 
             Dim thisuser = From usr In users
                           Where usr.UserID = UserId
