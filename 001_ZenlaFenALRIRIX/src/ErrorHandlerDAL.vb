@@ -350,13 +350,13 @@ Public Class ErrorHandlerDAL
         GC.SuppressFinalize(Me)
     End Sub
     ''' <summary>
-    ''' Dispose closes and disposes the held connection even when the caller passed it in, so a
-    ''' shared connection is unusable afterwards. With no finalizer, nothing is released unless
-    ''' Dispose is called.
+    ''' Dispose closes and disposes only a connection opened here from the connection string; a
+    ''' connection the caller passed in stays open for the caller. With no finalizer, nothing is
+    ''' released unless Dispose is called.
     ''' </summary>
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
-            If Not (m_objDBConn Is Nothing) Then
+            If Not (m_objDBConn Is Nothing) AndAlso m_sDBConnString <> String.Empty Then
                 If (m_objDBConn.State <> ConnectionState.Closed) Then
                     m_objDBConn.Close()
                 End If

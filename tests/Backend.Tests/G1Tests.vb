@@ -340,6 +340,14 @@ Public Class G1Tests
         Assert.EndsWith(": Billing, First " & tag & ", 7", lines(0))
         Assert.EndsWith(": Gate, Second " & tag & ", 0", lines(1))
         Directory.Delete(folder, True)
+        ' A connection the caller passes in stays open for the caller.
+        Using conn As New SqlConnection(ConnectionHelper.DefaultConnectionString)
+            conn.Open()
+            Using eh As New ErrorHandlerDAL(conn)
+                eh.SaveError("Shared " & tag)
+            End Using
+            Assert.Equal(ConnectionState.Open, conn.State)
+        End Using
         ' Neither the database nor a file: nothing is thrown.
         Using eh As New ErrorHandlerDAL(DeadConnection)
             eh.SaveError("Lost " & tag)
