@@ -525,7 +525,8 @@ Public Class TicketsTests
     Private Shared Function ImageConfig(ByVal root As String) As List(Of ConfigSystemItem)
         Dim items As New List(Of ConfigSystemItem) From {New ConfigSystemItem With {.ConfigKey = "app_VehicleImagePath", .ConfigValue = root},
             New ConfigSystemItem With {.ConfigKey = "image_imageType", .ConfigValue = "jpg"},
-            New ConfigSystemItem With {.ConfigKey = "images_entryLprLetter", .ConfigValue = "A"}}
+            New ConfigSystemItem With {.ConfigKey = "images_entryLprLetter", .ConfigValue = "A"},
+            New ConfigSystemItem With {.ConfigKey = "images_exitLprLetter", .ConfigValue = "J"}}
         Dim names = {"DriverSide", "DriverFront", "PassengerFront", "PassengerSide", "PassengerRear", "DriverRear", "Hood", "Roof"}
         For i = 0 To names.Length - 1
             items.Add(New ConfigSystemItem With {.ConfigKey = "image_entry" & names(i) & "Letter", .ConfigValue = ChrW(AscW("B"c) + i)})
@@ -542,11 +543,13 @@ Public Class TicketsTests
         Dim folder = root & "\20260203"
         MakeImage(folder & "\" & t.TicketNumber & "_1405B.jpg")   ' entry driver side
         MakeImage(folder & "\" & t.TicketNumber & "_1405Q.jpg")   ' exit hood
+        MakeImage(folder & "\" & t.TicketNumber & "_1405J.jpg")   ' exit plate
 
         Dim images = dal.RetrieveTicketImagesByTransID(t.ParkingTransID, Nothing, ImageConfig(root))
         Assert.Equal(folder, images.ImageFolder)
         Assert.Equal(folder & "\" & t.TicketNumber & "_1405B.jpg", images.EntryDriverSideImageURL)
         Assert.Equal(folder & "\" & t.TicketNumber & "_1405Q.jpg", images.ExitHoodImageURL)
+        Assert.Equal(folder & "\" & t.TicketNumber & "_1405J.jpg", images.ExitLicensePlateImageURL)
         Assert.Null(images.EntryDriverFrontImageURL)
         Assert.Null(images.ExitRoofImageURL)
         Assert.Equal(CInt(t.ParkingTransID), images.ParkingTransID)
@@ -575,9 +578,11 @@ Public Class TicketsTests
         Dim letters = dal.RetrieveImagesLetters()
         Assert.Equal("B", letters.EntryDriverSideLetter)
         Assert.Equal("R", letters.ExitRoofLetter)
+        Assert.Equal("J", letters.ExitLicensePlateLetter)
         Dim paths = dal.RetrieveTicketImages("T77", New DateTime(2026, 2, 3, 14, 5, 0))
         Assert.EndsWith("20260203\T77_1405A.jpg", paths.EntryLicensePlateImageURL)
         Assert.EndsWith("20260203\T77_1405Q.jpg", paths.ExitHoodImageURL)
+        Assert.EndsWith("20260203\T77_1405J.jpg", paths.ExitLicensePlateImageURL)
 
         Dim make = "VM" & Uid()
         Dim shown = SaveTicket(Sub(x) x.MakeDesc = make)

@@ -46,6 +46,8 @@ Partial Public Class TicketsDAL
                         TicketImages.EntryHoodLetter = ImageConfigs.Item(i).ConfigValue
                     Case "image_entryRoofLetter"
                         TicketImages.EntryRoofLetter = ImageConfigs.Item(i).ConfigValue
+                    Case "images_exitLprLetter"
+                        TicketImages.ExitLicensePlateLetter = ImageConfigs.Item(i).ConfigValue
                     Case "image_exitDriverSideLetter"
                         TicketImages.ExitDriverSideLetter = ImageConfigs.Item(i).ConfigValue
                     Case "image_exitDriverFrontLetter"
@@ -99,7 +101,6 @@ Partial Public Class TicketsDAL
             TicketImages.EntryHoodImageURL = UtilsHandler.RemoveDoubleWhack(ImageFileName)
             ImageFileName = TicketImages.ImageFolder & "\" & TicketNumber & "_" & arrTimeFormated & TicketImages.EntryRoofLetter & "." & TicketImages.ImageType
             TicketImages.EntryRoofImageURL = UtilsHandler.RemoveDoubleWhack(ImageFileName)
-            ' ExitLicensePlateLetter is not assigned anywhere in the configuration loop above.
             ImageFileName = TicketImages.ImageFolder & "\" & TicketNumber & "_" & arrTimeFormated & TicketImages.ExitLicensePlateLetter & "." & TicketImages.ImageType
             TicketImages.ExitLicensePlateImageURL = UtilsHandler.RemoveDoubleWhack(ImageFileName)
             ImageFileName = TicketImages.ImageFolder & "\" & TicketNumber & "_" & arrTimeFormated & TicketImages.ExitDriverSideLetter & "." & TicketImages.ImageType

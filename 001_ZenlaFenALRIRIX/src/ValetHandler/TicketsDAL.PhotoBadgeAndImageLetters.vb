@@ -59,6 +59,8 @@ Namespace ValetHandler
             Case "image_entryRoofLetter"
               ts.EntryRoofLetter = image_ConfigSystemList(ndx).ConfigValue
 
+            Case "images_exitLprLetter"
+              ts.ExitLicensePlateLetter = image_ConfigSystemList(ndx).ConfigValue
             Case "image_exitDriverSideLetter"
               ts.ExitDriverSideLetter = image_ConfigSystemList(ndx).ConfigValue
             Case "image_exitDriverFrontLetter"
@@ -192,6 +194,8 @@ Namespace ValetHandler
             Case "image_entryRoofLetter"
               ts.EntryRoofLetter = image_ConfigSystemList(ndx).ConfigValue
 
+            Case "images_exitLprLetter"
+              ts.ExitLicensePlateLetter = image_ConfigSystemList(ndx).ConfigValue
             Case "image_exitDriverSideLetter"
               ts.ExitDriverSideLetter = image_ConfigSystemList(ndx).ConfigValue
             Case "image_exitDriverFrontLetter"

@@ -122,6 +122,9 @@ Namespace ValetHandler
                         Case "image_entryRoofLetter"
                             item.EntryRoofLetter = config.Item(i).ConfigValue
                             _log.Info($"images.{NameOf(item.EntryRoofLetter)} = {item.EntryRoofLetter}")
+                        Case "images_exitLprLetter"
+                            item.ExitLicensePlateLetter = config.Item(i).ConfigValue
+                            _log.Info($"images.{NameOf(item.ExitLicensePlateLetter)} = {item.ExitLicensePlateLetter}")
                         Case "image_exitDriverSideLetter"
                             item.ExitDriverSideLetter = config.Item(i).ConfigValue
                             _log.Info($"images.{NameOf(item.ExitDriverSideLetter)} = {item.ExitDriverSideLetter}")
