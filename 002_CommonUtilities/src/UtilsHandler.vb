@@ -317,11 +317,11 @@ Public Class UtilsHandler
                 ' The full request body goes to the log, including anything sensitive it holds.
                 _log.Info("CallRestJsonService : requestBody = {0}", requestBodyAsJson)
 
-                ' ASCII writes one byte per character, which keeps ContentLength equal to the
-                ' string length; characters outside ASCII are sent as "?".
-                currentHttpWebRequest.ContentLength = requestBodyAsJson.Length
+                ' The body is UTF-8, as the content type says, without a byte order mark, so
+                ' ContentLength is its byte count.
+                currentHttpWebRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(requestBodyAsJson)
 
-                requestWriter = New StreamWriter(currentHttpWebRequest.GetRequestStream(), System.Text.ASCIIEncoding.ASCII)
+                requestWriter = New StreamWriter(currentHttpWebRequest.GetRequestStream(), New System.Text.UTF8Encoding(False))
 
                 requestWriter.Write(requestBodyAsJson)
                 requestWriter.Close()
@@ -502,13 +502,13 @@ Public Class UtilsHandler
             httpRequest = CType(WebRequest.Create(URL), HttpWebRequest)
             ' The request is sent with the current Windows identity.
             httpRequest.UseDefaultCredentials = True
-            Dim httpResponse As HttpWebResponse
-            httpResponse = CType(httpRequest.GetResponse, HttpWebResponse)
-            ' Only 200 counts as existing. Other success codes, and any exception, give False.
-            If httpResponse.StatusCode = HttpStatusCode.OK Then
-                Return True
-            End If
-            Return False
+            Using httpResponse As HttpWebResponse = CType(httpRequest.GetResponse, HttpWebResponse)
+                ' Only 200 counts as existing. Other success codes, and any exception, give False.
+                If httpResponse.StatusCode = HttpStatusCode.OK Then
+                    Return True
+                End If
+                Return False
+            End Using
 
         Catch
             Return False

@@ -275,7 +275,10 @@ Public Class UtilitiesAndPublishingTests
                     TestServer.Reply(ctx, 404, "")
                 End If
             End Sub)
-            Assert.True(UtilsHandler.ImageExists2(server.BaseUrl & "img/car.png"))
+            ' Each response is released, so checks in a row are not held up by the open ones.
+            For i = 1 To 3
+                Assert.True(UtilsHandler.ImageExists2(server.BaseUrl & "img/car.png"))
+            Next
             Assert.False(UtilsHandler.ImageExists2(server.BaseUrl & "img/none.png"))
             Assert.False(UtilsHandler.ImageExists2(server.BaseUrl & "img/empty.png"))
             Assert.False(UtilsHandler.ImageExists2(""))
@@ -305,6 +308,8 @@ Public Class UtilitiesAndPublishingTests
             Assert.Equal(5, back.Tickets)
             Assert.Equal("POST", back.Note)
             Assert.Equal("POST /valets/7 application/json; charset=utf-8 Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("api:s3cret")), seen)
+            ' Text outside ASCII arrives as it was written.
+            Assert.Equal("JOSÉ", UtilsHandler.CallRestJsonService(Of Valet)(server.BaseUrl & "valets/7", New Valet With {.Name = "josé"}, "POST").Name)
 
             ' The default method is PUT; each response is released, so further calls to the same
             ' host are not held up by the open ones.
