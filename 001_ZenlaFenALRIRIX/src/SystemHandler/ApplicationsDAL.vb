@@ -375,9 +375,8 @@ Public Class ApplicationsDAL
         Try
             cmd = New SqlCommand("[rpt].[UpdateAutomatedReportNextRunDateTime]")
             ' The value is sent as text, not as a DateTime. "hh ... tt" is a 12-hour clock with a
-            ' designator, so 14:30 becomes "02:30:00 PM" on the following day. The "/" separator
-            ' and the AM/PM designator follow the current culture, so the text the database
-            ' receives depends on the thread's culture.
+            ' designator, so 14:30 becomes "02:30:00 PM" on the following day. The invariant
+            ' culture keeps the "/" separator and the AM/PM designator the same on every machine.
             cmd.Parameters.Add(New SqlParameter("@NextRunDateTime", SqlDbType.NVarChar)).Value = WhenDateTime.AddDays(1).ToString("yyyy/MM/dd hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
             cmd.Parameters.Add(New SqlParameter("@GroupID", SqlDbType.BigInt)).Value = GroupID
             cmd.CommandType = CommandType.StoredProcedure
